@@ -1,0 +1,6 @@
+namespace QAChartWeb {
+    
+    
+    public partial class DefineUser {
+    }
+}
