@@ -41,7 +41,7 @@ Public Class QACharacteristic
     Public ColorGrid As Integer ' set by LoadSettings
     Public ColorCurve As Integer ' set by LoadSettings
     Public ColorHistogram As Integer ' set by LoadSettings
-    Private mnControlLimits As QAConstants.ControlLimitSource
+    Private mnControlLimits As ControlLimitSource
     Private mdFixedUCL As Double
     Private mdFixedLCL As Double
 
@@ -61,7 +61,7 @@ Public Class QACharacteristic
         Dim dteDate2 As Date
         Dim dUCL As Double
         Dim dLCL As Double
-        Dim eSource As QAConstants.ControlLimitSource
+        Dim eSource As ControlLimitSource
     End Structure
     Private maRegions() As RegionStruct
 
@@ -235,7 +235,7 @@ L0:
 #End Region
 
 #Region "Internal Functions"
-    Friend Overrides Function Load(ByRef reader As QATools.QASelect) As Boolean
+    Friend Overrides Function Load(ByRef reader As QASelect) As Boolean
         On Error GoTo L0
         Load = MyBase.Load(reader)
 
@@ -351,7 +351,7 @@ L0:
             maRegions(nIndex - 1).dteDate2 = DateTime.Now
             maRegions(nIndex - 1).dUCL = 2.2250738585072E-308 ' noVAL
             maRegions(nIndex - 1).dLCL = 2.2250738585072E-308 ' noVAL
-            maRegions(nIndex - 1).eSource = QAConstants.ControlLimitSource.ControlLimitSourceCalculated
+            maRegions(nIndex - 1).eSource = ControlLimitSource.ControlLimitSourceCalculated
         End If
         Return True
 L0:
@@ -563,7 +563,7 @@ L0:
             ' records the incoming DataID as its DataSourceID. For example, an incoming DataID
             ' 77 already held by local row 1203 updates row 1203 and keeps 77 as its source.
             Dim strSQL As String = "SELECT DataID FROM Data WHERE DataSourceID=" & lDataID.ToString
-            Dim rs As New QATools.QASelect(DB)
+            Dim rs As New QASelect(DB)
             rs.Execute(strSQL, Nothing)
             If rs.HasRecords = True Then
                 rs.Read()
@@ -904,11 +904,11 @@ L0:
     End Property
 
     ' ControlLimits
-    Public Property ControlLimits As QAConstants.ControlLimitSource
+    Public Property ControlLimits As ControlLimitSource
         Get
             Return mnControlLimits
         End Get
-        Set(value As QAConstants.ControlLimitSource)
+        Set(value As ControlLimitSource)
             mnControlLimits = value
         End Set
     End Property
@@ -1071,7 +1071,7 @@ L0:
         ' analysis; any other returns 0.
         If Me.lCharDataID = FORMULA_ANALYSIS Then
             Dim strSQL As String = "SELECT AnalysisID FROM AnalysisChars WHERE CharID=" & Me.lCharID.ToString & ";"
-            Dim rs As New QATools.QASelect(DB)
+            Dim rs As New QASelect(DB)
             rs.Execute(strSQL, Nothing)
             If rs.Read = True Then
                 GetAnalysisID = rs.ValueInt32(0)
@@ -1087,7 +1087,7 @@ L0:
         ' any other returns 0.
         If Me.lCharDataID = FORMULA_WORKSET Then
             Dim strSQL As String = "SELECT WorksetID FROM WorksetChars WHERE CharID=" & Me.lCharID.ToString & ";"
-            Dim rs As New QATools.QASelect(DB)
+            Dim rs As New QASelect(DB)
             rs.Execute(strSQL, Nothing)
             If rs.Read = True Then
                 GetWorksetID = rs.ValueInt32(0)
@@ -1103,7 +1103,7 @@ L0:
         strAnalysisEquation = "=C" & Me.lPartCharID.ToString
 
         Dim strSQL As String = "SELECT Equation FROM AnalysisChars WHERE CharID=" & Me.lCharID.ToString & " AND AnalysisID=" & lAnalysisID.ToString
-        Dim rs As New QATools.QASelect(DB)
+        Dim rs As New QASelect(DB)
         rs.Execute(strSQL, Nothing)
         If rs.Read Then
             strAnalysisEquation = rs.ValueString(0)
@@ -1736,7 +1736,7 @@ L0:
 
         ' Columns and parameters are both built from mTable.FieldArray in the same order,
         ' which the positional OleDb parameters depend on.
-        For Each fld As QAConstants.QAField In mTable.FieldArray
+        For Each fld As QAField In mTable.FieldArray
             strFields = strFields & IIf(strFields.Length > 0, ",", "") & "[" & fld.strField & "]"
 
             strValues = strValues & IIf(strValues.Length > 0, ",", "") & "@" & fld.strField
@@ -1758,7 +1758,7 @@ L0:
             r.InsertCommand = New OleDb.OleDbCommand(strSQLPart2, cnn)
 
             ' create the parameters
-            For Each fld As QAConstants.QAField In mTable.FieldArray
+            For Each fld As QAField In mTable.FieldArray
                 ' dbType1 is the field's OleDb type; the SqlClient path uses dbType2 instead.
                 r.InsertCommand.Parameters.Add("@" & fld.strField, fld.dbType1, fld.nSize, fld.strField)
             Next
@@ -1798,7 +1798,7 @@ L0:
 
         strSQL = "SELECT * FROM Characteristic WHERE CharID = 0"
 
-        For Each fld As QAConstants.QAField In mTable.FieldArray
+        For Each fld As QAField In mTable.FieldArray
             strFields = strFields & IIf(strFields.Length > 0, ",", "") & "[" & fld.strField & "]"
             strValues = strValues & IIf(strValues.Length > 0, ",", "") & "@" & fld.strField
         Next
@@ -1819,7 +1819,7 @@ L0:
         r.InsertCommand = New SqlClient.SqlCommand(strSQLPart2, cnn)
 
         ' create the parameters
-        For Each fld As QAConstants.QAField In mTable.FieldArray
+        For Each fld As QAField In mTable.FieldArray
             r.InsertCommand.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize, fld.strField)
         Next
 
@@ -2180,9 +2180,9 @@ L0:
 
         ' Control Limits
         Select Case Me.ControlLimits
-            Case QAConstants.ControlLimitSource.ControlLimitSourceCalculated
+            Case ControlLimitSource.ControlLimitSourceCalculated
                 cht.AO.ControlLimits = QAChart.ControlLimitSource.ControlLimitSourceCalculated
-            Case QAConstants.ControlLimitSource.ControlLimitSourceFixed ' FIXED
+            Case ControlLimitSource.ControlLimitSourceFixed ' FIXED
                 ' A fixed source is handed to the chart as per-region limits. The fixed UCL
                 ' and LCL are passed below whatever the source is.
                 cht.AO.ControlLimits = QAChart.ControlLimitSource.ControlLimitSourceRegion

@@ -7,6 +7,17 @@ Public Module QAConstants
     ''' against zero.
     ''' </summary>
     Public Const NULLDOUBLE As Double = 2.225074E-308
+    Public Const noVal As Double = NULLDOUBLE
+
+    Public Enum FitType
+        ftNone = 0
+        ftLinear = 1
+        ftPoly = 2
+    End Enum
+
+    Public Enum QA_ERROR_CODES
+        ERR_NONE = 0
+    End Enum
 
     ''' <summary>
     ''' EVT_UNKNOWN is 0, so an unset EventType reads as unknown.
@@ -21,6 +32,7 @@ Public Module QAConstants
     ''' </summary>
     Public Enum vistaDataSource
         vAccess = 0
+        vMSAccess = vAccess
         vMSSQL = 1
         vMSSQLEXPRESS = 2
     End Enum

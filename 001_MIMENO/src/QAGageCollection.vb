@@ -1,4 +1,3 @@
-Imports MIMENO.guts
 
 Public Class QAGageCollection
     Inherits clsQACollection

@@ -3,7 +3,7 @@
 ''' characteristic and its measured value, and TRACE: lines collect trace records for the data lines
 ''' that follow. The keyword must be the first token exactly.
 ''' </summary>
-Class clsPCDMIS
+Public Class clsPCDMIS
     Private Const TOKEN_FILE As String = "FILE:"
     Private Const TOKEN_DIM2 As String = "DIM2:"
     Private Const TOKEN_TRACE As String = "TRACE:"
@@ -30,6 +30,23 @@ Class clsPCDMIS
     Private msSQLUsername As String
     Private msSQLPassword As String
     Private mbSQLUseNTAuthentication As Boolean
+
+    ''' <summary>
+    ''' Imports through a database opened with the settings the constructor stored.
+    ''' </summary>
+    Public Function Import(ByVal strFileLocation As String) As Boolean
+        Dim api As New clsQADatabase(False)
+        mDB = api.DB
+        mDB.nDataSource = mDataSource
+        mDB.strAccessDatabase = msAccessPath
+        mDB.strSQLServer = msSQLServer
+        mDB.strSQLDatabase = msSQLDatabase
+        mDB.strSQLUsername = msSQLUsername
+        mDB.strSQLPassword = msSQLPassword
+        mDB.bSQLAutoLogin = mbSQLAutoLogin
+        mDB.bSQLWindowsAuthentication = mbSQLUseNTAuthentication
+        Return Import(strFileLocation, api)
+    End Function
 
     ''' <summary>
     ''' Returns True only after the file has been read and renamed. Any error jumps to EH, is logged

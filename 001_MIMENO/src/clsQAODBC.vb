@@ -74,6 +74,14 @@ Public Class QAObject
             mTable.SetValue(strField, Value)
         End Set
     End Property
+    Public Property Item(ByVal strField As String) As Object
+        Get
+            Return Value(strField)
+        End Get
+        Set(ByVal Value As Object)
+            Me.Value(strField) = Value
+        End Set
+    End Property
     ''' <summary>
     ''' Empty, null or non-integer stored values return nDefault.
     ''' </summary>
