@@ -20,7 +20,7 @@ cleanup() {
 trap cleanup EXIT
 trap 'exit 130' INT TERM
 
-build() { dotnet build --nologo -v q -clp:ErrorsOnly "$1" >&2 || exit 1; }
+build() { dotnet build --nologo -v q -clp:"ErrorsOnly;NoSummary" "$1" >&2 || exit 1; }
 
 # The SQL Server stand-in, over SQLite files in $1 (created from the schema when missing).
 start_sql() {

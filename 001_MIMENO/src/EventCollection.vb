@@ -39,7 +39,7 @@ Public Class EventCollection
         ' An ID of 0 or less loads every event. For example, 42 gives "SELECT * FROM EventTrail
         ' WHERE EventTrailID=42;".
         Dim strSQL As String = "SELECT * FROM EventTrail" + IIf(lEventID > 0, " WHERE EventTrailID=" & lEventID.ToString & ";", ";")
-        PopulateEvents(strSQL)
+        Populate = PopulateEvents(strSQL)
     End Function
 
     Private Function PopulateEvents(ByVal strSQL As String) As Boolean

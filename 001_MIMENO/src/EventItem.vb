@@ -129,14 +129,14 @@ L0:
 			End If
 		Else
 			' Insert
-			If Not (DB.Insert(STR_TABLE, STR_FIELD_ID, mTable.FieldArray, Nothing) = -1) Then
+			If DB.Insert(STR_TABLE, STR_FIELD_ID, mTable.FieldArray, Nothing) <= 0 Then
 				Return False
 			End If
 		End If
 
-		Exit Function
+		Return True
 L0:
-		DB.Log("MIMENO: Error in CharTraceRows: " & Err.Description, True, 1)
+		DB.Log("MIMENO: Error in EventItem::Save: " & Err.Description, True, 1)
 	End Function
 
 #End Region

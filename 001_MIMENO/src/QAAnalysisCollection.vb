@@ -16,14 +16,15 @@ Public Class QAAnalysisCollection
     End Sub
 
     ''' <summary>
-    ''' Parent is set before Save so the object saves against this collection. The result of
-    ''' Save is not checked, and the object is always added.
+    ''' Parent is set before Save so the object saves against this collection. A new object (ID 0)
+    ''' is inserted and takes its new ID. The result of Save is not checked, and the object is
+    ''' always added.
     ''' </summary>
     Public Sub Add(ByVal obj As QAAnalysis)
         'saves in the database
         'and adds to our collection
         obj.Parent = Me
-        obj.Save(False)
+        If obj.ID <= 0 Then obj.ID = obj.Save(True) Else obj.Save(False)
         Call AddToCollection(obj)
     End Sub
 

@@ -50,8 +50,9 @@ Public Class QACharCollection
     End Sub
     Public Sub Add(ByVal aChar As QACharacteristic)
         aChar.Parent = Me
-        ' The item is saved before it joins the collection. If Save throws, the item is not added.
-        aChar.Save(False)
+        ' The item is saved before it joins the collection: a new one (ID 0) is inserted and takes
+        ' its new ID, an existing one is updated.
+        If aChar.ID <= 0 Then aChar.ID = aChar.Save(True) Else aChar.Save(False)
         Me.AddToCollection(aChar)
     End Sub
     Public Sub Remove(ByVal index As Integer)
@@ -204,9 +205,9 @@ L0:
         Populate = Nothing
         Me.Clear()
         Dim strSQL As String = "SELECT * FROM Characteristic WHERE CharID = " & lCharID
-        ' Only the first matching row is returned. Nothing is returned when there is no match or
-        ' an error occurs.
-        If Me.PopulateChars(strSQL) And Me.Count > 0 Then
+        ' An ID of 0 or less loads all of the part's characteristics. The first row is returned;
+        ' Nothing is returned when there is no match or an error occurs.
+        If If(lCharID <= 0, PopulatePart(), Me.PopulateChars(strSQL)) And Me.Count > 0 Then
             Populate = List.Item(0)
         End If
 L0:

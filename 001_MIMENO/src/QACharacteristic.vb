@@ -1434,7 +1434,7 @@ L0:
 
         For idx = 1 To arrTrace.Count
             r.InsertCommand.Parameters.Add("@TraceID" & idx, SqlDbType.Int, 0, "TraceID" & idx)
-            r.InsertCommand.Parameters.Add("@Trace" & idx, SqlDbType.NVarChar, 20, "Trace" & idx)
+            r.InsertCommand.Parameters.Add("@Trace" & idx, SqlDbType.NVarChar, 60, "Trace" & idx)
         Next
 
         Dim ds As New DataSet
@@ -1520,13 +1520,14 @@ L0:
     Private Function UpdateSubGroupLock(lDataID As Long, lLockID As Long) As Boolean
         On Error GoTo L0
         UpdateSubGroupLock = False
+        Dim strSQL As String
+        strSQL = "UPDATE Data Set SubgroupLock=" & lLockID & " WHERE DataID=" & lDataID
+        If DB.SQLServer Then Return DB.Update(strSQL)
         Dim AdoDBConn As New OleDb.OleDbConnection
         AdoDBConn.ConnectionString = DB.GetConnectionString(True)
         If DB.OpenDatabase(AdoDBConn, Nothing) Then
 
             Dim cmd As New OleDb.OleDbCommand
-            Dim strSQL As String
-            strSQL = "UPDATE Data Set SubgroupLock=" & lLockID & " WHERE DataID=" & lDataID
             cmd = New OleDb.OleDbCommand(strSQL, AdoDBConn)
             cmd.ExecuteNonQuery()
 
@@ -1549,13 +1550,20 @@ L0:
         Dim ds As New DataSet
         Dim cmd As OleDb.OleDbCommand
         Dim rs As OleDb.OleDbDataReader
-        Dim r As New OleDb.OleDbDataAdapter
-        Dim AdoDBConn As OleDb.OleDbConnection
+        Dim r As OleDb.OleDbDataAdapter
+        Dim AdoDBConn As OleDb.OleDbConnection = Nothing
+        Dim cnnSql As SqlClient.SqlConnection = Nothing
         Dim dr As DataRow
 
-        AdoDBConn = New OleDb.OleDbConnection
-        If DB.OpenDatabase(AdoDBConn, Nothing) = False Then
-            Exit Function
+        ' SQL Server checks the links over SqlClient; CharTraceRows takes whichever connection is set.
+        If DB.SQLServer Then
+            cnnSql = New SqlClient.SqlConnection
+            If DB.OpenDatabase(cnnSql, Nothing) = False Then Exit Function
+        Else
+            AdoDBConn = New OleDb.OleDbConnection
+            If DB.OpenDatabase(AdoDBConn, Nothing) = False Then
+                Exit Function
+            End If
         End If
 
 
@@ -1565,7 +1573,7 @@ L0:
 
             ' Check to see if a CharTraces record exists for this char.
             Dim nRows As Integer
-            nRows = CharTraceRows(Me.lCharID, arrTrace(idx - 1).lTraceID, AdoDBConn)
+            nRows = CharTraceRows(Me.lCharID, arrTrace(idx - 1).lTraceID, AdoDBConn, cnnSql)
 
             ' CharTraceRows returns a Boolean. Assigned to an Integer, True becomes -1 and
             ' False becomes 0, so 0 here means no link exists yet.

@@ -118,7 +118,7 @@ Public Class QAEmail
 		Try
 			Me(STR_FIELD_EMAILSENT) = 1
 			Me(STR_FIELD_DATESENT) = Now
-			DB.Update(mstrTable, mstrFieldID, mTable.FieldArray, ID)
+			MarkAsSent = DB.Update(mstrTable, mstrFieldID, mTable.FieldArray, ID)
 		Catch ex As Exception
 		End Try
 	End Function

@@ -63,7 +63,8 @@ Public Class QAMultiData
         ' Add date column
         Dim colDate As DataColumn = New DataColumn("DateTime", Type.GetType("System.DateTime"))
         dt.Columns.Add(colDate)
-        ' Add charcolumns
+        ' Add charcolumns, once InitChars has loaded the characteristics
+        InitChars()
         Dim Characteristic As QACharacteristic
         For Each Characteristic In Characteristics
             dt.Columns.Add(New DataColumn(Characteristic.Name, Type.GetType("System.Double")))
@@ -73,7 +74,6 @@ Public Class QAMultiData
         Dim row As DataRow
         Dim nRow As Integer
 
-        InitChars()
         ' while there are more row in at least one characteristic table
         nRow = 0
         ' Each pass takes the earliest pending time across all series and fills each series

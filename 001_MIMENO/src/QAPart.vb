@@ -228,7 +228,7 @@ L0:
 
         ' setup characteristics
         Dim lCount As Integer = 0
-        For Each nodeChar As XmlNode In xmlEl.SelectNodes("/Characteristics/Characteristic")
+        For Each nodeChar As XmlNode In xmlEl.SelectNodes("Characteristics/Characteristic")
             Dim qaChar As New QACharacteristic(Characteristics)
             qaChar.setXML(nodeChar)
             Characteristics.Add(qaChar)
@@ -267,7 +267,7 @@ L0:
 
         ' now the characteristics
         writer.WriteStartElement("Characteristics")
-        Dim qaChar As New QACharacteristic
+        Dim qaChar As QACharacteristic
         For Each qaChar In Characteristics
             writer.WriteStartElement("Characteristic")
             qaChar.getXML(writer)

@@ -346,7 +346,9 @@ L0:
             Dim strPartName As String = sel.Reader("PartName")
             Dim lCharID As Integer = sel.Reader("CharID")
             Dim strCharName As String = sel.Reader("CharName")
-
+            ' One node per part, keyed PART<id>, holding one CHAR<id> node per characteristic.
+            If Not tv.Nodes.ContainsKey(TREE_PART & lPartID) Then tv.Nodes.Add(TREE_PART & lPartID, strPartName)
+            tv.Nodes(TREE_PART & lPartID).Nodes.Add(TREE_CHAR & lCharID, strCharName)
         End While
         sel.Close()
         Return True

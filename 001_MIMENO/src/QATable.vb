@@ -286,8 +286,9 @@ ErrorHandler:
 
     For Each qaf In maFieldArray
       ' There is no handler here: a field whose value is Nothing raises on ToString, and the error
-      ' reaches the caller. Field names must be valid XML element names.
-      writer.WriteElementString(qaf.strField, qaf.vValue.ToString)
+      ' reaches the caller. Field names must be valid XML element names. A null field is left out,
+      ' so that setXML leaves it null.
+      If Not IsDBNull(qaf.vValue) Then writer.WriteElementString(qaf.strField, qaf.vValue.ToString)
     Next
   End Sub
 

@@ -179,7 +179,7 @@ gornisht:
 
       nHourOffset = (IIf(InStr(1, LCase(str), " am,", CompareMethod.Binary) > 0, 0, 1))
 
-      nHour = Integer.Parse(strHour) + (IIf(nHourOffset = 1, 12, 0))
+      nHour = Integer.Parse(strHour) Mod 12 + (IIf(nHourOffset = 1, 12, 0))
       nMinute = Integer.Parse(strMinute)
 
       ' calculate when the wait period should be

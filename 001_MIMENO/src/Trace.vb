@@ -6,7 +6,7 @@ Imports System.Data.OleDb
 Public Class QATrace
     Friend mParent As QATraceCollection
     Friend mDB As clsDBSupport
-    Private mTable As New QATable
+    Friend mTable As New QATable
     Private mCodes As clsTraceCodeCollection
 
     Const STR_TABLE = "Trace"

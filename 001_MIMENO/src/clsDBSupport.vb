@@ -476,13 +476,20 @@ L0:
         Return lCharID
     End Function
     ''' <summary>
-    ''' Uses OLE DB for either data source, since GetConnectionString(True) supplies a Provider for
-    ''' SQL Server too. Returns -1 when no code matches.
+    ''' SQL Server reads through QASelect, Access through OLE DB. Returns -1 when no code matches.
     ''' </summary>
     Private Function GetCodeIDFromCodeName(ByVal lTraceID As Integer, ByVal strCode As String) As Long
         Dim lCodeID As Long = -1
 
-        Dim strSQL As String = ""
+        Dim strSQL As String = "SELECT TraceCodeID FROM TraceCodes WHERE TraceID = " & CStr(lTraceID) & _
+                    " AND TraceCodeName = " & Me.Str2Field(strCode)
+        If Me.SQLServer Then
+            Dim qas As New QASelect(Me)
+            qas.Execute(strSQL, Nothing)
+            If qas.Read Then lCodeID = qas.ValueInt32(0)
+            qas.Close()
+            Return lCodeID
+        End If
         Dim cmd As Data.OleDb.OleDbCommand
         Dim dbdr As Data.OleDb.OleDbDataReader
         Dim cnn As New OleDb.OleDbConnection
@@ -491,8 +498,6 @@ L0:
         If OpenDatabase(cnn) = True Then
             'SPC037 - Changed cnn parameter to pass database in connection string
             'Instead of through connection command
-            strSQL = "SELECT TraceCodeID FROM TraceCodes WHERE TraceID = " & CStr(lTraceID) & _
-                    " AND TraceCodeName = " & Me.Str2Field(strCode)
             cmd = New OleDb.OleDbCommand(strSQL, cnn)
 
             dbdr = cmd.ExecuteReader
@@ -687,14 +692,20 @@ L0:
         On Error GoTo L0
         Dim lUserID As Long = 0
 
-        Dim strSQL As String = ""
+        Dim strSQL As String = "SELECT UserID FROM [User] ORDER BY PrivID;"
+        If Me.SQLServer Then
+            Dim qas As New QASelect(Me)
+            qas.Execute(strSQL, Nothing)
+            If qas.Read Then lUserID = qas.ValueInt32(0)
+            qas.Close()
+            Return lUserID
+        End If
         Dim cmd As Data.OleDb.OleDbCommand
         Dim dbdr As Data.OleDb.OleDbDataReader
         Dim cnn As New OleDb.OleDbConnection
         cnn.ConnectionString = Me.GetConnectionString(True)
 
         If OpenDatabase(cnn) = True Then
-            strSQL = "SELECT UserID FROM [User] ORDER BY PrivID;"
             cmd = New OleDb.OleDbCommand(strSQL, cnn)
 
             dbdr = cmd.ExecuteReader
@@ -753,6 +764,14 @@ L0:
         On Error GoTo L0
         AddPartToDatabase = False
 
+        ' SQL Server inserts the part's own fields, with the same values as the INSERT below.
+        If Me.SQLServer Then
+            aPart.strPartName = Trim(aPart.strPartName) : aPart("ActiveStatus") = 0 : aPart("LastEdit") = "API"
+            aPart("LastEditDate") = Now() : aPart("Formula") = 0 : aPart("SSView") = 0 : aPart("SSCharID") = 0
+            aPart("SaveAll") = 0 : aPart("GroupID") = -1
+            aPart.lPartID = Me.Insert("Part", "PartID", aPart.mTable.FieldArray)
+            Return aPart.lPartID > 0
+        End If
         Dim strSQL As String = ""
         Dim cmd As Data.OleDb.OleDbCommand
         Dim cnn As New OleDb.OleDbConnection
@@ -787,6 +806,12 @@ L0:
             "[IsACCA], [Persistent], [GroupID], [StoreTraceCodes]) " & _
             "VALUES (" & Me.Str2Field(aTrace.strTraceName) & ", 0, " & Me.Str2Field("API") & ", " & _
             Me.WrapSQLDate(Now()) & ", 0, 0, -1, 0)"
+        ' On SQL Server the trace's own fields go in; QATrace.BuildTable gave them these values.
+        If Me.SQLServer Then
+            aTrace.strTraceName = Trim(aTrace.strTraceName)
+            aTrace.lTraceID = Me.Insert("Trace", "TraceID", aTrace.mTable.FieldArray)
+            Return aTrace.lTraceID > 0
+        End If
 
         Dim cmd As Data.OleDb.OleDbCommand
         Dim cnn As New OleDb.OleDbConnection
@@ -806,13 +831,15 @@ L0:
     ''' <summary>
     ''' Returns the largest value of strID in strTable, or 0 when the table is empty or the query
     ''' fails. When cnn is Nothing it opens its own connection, hands it back through the ByRef
-    ''' argument and closes it. A connection passed in is left open.
+    ''' argument and closes it; on SQL Server GetLastRecordSQL does that instead. A connection
+    ''' passed in is left open.
     ''' </summary>
     Public Function GetLastRecord(ByVal strTable As String, ByVal strID As String, _
                         Optional ByRef cnn As OleDb.OleDbConnection = Nothing) As Long
         On Error GoTo L0
         GetLastRecord = 0
         Dim CloseOnExit As Boolean = False
+        If Me.SQLServer And cnn Is Nothing Then Return GetLastRecordSQL(strTable, strID)
         If (cnn Is Nothing) Then
             cnn = New OleDb.OleDbConnection
             Me.OpenDatabase(cnn)
@@ -878,7 +905,11 @@ L0:
 
         If (Me.nDataSource = QAConstants.vistaDataSource.vMSSQL _
         Or Me.nDataSource = QAConstants.vistaDataSource.vMSSQLEXPRESS) Then
-            Return Me.AddCodeToDatabase(lTraceID, aCode)
+            Dim tbl As New QATable
+            If Not Me.GetFieldsFromTable(tbl, "TraceCodes", "TraceCodeID") Then Exit Function
+            tbl.SetValue("TraceCodeName", aCode.strCodeName) : tbl.SetValue("TraceID", lTraceID) : tbl.SetValue("ActiveStatus", 0)
+            aCode.lTraceCodeID = Me.Insert("TraceCodes", "TraceCodeID", tbl.FieldArray)
+            Return aCode.lTraceCodeID > 0
         End If
 
         Dim strSQL As String = ""
@@ -935,14 +966,28 @@ L0:
     Public Function PopulateCodes(ByRef pCollection As clsTraceCodeCollection, _
     ByVal lTraceID As Integer, Optional ByVal lTraceCodeID As Integer = 0) As Boolean
 
-        Dim strSQL As String = ""
+        ' A nonzero lTraceCodeID, such as the -1 of an unknown name, limits the list to that code.
+        Dim strSQL As String = "SELECT * FROM TraceCodes WHERE TraceID = " & lTraceID & IIf(lTraceCodeID <> 0, " AND TraceCodeID = " & lTraceCodeID, "")
+        If Me.SQLServer Then
+            Dim qas As New QASelect(Me)
+            qas.Execute(strSQL, Nothing)
+            While qas.Read
+                Dim aCode As New clsTraceCode
+                aCode.DB = Me
+                aCode.lTraceID = lTraceID
+                aCode.lTraceCodeID = qas.Value("TraceCodeID")
+                aCode.strCodeName = qas.Value("TraceCodeName")
+                pCollection.AddToCollection(aCode)
+            End While
+            qas.Close()
+            Return True
+        End If
         Dim cmd As Data.OleDb.OleDbCommand
         Dim dbdr As Data.OleDb.OleDbDataReader
         Dim cnn As New OleDb.OleDbConnection
         cnn.ConnectionString = Me.GetConnectionString(True)
 
         If OpenDatabase(cnn) = True Then
-            strSQL = "SELECT * FROM Trace WHERE TraceID = " & lTraceID
             cmd = New OleDb.OleDbCommand(strSQL, cnn)
 
             dbdr = cmd.ExecuteReader
@@ -1274,7 +1319,7 @@ L0:
             strFieldsWithBrackets = strFieldsWithBrackets & IIf(strFields.Length > 0, ",", "") & "[" & fld.strField & "]"
         Next
 
-        strSQL = "SELECT " & strFieldsWithBrackets & " * FROM [" & strTable & "] WHERE " & strID & " = 0"
+        strSQL = "SELECT * FROM [" & strTable & "] WHERE [" & strID & "]=" & lID
 
         Dim sqlCnn As SqlConnection = New SqlConnection()
         If (OpenDatabase(sqlCnn)) Then

@@ -157,7 +157,9 @@ Public Class clsPCDMIS
                     cPart.Characteristics.Populate(sName)
                     If cPart.Characteristics.Count = 0 Then
                         ' no char exists with the above PartNumber
-                        Dim oChar As New QACharacteristic()
+                        Dim oChar As New QACharacteristic(cPart.Characteristics)
+                        oChar.Defaults()
+                        oChar.lPartID = cPart.lPartID
                         oChar.strCharName = sName
                         oChar.dTarget = CDbl(sNominalValue)
                         ' With both tolerances missing, the two markers are equal, so no limits
@@ -199,7 +201,7 @@ Public Class clsPCDMIS
 
                 cQADB.Traces.Populate(sTraceName)
                 If cQADB.Traces.Count = 0 Then
-                    Dim oTrace As New QATrace
+                    Dim oTrace As New QATrace(cQADB.Traces)
                     oTrace.strTraceName = sTraceName
                     cQADB.Traces.Add(oTrace)
                     oTrace = Nothing

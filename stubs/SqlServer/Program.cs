@@ -89,6 +89,9 @@ sealed class Db
         int rc = raw.sqlite3_open_v2(path, out var h, raw.SQLITE_OPEN_READWRITE | raw.SQLITE_OPEN_CREATE | raw.SQLITE_OPEN_FULLMUTEX, null);
         if (rc != raw.SQLITE_OK) throw new SqlError(4060, $"Cannot open database file {path}: {raw.sqlite3_errstr(rc).utf8_to_string()}");
         raw.sqlite3_busy_timeout(h, 20000);
+        // SQL Server's default collation: case-insensitive, trailing spaces ignored.
+        raw.sqlite3_create_collation(h, "SQLSERVER", null, (_, a, b) =>
+            string.Compare(a.TrimEnd(' '), b.TrimEnd(' '), StringComparison.OrdinalIgnoreCase));
         return h;
     }
 }

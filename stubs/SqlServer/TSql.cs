@@ -174,6 +174,13 @@ static class TSql
         r = Regex.Replace(r, @"\bWITH\s*\(\s*NOLOCK\s*\)", "", I);
         r = Regex.Replace(r, @"^\s*TRUNCATE\s+TABLE\b", "DELETE FROM", I);
         r = RewriteTop(r);
+        // SQL Server takes SET [T].[col]=... in an UPDATE of T; SQLite wants the bare column.
+        var up = Regex.Match(r, @"^\s*UPDATE\s+(\[[^\]]+\]|\w+)\s+SET\b", I);
+        if (up.Success)
+        {
+            string t = Regex.Escape(up.Groups[1].Value.Trim('[', ']'));
+            r = Regex.Replace(r, @"(\bSET\s+|,\s*)(?:\[" + t + @"\]|\b" + t + @")\.(?=(?:\[[^\]]+\]|\w+)\s*=)", "$1", I);
+        }
         if (Regex.IsMatch(r, @"^\s*CREATE\s+TABLE\b", I)) r = RewriteCreateTable(r);
         else if (Regex.IsMatch(r, @"^\s*CREATE\s", I)) r = Regex.Replace(r, @"\b(?:NON)?CLUSTERED\b", "", I);
         return r;
@@ -249,7 +256,7 @@ static class TSql
                 outParts.Add($"{name} INTEGER PRIMARY KEY AUTOINCREMENT {rest.Trim()}");
                 continue;
             }
-            if (TextType.IsMatch(type)) rest = " COLLATE NOCASE" + rest;
+            if (TextType.IsMatch(type)) rest = " COLLATE SQLSERVER" + rest;
             outParts.Add($"{name} {type}{size}{rest}");
         }
         string tail = Regex.Replace(s[(close + 1)..], @"\b(ON|TEXTIMAGE_ON)\s+(\[\w+\]|\w+)", "", I);
