@@ -43,7 +43,7 @@ namespace QAChartWeb
             // An ID with no matching analysis leaves the form as it was and skips the tree script.
             if (item == null) return;
 
-            string strNewName = item.AnalysisName;
+            string strNewName = item.Name;
             txtAnalysisName.Value = strNewName;
 
             //******************************************************************
@@ -79,7 +79,7 @@ namespace QAChartWeb
                 // name.
                 string strOld = txtAnalysisName.Value;
 
-                item.AnalysisName = txtAnalysisName.Value;
+                item.Name = txtAnalysisName.Value;
                 item.Save(false);
 
                 // JavaScriptStringEncode escapes quotes and backslashes so a name cannot break out

@@ -12,7 +12,7 @@ using QAChart;
 
 namespace QAChartWeb
 {
-    [WebService(Namespace = "http://www.spcvendor.example/")]
+    [WebService(Namespace = "http://www.lantelin.com/")]
     [WebServiceBinding(ConformsTo = WsiProfiles.BasicProfile1_1)]
     [System.ComponentModel.ToolboxItem(false)]
     [System.Web.Script.Services.ScriptService]
@@ -580,7 +580,7 @@ namespace QAChartWeb
             // Test for the function Calls
             // ****************************
 
-            QAChart.Chart oChart = new Chart();
+            QAChart.Chart oChart = new QAChart.Chart();
 
             oChart.AddRegion();
 

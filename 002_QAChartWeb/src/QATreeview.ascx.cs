@@ -267,8 +267,8 @@ namespace QAChartWeb
 
          foreach (QAPriv priv in QADB.Privileges)
          {
-            string strPriv = priv.PrivName;
-            long lPriv = priv.PrivID;
+            string strPriv = priv.Name;
+            long lPriv = priv.ID;
             TreeNode tn = new TreeNode(strPriv);
             tn.Value = TREE_PRIV + lPriv.ToString();
             tn.ImageUrl = "/images/priv.png";
@@ -316,9 +316,9 @@ namespace QAChartWeb
 
          foreach (QAGage gage in QADB.Gages)
          {
-            string strGage = gage.GageName;
+            string strGage = gage.Name;
             TreeNode tn = new TreeNode(strGage);
-            long lGageID = gage.GageID;
+            long lGageID = gage.ID;
             tn.Value = TREE_GAGE + lGageID.ToString();
             tn.ImageUrl = "/images/gage.png";
             tn.PopulateOnDemand = false;

@@ -63,7 +63,7 @@ namespace QAChartWeb
         }
 
         [WebMethod]
-        public string GetDatabaseVersion()
+        public static string GetDatabaseVersion()
         {
             // A fixed string returned to the client, not read from the database.
             string strVersion = "3.43 (051)";
@@ -219,9 +219,9 @@ namespace QAChartWeb
             api2.Privileges.Populate();
             foreach (QAPriv priv in api2.Privileges)
             {
-                PrivList.Items.Add(priv.PrivName);
+                PrivList.Items.Add(priv.Name);
 
-                if (lPrivID == priv.PrivID)
+                if (lPrivID == priv.ID)
                 {
                     // Items are added in order, so Count - 1 is the index of the item just added;
                     // on duplicate IDs the last match wins.

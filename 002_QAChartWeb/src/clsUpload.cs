@@ -48,7 +48,7 @@ namespace QAChartWeb
          strError += "PrivCount (Before): " + iPrivCount.ToString() + Environment.NewLine;
 
          QAPriv newPriv = new QAPriv(QADB.Privileges);
-         newPriv.PrivName = strPrivName;
+         newPriv.Name = strPrivName;
          QADB.Privileges.Add(newPriv);
 
          QADB.Privileges.Populate(0);
@@ -261,7 +261,7 @@ namespace QAChartWeb
       {
          clsQADatabase QADB = new clsQADatabase(false);
          mDB.GetDatabaseSettings(QADB);
-         return QADB.Traces.Upload(ds);
+         return QADB.Traces.Upload(ds) > 0;
       }
 
    }

@@ -1,0 +1,1 @@
+<%@ Control Language="C#" AutoEventWireup="true" CodeBehind="DefineUser.aspx.cs" Inherits="QAChartWeb.DefineUser" %>

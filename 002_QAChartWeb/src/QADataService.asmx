@@ -1,0 +1,1 @@
+<%@ WebService Language="C#" CodeBehind="QADataService.asmx.cs" Class="QAChartWeb.QAService" %>
