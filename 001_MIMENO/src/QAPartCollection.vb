@@ -48,7 +48,8 @@ Partial Public Class QAPartCollection
     End Property
 
     ''' <summary>
-    ''' Parts are appended without clearing. Returns the number of parts read; a missing ID or Name
+    ''' Parts are appended without clearing. Parts and characteristics are matched by name, and
+    ''' those this database lacks are added. Returns the number of parts read; a missing ID or Name
     ''' node or a non-integer ID ends the loop and returns 0, though parts already read stay in the
     ''' collection.
     ''' </summary>
@@ -58,7 +59,7 @@ Partial Public Class QAPartCollection
 
         ' now the parts
         Dim i As Integer = 0
-        For Each nodePart As XmlNode In xmlParts.SelectNodes("/Part")
+        For Each nodePart As XmlNode In xmlParts.SelectNodes("Part")
             '' fields
             Dim strID As String = nodePart.SelectSingleNode("ID").InnerText
             Dim strName As String = nodePart.SelectSingleNode("Name").InnerText
@@ -66,7 +67,8 @@ Partial Public Class QAPartCollection
             Dim prt As New QAPart(Me)
             prt.ID = plngID
             prt.Name = strName
-            AddToCollection(prt)
+            prt.ID = DB.GetPartIDFromPartName(strName)
+            If prt.ID > 0 Then AddToCollection(prt) Else Add(prt)
             i += 1
 
             ' setup characteristics
@@ -74,12 +76,10 @@ Partial Public Class QAPartCollection
                 Dim qaChar As New QACharacteristic(prt.Characteristics)
                 Dim xmlID As XmlNode = xmlChar.SelectSingleNode(".//ID")
                 Dim xmlName As XmlNode = xmlChar.SelectSingleNode(".//Name")
-                ' A characteristic without a Name node is skipped; a non-numeric ID keeps 0.
+                ' A characteristic without a Name node is skipped.
                 If xmlName IsNot Nothing Then
-                    qaChar.ID = 0
-                    If IsNumeric(xmlID.InnerText) Then
-                        qaChar.ID = CInt(xmlID.InnerText)
-                    End If
+                    qaChar.ID = DB.GetCharIDFromCharName(prt.ID, xmlName.InnerText)
+                    qaChar.lPartID = prt.ID
                     qaChar.Name = xmlName.InnerText
                     prt.Characteristics.Add(qaChar)
                 End If

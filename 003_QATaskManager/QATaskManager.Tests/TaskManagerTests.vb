@@ -127,16 +127,18 @@ Public Class TaskManagerTests
     End Sub
 
     <Fact>
-    Public Sub PartCharImporterReadsTheTaskFileThroughSetXml()
+    Public Sub PartCharImportTaskAddsThePartsAndCharacteristicsOfItsFile()
         Dim strFile = IO.Path.Combine(NewFolder(), "parts.xml")
-        Dim lPartID = Insert("Part", "PartName", "XmlPart")
-        Dim strChar = "Bore " & Guid.NewGuid.ToString("N")
-        IO.File.WriteAllText(strFile, "<Part><ID>" & lPartID & "</ID><Name>XmlPart</Name><Characteristics><Characteristic><ID>new</ID><Name>" & strChar & "</Name></Characteristic></Characteristics></Part>")
-        Dim lTaskID = AddTask("Part import", 9, strFile, "", 0)
+        Dim strPart = "XmlPart " & Guid.NewGuid.ToString("N")
+        IO.File.WriteAllText(strFile, "<PARTS><Part><ID>7</ID><Name>" & strPart & "</Name><Characteristics><Characteristic><ID>3</ID><Name>Bore</Name></Characteristic></Characteristics></Part></PARTS>")
+        Dim lTaskID = AddTask("Part import", TASK_IMPORT2, strFile, "", 3600)
+        RunTasks(Function(l) Logged(l, "ImportPartChars: 1 parts imported from " & strFile))
+        Dim strCount = "SELECT COUNT(*) FROM Characteristic INNER JOIN Part ON Characteristic.PartID=Part.PartID WHERE PartName=@p0 AND CharName='Bore'"
+        Assert.Equal(1, CInt(Sql(strCount, strPart)))
+        ' A second import finds the part and characteristic by name and adds nothing.
         Dim strReport = ""
         Assert.True(New QAImportManager.clsPartCharImporter().ImportPartChars(lTaskID, strReport))
-        Assert.Equal("1 parts imported from " & strFile, strReport)
-        Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM Characteristic WHERE CharName=@p0", strChar)))
+        Assert.Equal(1, CInt(Sql(strCount, strPart)))
         Assert.False(New QAImportManager.clsPartCharImporter().ImportPartChars(lTaskID + 1, strReport))
         Assert.Equal("Task not found: " & (lTaskID + 1), strReport)
     End Sub

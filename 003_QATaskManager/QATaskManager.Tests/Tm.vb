@@ -9,7 +9,7 @@ Imports System.Data.SqlClient
 ''' </summary>
 Module Tm
     Public Const TASK_CUSTOM = 0, TASK_EMAIL = 1, TASK_ALERT = 2, TASK_UPLOAD = 3, TASK_PCDMIS = 4
-    Public Const TASK_IMPORT = 5, TASK_EXPORT = 6, TASK_REMINDER = 7
+    Public Const TASK_IMPORT = 5, TASK_EXPORT = 6, TASK_REMINDER = 7, TASK_IMPORT2 = 9
 
     ''' <summary>
     ''' Runs strSQL and returns its first value, or Nothing.

@@ -288,8 +288,7 @@ ErrorHandler:
         ElseIf nTaskType = TASK_IMPORT Then
             mImporter.CheckImports()
         ElseIf nTaskType = TASK_IMPORT2 Then
-            ' TASK_IMPORT2 returns here, so it gets no reschedule and no server tic.
-            Exit Sub
+            ImportPartChars(api, nIndex, lTaskID)
         ElseIf nTaskType = TASK_EXPORT Then
             CheckExports(api, nIndex)
         ElseIf nTaskType = TASK_REMINDER Then
