@@ -13,7 +13,7 @@ XUNIT=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/
 PIDS=()
 
 cleanup() {
-    [ -x 002_QAChartWeb/host.sh ] && 002_QAChartWeb/host.sh stop >/dev/null 2>&1
+    "$ROOT/002_QAChartWeb/host.sh" stop >/dev/null 2>&1
     for p in "${PIDS[@]}"; do kill "$p" 2>/dev/null; done
     wait 2>/dev/null
 }
