@@ -1,19 +1,12 @@
 Imports System.Collections
 
 Public Class DataTests
-    Private Shared Function NewTrace(ByVal api As clsQADatabase) As QATrace
-        Dim t As New QATrace(api.Traces)
-        t.strTraceName = DbSetup.Unique("T")
-        api.Traces.Add(t)
-        Return t
-    End Function
-
     <Fact>
     Public Sub AddsDataWithTracesAndReadsItBack()
         Dim api = DbSetup.Api()
         Dim p = DbSetup.NewPart(api, "X")
         Dim c = p.Characteristics(0)
-        Dim t = NewTrace(api)
+        Dim t = DbSetup.NewTrace(api)
         Dim strLot = "Lot-2024-01-02-0123456789"   ' longer than 20 characters
         Dim arr As New ArrayList From {New clsDataTrace(t.lTraceID, strLot)}
         Assert.True(c.AddData("10.5", "2024-01-02 10:00:00", arr))

@@ -32,6 +32,13 @@ Friend NotInheritable Class DbSetup
         Return p
     End Function
 
+    Shared Function NewTrace(ByVal api As clsQADatabase) As QATrace
+        Dim t As New QATrace(api.Traces)
+        t.strTraceName = Unique("T")
+        api.Traces.Add(t)
+        Return t
+    End Function
+
     ''' <summary>Rows the desktop program writes and MIMENO only reads (AnalysisChars, WorksetChars).</summary>
     Shared Sub Exec(ByVal strSQL As String, ParamArray aValues() As Object)
         Dim cfg = ConfigurationManager.AppSettings

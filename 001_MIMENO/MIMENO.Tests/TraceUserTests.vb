@@ -1,15 +1,8 @@
 Public Class TraceUserTests
-    Private Shared Function NewTrace(ByVal api As clsQADatabase) As QATrace
-        Dim t As New QATrace(api.Traces)
-        t.strTraceName = DbSetup.Unique("T")
-        api.Traces.Add(t)
-        Return t
-    End Function
-
     <Fact>
     Public Sub AddsAndFindsTracesAndTheirCodes()
         Dim api = DbSetup.Api()
-        Dim t = NewTrace(api)
+        Dim t = DbSetup.NewTrace(api)
         Assert.True(t.lTraceID > 0)
         Assert.Equal(t.lTraceID, api.Traces.Populate(t.strTraceName).lTraceID)
         Dim t2 As New QATrace(api.Traces)
@@ -36,7 +29,7 @@ Public Class TraceUserTests
         Dim api = DbSetup.Api()
         Dim p = DbSetup.NewPart(api, "X")
         Dim c = p.Characteristics(0)
-        Dim t1 = NewTrace(api), t2 = NewTrace(api)
+        Dim t1 = DbSetup.NewTrace(api), t2 = DbSetup.NewTrace(api)
         Assert.Equal(0, c.GetSlot(t1.lTraceID))
         Assert.Equal(1, c.GetSlot(t1.lTraceID, True))
         Assert.Equal(2, c.GetSlot(t2.lTraceID, True))
