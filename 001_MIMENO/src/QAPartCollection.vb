@@ -65,7 +65,6 @@ Partial Public Class QAPartCollection
             Dim strName As String = nodePart.SelectSingleNode("Name").InnerText
             Dim plngID As Integer = Integer.Parse(strID)
             Dim prt As New QAPart(Me)
-            prt.ID = plngID
             prt.Name = strName
             prt.ID = DB.GetPartIDFromPartName(strName)
             If prt.ID > 0 Then AddToCollection(prt) Else Add(prt)
@@ -74,7 +73,6 @@ Partial Public Class QAPartCollection
             ' setup characteristics
             For Each xmlChar As XmlNode In nodePart.SelectNodes(".//Characteristics/Characteristic")
                 Dim qaChar As New QACharacteristic(prt.Characteristics)
-                Dim xmlID As XmlNode = xmlChar.SelectSingleNode(".//ID")
                 Dim xmlName As XmlNode = xmlChar.SelectSingleNode(".//Name")
                 ' A characteristic without a Name node is skipped.
                 If xmlName IsNot Nothing Then
