@@ -9,6 +9,7 @@ cd "$(dirname "$0")"
 ROOT=$PWD
 export MONO_IOMAP=all
 SQLPORT=14330
+MAILPORT=2525
 XUNIT=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe
 PIDS=()
 
@@ -77,6 +78,9 @@ taskmanager)
     mkdir -p data
     start_sql "$ROOT/data"
     start_web
+    # The mail server the EMAIL task sends to (App.config's mailSettings); it prints each message.
+    PYTHONUNBUFFERED=1 /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:"$MAILPORT" >data/mail.log 2>&1 &
+    PIDS+=($!)
     build 003_QATaskManager/src
     cd 003_QATaskManager/src/bin/Debug/net48 && mono QATaskManager.exe
     ;;

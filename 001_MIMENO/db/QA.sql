@@ -397,4 +397,4 @@ CREATE TABLE QATableTrail (
     Body nvarchar(60) NOT NULL DEFAULT ''
 );
 
-INSERT INTO Sundry (DatabaseName, TraceCount, VersionSF, EventDetail, RestartService, MailFrom) VALUES ('QA', 5, 51, 0, 0, '');
+INSERT INTO Sundry (DatabaseName, TraceCount, VersionSF, EventDetail, RestartService, MailFrom) VALUES ('QA', 5, 51, 0, 0, 'spc@localhost');

@@ -196,6 +196,17 @@ Public Class TaskManagerTests
     End Sub
 
     <Fact>
+    Public Sub LicenceTickRestartsTheServiceOnRequest()
+        Dim bAsked = False
+        Dim log = RunTasks(Function(l)
+                               If Not bAsked And Logged(l, "TASK SCHEDULE") Then Sql("UPDATE Sundry SET RestartService=1") : bAsked = True
+                               Return l.Where(Function(s) s.StartsWith("** STARTING SERVICE")).Count = 2
+                           End Function, 45)
+        Assert.Contains("** STOPPING SERVICE", log)
+        Assert.Equal(0, CInt(Sql("SELECT RestartService FROM Sundry")))
+    End Sub
+
+    <Fact>
     Public Sub CustomTaskStartsTheProgram()
         Dim strFile = IO.Path.Combine(NewFolder(), "ran")
         AddTask("Program", TASK_CUSTOM, "/bin/sh", "-c ""touch '" & strFile & "'""", 3600)

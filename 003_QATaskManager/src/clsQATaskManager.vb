@@ -238,6 +238,8 @@ ErrorHandler:
             If (api.Users.UpdateServerLicense = False) Then
                 Log("License: Error updating Concurrent User Tic", api, 3)
             End If
+            ' A restart request waits until no task run would be cut short.
+            If Not AnyTaskRunning() AndAlso CheckRestart(api) Then Restart()
             Exit Sub
         End If
 
@@ -422,8 +424,8 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        ' The flag stays set for the whole export run, and COMTaskRunning reads it for this task
-        ' type.
+        ' The flag stays set for the whole export run, so a restart request waits for it
+        ' (AnyTaskRunning).
         mabTaskRunning(nIndex) = True
 
         strDT = Now.ToString
