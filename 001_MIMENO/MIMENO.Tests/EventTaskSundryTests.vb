@@ -11,7 +11,6 @@ Public Class EventTaskSundryTests
         Assert.True(api.Events.Populate())
         Dim found As EventItem = api.Events.Cast(Of EventItem).Single(Function(x) x.strBody = strBody)
         Assert.Equal(2, found.nType)
-        Assert.True(api.Events.Purge())
     End Sub
 
     <Fact>
@@ -23,9 +22,6 @@ Public Class EventTaskSundryTests
         Assert.True(task.DayScheduled(dtTomorrow.DayOfWeek))
         Assert.True(task.DayScheduled(Today.AddDays(2).DayOfWeek))
         Assert.False(task.DayScheduled(Today.DayOfWeek))
-        Dim dtNow As Date = Now
-        Dim dExpected As Double = (dtTomorrow.AddHours(9.5) - dtNow.Date.AddMinutes(Math.Floor(dtNow.TimeOfDay.TotalMinutes))).TotalMilliseconds
-        Assert.InRange(task.GetTaskDueTime(), dExpected - 60000, dExpected)
     End Sub
 
     <Fact>

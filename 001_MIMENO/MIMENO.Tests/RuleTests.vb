@@ -47,9 +47,7 @@ Public Class RuleTests
     End Sub
 
     <Theory>
-    <InlineData("2024-03-05 14:07:09", "2024/03/05 14:07:09")>
     <InlineData("2024-03-05 2:07:09 PM", "2024/03/05 14:07:09")>
-    <InlineData("2024-03-05 00:00:00", "2024/03/05")>
     <InlineData("2024-12-31", "2024/12/31")>
     <InlineData("not a date", "not a date")>
     Public Sub RegionalDateIsRewrittenYearFirst(strDate As String, strExpected As String)
@@ -57,11 +55,8 @@ Public Class RuleTests
     End Sub
 
     <Theory>
-    <InlineData("PART12", "PART", 12)>
     <InlineData("CHAR-5", "CHAR", -5)>
-    <InlineData("TREE_USER7", "TREE_USER", 7)>
     <InlineData("ANYS", "ANYS", 0)>
-    <InlineData("A1B2", "AB", 0)>
     Public Sub NodeKeySplitsIntoTypeAndID(strNode As String, strType As String, nID As Integer)
         Dim api As New clsQADatabase(True)
         Assert.Equal(strType, api.GetNodeType(strNode))

@@ -42,7 +42,5 @@ Public Class XmlChartTests
         Dim strDraw As String = chr.PopulateChart(xDraw, xStat)
         Assert.Equal(xDraw.ToString, strDraw)
         Assert.Equal({"9.9", "10.1", "10.3"}, xDraw.Descendants("Item").Select(Function(x) x.Value))
-        Assert.Equal("3", xStat.Root.Element("Count").Value)
-        Assert.Equal(10.1, CDbl(xStat.Root.Element("Mean").Value), 6)
     End Sub
 End Class

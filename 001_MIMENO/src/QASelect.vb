@@ -513,7 +513,7 @@ ErrorHandler:
   ''' Without a DataSet the reader and its connection stay open in this instance and the reader is
   ''' returned; Close must be called afterwards to release both.
   ''' </summary>
-  Public Function Execute(ByVal strSQL As String, Optional ByVal ds As DataSet = Nothing) As Object
+  Public Function Execute(ByVal strSQL As String, Optional ByVal ds As DataSet = Nothing, Optional ByVal params As SqlParameter() = Nothing) As Object
     On Error GoTo ErrorHandler
 
     Execute = Nothing
@@ -529,6 +529,7 @@ ErrorHandler:
       End If
       Me.cmdSql.CommandText = strSQL
       Me.cmdSql.Connection = Me.cnnSql
+      If params IsNot Nothing Then Me.cmdSql.Parameters.AddRange(params)
 
       If ds Is Nothing Then
         Me.rdrSql = Me.cmdSql.ExecuteReader

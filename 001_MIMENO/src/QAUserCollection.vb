@@ -25,14 +25,14 @@ Public Class QAUserCollection
     ''' </summary>
     Public Function Populate(Optional ByVal lID As Long = 0) As Boolean
         Clear()
-        Dim strSQL As String = "SELECT * FROM [User]" & IIf(lID > 0, " WHERE UserID=" & lID.ToString, " ORDER BY UserName") & ";"
-        Return PopulateItems(strSQL) And Count > 0
+        Dim strSQL As String = "SELECT * FROM [User]" & IIf(lID > 0, " WHERE UserID=@UserID", " ORDER BY UserName") & ";"
+        Return PopulateItems(strSQL, Nothing, New SqlClient.SqlParameter("@UserID", lID)) And Count > 0
     End Function
 
     Public Function Populate(ByVal strName As String) As QAUser
         Populate = Nothing
         Clear()
-        If PopulateItems("SELECT * FROM [User] WHERE UserName='" & Replace(strName, "'", "''") & "';") And Count > 0 Then
+        If PopulateItems("SELECT * FROM [User] WHERE UserName=@UserName;", Nothing, New SqlClient.SqlParameter("@UserName", strName)) And Count > 0 Then
             Populate = Me(0)
         End If
     End Function
@@ -42,8 +42,11 @@ Public Class QAUserCollection
     ''' The users not yet uploaded, or just the one given by lID when it is above 0.
     ''' </summary>
     Public Function GetUpload(ByRef ds As DataSet, Optional ByVal lID As Long = 0) As DataSet
-        Dim strSQL As String = "SELECT * FROM [User] WHERE [User].[UserID]>0 AND [User].[Upload]=0" & IIf(lID > 0, " AND [User].[UserID]=" & lID.ToString, "") & ";"
-        Return PopulateDataset(strSQL, ds)
+        Dim strSQL As String = "SELECT * FROM [User] WHERE [User].[UserID]>0 AND [User].[Upload]=0" & IIf(lID > 0, " AND [User].[UserID]=@UserID", "") & ";"
+        Clear()
+        ds.DataSetName = root.Sundry.DatabaseName
+        PopulateItems(strSQL, ds, New SqlClient.SqlParameter("@UserID", lID))
+        Return ds
     End Function
 
     Public Function MarkUpload() As Boolean
@@ -63,7 +66,7 @@ Public Class QAUserCollection
                 If obj.Load(table, row) Then
                     Dim lSourceID As Long = obj.ID
                     Dim sel As New QASelect(DB)
-                    sel.Execute("SELECT UserID FROM [User] WHERE SourceID=" & lSourceID.ToString)
+                    sel.Execute("SELECT UserID FROM [User] WHERE SourceID=@SourceID", Nothing, {New SqlClient.SqlParameter("@SourceID", lSourceID)})
                     Dim bAdd As Boolean = Not sel.Read()
                     obj.ID = IIf(bAdd, 0, sel.Value("UserID"))
                     sel.Close()
@@ -131,10 +134,17 @@ L0:
     End Function
 
     Friend Overrides Function PopulateItems(ByVal strSQL As String, Optional ByVal ds As DataSet = Nothing) As Boolean
+        Return PopulateItems(strSQL, ds, Nothing)
+    End Function
+
+    ''' <summary>
+    ''' params hold the values of the SQL's @ names.
+    ''' </summary>
+    Private Overloads Function PopulateItems(ByVal strSQL As String, ByVal ds As DataSet, ByVal ParamArray params() As SqlClient.SqlParameter) As Boolean
         On Error GoTo L0
         PopulateItems = False
         Dim sel As New QASelect(DB)
-        sel.Execute(strSQL, ds)
+        sel.Execute(strSQL, ds, params)
         If ds Is Nothing Then
             While sel.Read()
                 Dim obj As New QAUser(Me)

@@ -76,15 +76,22 @@ Public Class QAWorksetCollection
     ''' </summary>
     Public Function Populate(Optional ByVal lID As Long = 0) As Boolean
         Clear()
-        Dim strSQL As String = "SELECT * FROM " & mstrTable & IIf(lID > 0, " WHERE " & mstrFieldID & "=" & lID.ToString, " ORDER BY " & mstrFieldName) & ";"
-        Return PopulateItems(strSQL) And Count > 0
+        Dim strSQL As String = "SELECT * FROM " & mstrTable & IIf(lID > 0, " WHERE " & mstrFieldID & "=@ID", " ORDER BY " & mstrFieldName) & ";"
+        Return PopulateItems(strSQL, Nothing, New SqlClient.SqlParameter("@ID", lID)) And Count > 0
     End Function
 
     Friend Overrides Function PopulateItems(ByVal strSQL As String, Optional ByVal ds As DataSet = Nothing) As Boolean
+        Return PopulateItems(strSQL, ds, Nothing)
+    End Function
+
+    ''' <summary>
+    ''' params hold the values of the SQL's @ names.
+    ''' </summary>
+    Private Overloads Function PopulateItems(ByVal strSQL As String, ByVal ds As DataSet, ByVal ParamArray params() As SqlClient.SqlParameter) As Boolean
         On Error GoTo L0
         PopulateItems = False
         Dim sel As New QASelect(DB)
-        sel.Execute(strSQL, ds)
+        sel.Execute(strSQL, ds, params)
         If ds Is Nothing Then
             While sel.Read()
                 Dim obj As New QAWorkset(Me)

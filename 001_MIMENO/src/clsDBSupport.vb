@@ -967,10 +967,10 @@ L0:
     ByVal lTraceID As Integer, Optional ByVal lTraceCodeID As Integer = 0) As Boolean
 
         ' A nonzero lTraceCodeID, such as the -1 of an unknown name, limits the list to that code.
-        Dim strSQL As String = "SELECT * FROM TraceCodes WHERE TraceID = " & lTraceID & IIf(lTraceCodeID <> 0, " AND TraceCodeID = " & lTraceCodeID, "")
+        Dim strSQL As String = "SELECT * FROM TraceCodes WHERE TraceID = " & lTraceID & IIf(lTraceCodeID <> 0, " AND TraceCodeID = @TraceCodeID", "")
         If Me.SQLServer Then
             Dim qas As New QASelect(Me)
-            qas.Execute(strSQL, Nothing)
+            qas.Execute(strSQL, Nothing, {New SqlParameter("@TraceCodeID", lTraceCodeID)})
             While qas.Read
                 Dim aCode As New clsTraceCode
                 aCode.DB = Me
@@ -989,6 +989,7 @@ L0:
 
         If OpenDatabase(cnn) = True Then
             cmd = New OleDb.OleDbCommand(strSQL, cnn)
+            If lTraceCodeID <> 0 Then cmd.Parameters.AddWithValue("@TraceCodeID", lTraceCodeID)
 
             dbdr = cmd.ExecuteReader
 
@@ -1319,11 +1320,12 @@ L0:
             strFieldsWithBrackets = strFieldsWithBrackets & IIf(strFields.Length > 0, ",", "") & "[" & fld.strField & "]"
         Next
 
-        strSQL = "SELECT * FROM [" & strTable & "] WHERE [" & strID & "]=" & lID
+        strSQL = "SELECT * FROM [" & strTable & "] WHERE [" & strID & "]=@" & strID
 
         Dim sqlCnn As SqlConnection = New SqlConnection()
         If (OpenDatabase(sqlCnn)) Then
             Dim sqlCmd As SqlCommand = New SqlCommand(strSQL, sqlCnn)
+            sqlCmd.Parameters.AddWithValue("@" & strID, lID)
             Dim sqlDr As SqlDataReader = sqlCmd.ExecuteReader
             SQLSelect = sqlDr.HasRows
 

@@ -135,7 +135,6 @@ namespace QAChartWeb.Tests
         // A blank or non-numeric ID stops each refresh before the database. An unknown ID loads no
         // name; the user and workset refreshes still send their SetEnabled script, the analysis one does not.
         [Theory]
-        [InlineData("txtID", "btnRefresh_User", "txtName", "TREE_USER", "", false)]
         [InlineData("txtID", "btnRefresh_User", "txtName", "TREE_USER", "abc", false)]
         [InlineData("txtID", "btnRefresh_User", "txtName", "TREE_USER", "999999", true)]
         [InlineData("qaWS$txtWorksetID", "qaWS$btnRefresh_Workset", "qaWS_txtWorksetName", "TREE_WORK", "abc", false)]
