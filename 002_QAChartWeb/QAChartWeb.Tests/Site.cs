@@ -42,7 +42,7 @@ namespace QAChartWeb.Tests
         /// <summary>Adds a row and returns its ID.</summary>
         public static int Insert(string sql, params object[] values)
         {
-            return Convert.ToInt32(Scalar(sql + "; SELECT SCOPE_IDENTITY();", values));
+            return Convert.ToInt32(Scalar(sql + "; SELECT @@IDENTITY;", values));
         }
 
         public static string Unique(string prefix)

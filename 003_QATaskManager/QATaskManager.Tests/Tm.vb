@@ -36,7 +36,7 @@ Module Tm
     ''' </summary>
     Public Function Insert(ByVal strTable As String, ByVal strColumns As String, ByVal ParamArray values() As Object) As Integer
         Dim strParams = String.Join(",", values.Select(Function(v, i) "@p" & i))
-        Return Sql("INSERT INTO [" & strTable & "] (" & strColumns & ") VALUES (" & strParams & "); SELECT SCOPE_IDENTITY()", values)
+        Return Sql("INSERT INTO [" & strTable & "] (" & strColumns & ") VALUES (" & strParams & "); SELECT @@IDENTITY", values)
     End Function
 
     ''' <summary>

@@ -1,5 +1,5 @@
 // Stand-in for Microsoft SQL Server, used for development and tests on Linux: it speaks enough
-// TDS (MS-TDS 7.x: PRELOGIN, LOGIN7, SQL batch, RPC sp_executesql, transaction manager, attention)
+// TDS (MS-TDS 7.x: PRELOGIN, LOGIN7, SQL batch, RPC sp_executesql)
 // for Mono's System.Data.SqlClient and stores each database in a SQLite file <dataFolder>/<db>.db.
 // Usage: SqlServer <port> <dataFolder> <schema.sql>   (listens on 127.0.0.1 only)
 using System.Globalization;
@@ -25,7 +25,6 @@ static class Program
         if (!File.Exists(SchemaFile)) { Console.Error.WriteLine($"schema file not found: {SchemaFile}"); return 2; }
         Directory.CreateDirectory(DataFolder);
         Batteries_V2.Init();
-        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance);
         var listener = new TcpListener(IPAddress.Loopback, port);
         listener.Start();
         Console.WriteLine($"listening on 127.0.0.1:{port}");
@@ -74,11 +73,7 @@ sealed class Db
         File.Delete(tmp);
         var h = Open(tmp);
         foreach (var st in TSql.Split(File.ReadAllText(Program.SchemaFile)))
-        {
-            if (Regex.IsMatch(st, @"^(SET|GO|PRINT|USE|EXEC)\b", RegexOptions.IgnoreCase)) continue;
-            try { Sqlite.Run(h, TSql.Rewrite(st), null); }
-            catch (SqlError e) { Console.Error.WriteLine($"schema {Program.SchemaFile}: {e.Message}\n  in: {st}"); }
-        }
+            Sqlite.Run(h, TSql.Rewrite(st), null);
         raw.sqlite3_close_v2(h);
         File.Move(tmp, FilePath);
         Console.Error.WriteLine($"created {FilePath}");
@@ -97,7 +92,7 @@ sealed class Db
 }
 
 // TDS column types this server sends.
-enum CT { I1, I2, I4, I8, Bit, F8, DT, Str, StrMax, Bin }
+enum CT { I2, I4, Bit, F8, DT, Str }
 
 sealed class Result
 {
@@ -106,42 +101,31 @@ sealed class Result
     public List<object[]> Rows = new();
     public long Count;
     public ushort CurCmd;
-    public bool HasCount;
 }
 
 static class Sqlite
 {
-    static CT? FromDecl(string decl)
+    // The column types of the schema; other declared types (nvarchar, ntext) are text.
+    static CT? FromDecl(string decl) => decl?.ToLowerInvariant() switch
     {
-        if (decl == null) return null;
-        string d = decl.ToLowerInvariant();
-        int p = d.IndexOf('(');
-        if (p >= 0) d = d[..p];
-        return d.Trim() switch
-        {
-            "int" or "integer" or "int4" or "mediumint" => CT.I4,
-            "smallint" or "int2" => CT.I2,
-            "tinyint" => CT.I1,
-            "bigint" or "int8" => CT.I8,
-            "bit" or "boolean" or "bool" => CT.Bit,
-            "float" or "real" or "double" or "double precision" or "decimal" or "numeric" or "money" or "smallmoney" => CT.F8,
-            "datetime" or "smalldatetime" or "date" or "datetime2" => CT.DT,
-            "blob" or "image" or "varbinary" or "binary" => CT.Bin,
-            _ => CT.Str,
-        };
-    }
+        null => null,
+        "int" or "integer" => CT.I4,
+        "smallint" => CT.I2,
+        "bit" => CT.Bit,
+        "float" => CT.F8,
+        "datetime" => CT.DT,
+        _ => CT.Str,
+    };
 
-    static ushort CurCmd(string sql) => Regex.Match(sql, @"^\s*(?:WITH\b.*?\b(?=INSERT|UPDATE|DELETE|REPLACE)|)(\w+)",
-        RegexOptions.IgnoreCase | RegexOptions.Singleline).Groups[1].Value.ToUpperInvariant() switch
+    static ushort CurCmd(string sql) => Regex.Match(sql, @"^\s*(\w+)").Groups[1].Value.ToUpperInvariant() switch
     {
-        "SELECT" or "WITH" => 0xC1, "INSERT" or "REPLACE" => 0xC3, "DELETE" => 0xC4, "UPDATE" => 0xC5, _ => 0,
+        "SELECT" => 0xC1, "INSERT" => 0xC3, "DELETE" => 0xC4, "UPDATE" => 0xC5, _ => 0,
     };
 
     static SqlError Error(sqlite3 h)
     {
         string msg = raw.sqlite3_errmsg(h).utf8_to_string();
-        int num = msg.Contains("syntax error") ? 102 : msg.Contains("no such table") ? 208 : msg.Contains("no such column") ? 207
-            : msg.Contains("UNIQUE constraint") ? 2627 : msg.Contains("NOT NULL constraint") ? 515 : 50000;
+        int num = msg.Contains("syntax error") ? 102 : msg.Contains("NOT NULL constraint") ? 515 : 50000;
         return new SqlError(num, msg);
     }
 
@@ -150,12 +134,11 @@ static class Sqlite
     {
         int rc = raw.sqlite3_prepare_v2(h, sql, out sqlite3_stmt st, out string _);
         if (rc != raw.SQLITE_OK) throw Error(h);
-        if (st == null || st.IsInvalid) return null;
         try
         {
             for (int i = 1, n = raw.sqlite3_bind_parameter_count(st); i <= n; i++)
             {
-                string name = raw.sqlite3_bind_parameter_name(st, i).utf8_to_string() ?? "?";
+                string name = raw.sqlite3_bind_parameter_name(st, i).utf8_to_string();
                 if (prms == null || !prms.TryGetValue(name.ToLowerInvariant(), out var v))
                     throw new SqlError(137, $"Must declare the scalar variable \"{name}\".");
                 switch (v)
@@ -163,7 +146,6 @@ static class Sqlite
                     case null: raw.sqlite3_bind_null(st, i); break;
                     case long l: raw.sqlite3_bind_int64(st, i, l); break;
                     case double d: raw.sqlite3_bind_double(st, i, d); break;
-                    case byte[] b: raw.sqlite3_bind_blob(st, i, b); break;
                     default: raw.sqlite3_bind_text(st, i, v.ToString()); break;
                 }
             }
@@ -175,13 +157,12 @@ static class Sqlite
                 r.Names = new List<string>();
                 for (int c = 0; c < cols; c++)
                 {
-                    r.Names.Add(raw.sqlite3_column_name(st, c).utf8_to_string() ?? "");
+                    r.Names.Add(raw.sqlite3_column_name(st, c).utf8_to_string());
                     decl[c] = FromDecl(raw.sqlite3_column_decltype(st, c).utf8_to_string());
                 }
             }
             while ((rc = raw.sqlite3_step(st)) == raw.SQLITE_ROW)
             {
-                if (cols == 0) continue;
                 var row = new object[cols];
                 for (int c = 0; c < cols; c++)
                     row[c] = raw.sqlite3_column_type(st, c) switch
@@ -189,7 +170,6 @@ static class Sqlite
                         raw.SQLITE_INTEGER => raw.sqlite3_column_int64(st, c),
                         raw.SQLITE_FLOAT => raw.sqlite3_column_double(st, c),
                         raw.SQLITE_TEXT => raw.sqlite3_column_text(st, c).utf8_to_string(),
-                        raw.SQLITE_BLOB => raw.sqlite3_column_blob(st, c).ToArray(),
                         _ => null,
                     };
                 r.Rows.Add(row);
@@ -200,74 +180,29 @@ static class Sqlite
                 r.Types = new List<CT>();
                 for (int c = 0; c < cols; c++)
                 {
-                    CT t = decl[c] ?? Infer(r.Rows, c);
-                    if (t == CT.Str && r.Rows.Any(x => x[c] is string s && s.Length > 4000)) t = CT.StrMax;
+                    // Expression columns (COUNT, MAX, @@IDENTITY) are integers here.
+                    CT t = decl[c] ?? CT.I4;
                     r.Types.Add(t);
                     foreach (var row in r.Rows) row[c] = Convert(t, row[c]);
                 }
-                r.Count = r.Rows.Count; r.HasCount = true; r.CurCmd = 0xC1;
+                r.Count = r.Rows.Count; r.CurCmd = 0xC1;
             }
-            else if (r.CurCmd != 0) { r.Count = raw.sqlite3_changes(h); r.HasCount = true; }
+            else r.Count = raw.sqlite3_changes(h);
             return r;
         }
         finally { raw.sqlite3_finalize(st); }
     }
 
-    // An expression column takes the type of its first non-null value.
-    static CT Infer(List<object[]> rows, int c)
+    // SQLite gives long for the integer and bit columns and double for float ones (the schema's bit
+    // and float columns are NOT NULL), which TDS sends as they are; bits are 0 or 1, dates are
+    // parsed from their stored text.
+    static object Convert(CT t, object v) => t switch
     {
-        var v = rows.Select(x => x[c]).FirstOrDefault(x => x != null);
-        return v switch
-        {
-            long => rows.All(x => x[c] is not long l || (l >= int.MinValue && l <= int.MaxValue)) ? CT.I4 : CT.I8,
-            double => CT.F8,
-            byte[] => CT.Bin,
-            string => CT.Str,
-            _ => CT.I4,
-        };
-    }
-
-    static object Convert(CT t, object v)
-    {
-        if (v == null) return null;
-        var inv = CultureInfo.InvariantCulture;
-        switch (t)
-        {
-            case CT.I1: case CT.I2: case CT.I4: case CT.I8:
-                if (v is long) return v;
-                if (v is double d) return (long)d;
-                if (v is string s)
-                {
-                    if (long.TryParse(s.Trim(), NumberStyles.Integer, inv, out var l)) return l;
-                    if (double.TryParse(s.Trim(), NumberStyles.Float, inv, out var dd)) return (long)dd;
-                    if (bool.TryParse(s.Trim(), out var bb)) return bb ? 1L : 0L;
-                }
-                return null;
-            case CT.Bit:
-                if (v is long bl) return bl != 0 ? 1L : 0L;
-                if (v is double bd) return bd != 0 ? 1L : 0L;
-                if (v is string bs)
-                {
-                    if (bool.TryParse(bs.Trim(), out var b)) return b ? 1L : 0L;
-                    if (double.TryParse(bs.Trim(), NumberStyles.Float, inv, out var x)) return x != 0 ? 1L : 0L;
-                }
-                return null;
-            case CT.F8:
-                if (v is double) return v;
-                if (v is long fl) return (double)fl;
-                if (v is string fs && double.TryParse(fs.Trim(), NumberStyles.Float, inv, out var f)) return f;
-                return null;
-            case CT.DT:
-                if (v is string ds && TSql.ParseDate(ds, out var dt)) return dt;
-                return null;
-            case CT.Bin:
-                return v is byte[] ? v : Encoding.UTF8.GetBytes(System.Convert.ToString(v, inv));
-            default:
-                if (v is double sd) return sd.ToString("R", inv);
-                if (v is byte[] sb) return Encoding.UTF8.GetString(sb);
-                return System.Convert.ToString(v, inv);
-        }
-    }
+        CT.Bit => (long)v != 0 ? 1L : 0L,
+        CT.DT => v is string ds && TSql.TryDate(ds, out var dt) ? dt : null,
+        CT.Str => v == null ? null : v is double sd ? sd.ToString("R", CultureInfo.InvariantCulture) : System.Convert.ToString(v, CultureInfo.InvariantCulture),
+        _ => v,
+    };
 }
 
 // Builds a TDS token stream (little-endian unless said otherwise).
@@ -281,8 +216,8 @@ sealed class Out
     public void U64(ulong v) { for (int i = 0; i < 8; i++) B((int)(v >> (8 * i))); }
     public void Bytes(byte[] b) => M.Write(b, 0, b.Length);
     public void Uni(string s) => Bytes(Encoding.Unicode.GetBytes(s));
-    public void BVar(string s) { s ??= ""; if (s.Length > 255) s = s[..255]; B(s.Length); Uni(s); }
-    public void UsVar(string s) { s ??= ""; if (s.Length > 32767) s = s[..32767]; U16(s.Length); Uni(s); }
+    public void BVar(string s) { B(s.Length); Uni(s); }
+    public void UsVar(string s) { U16(s.Length); Uni(s); }
 
     // A token with a 2-byte length before its body.
     public void Tok(int token, Action<Out> body)
@@ -298,7 +233,7 @@ sealed class Out
         t.U32(number); t.B(1); t.B(cls); t.UsVar(msg); t.BVar("localhost"); t.BVar(""); t.U32(1);
     });
 
-    public const int More = 0x01, Err = 0x02, Count = 0x10, Attn = 0x20;
+    public const int More = 0x01, Err = 0x02, Count = 0x10;
     public long LastDone = -1;
     public void Done(int token, int status, int curCmd, long count)
     {
@@ -315,16 +250,12 @@ sealed class Out
             U32(0); U16(0x0009); // user type; flags: nullable, updatable unknown
             switch (r.Types[c])
             {
-                case CT.I1: B(0x26); B(1); break;
                 case CT.I2: B(0x26); B(2); break;
                 case CT.I4: B(0x26); B(4); break;
-                case CT.I8: B(0x26); B(8); break;
                 case CT.Bit: B(0x68); B(1); break;
                 case CT.F8: B(0x6D); B(8); break;
                 case CT.DT: B(0x6F); B(8); break;
                 case CT.Str: B(0xE7); U16(8000); Bytes(Collation); break;
-                case CT.StrMax: B(0xE7); U16(0xFFFF); Bytes(Collation); break;
-                case CT.Bin: B(0xA5); U16(0xFFFF); break;
             }
             BVar(r.Names[c]);
         }
@@ -339,14 +270,14 @@ sealed class Out
     {
         switch (t)
         {
-            case CT.I1: case CT.I2: case CT.I4: case CT.I8:
+            case CT.I2: case CT.I4:
                 if (v == null) { B(0); break; }
-                int n = t == CT.I1 ? 1 : t == CT.I2 ? 2 : t == CT.I4 ? 4 : 8;
+                int n = t == CT.I2 ? 2 : 4;
                 long l = (long)v;
                 B(n); for (int i = 0; i < n; i++) B((int)(l >> (8 * i)));
                 break;
-            case CT.Bit: if (v == null) B(0); else { B(1); B((int)(long)v); } break;
-            case CT.F8: if (v == null) B(0); else { B(8); U64((ulong)BitConverter.DoubleToInt64Bits((double)v)); } break;
+            case CT.Bit: B(1); B((int)(long)v); break;
+            case CT.F8: B(8); U64((ulong)BitConverter.DoubleToInt64Bits((double)v)); break;
             case CT.DT:
                 var d = v as DateTime?;
                 if (d == null || d.Value.Year < 1753) { B(0); break; }
@@ -360,13 +291,6 @@ sealed class Out
                 var sb = Encoding.Unicode.GetBytes((string)v);
                 U16(sb.Length); Bytes(sb);
                 break;
-            default: // PLP: total length, one chunk, terminator
-                if (v == null) { U64(ulong.MaxValue); break; }
-                var pb = v as byte[] ?? Encoding.Unicode.GetBytes((string)v);
-                U64((ulong)pb.Length);
-                if (pb.Length > 0) { U32(pb.Length); Bytes(pb); }
-                U32(0);
-                break;
         }
     }
 }
@@ -377,11 +301,8 @@ sealed class In
     readonly byte[] b; public int P;
     public In(byte[] body, int pos = 0) { b = body; P = pos; }
     public bool End => P >= b.Length;
-    public int Peek => b[P];
     public int B() => b[P++];
     public int U16() { int v = b[P] | b[P + 1] << 8; P += 2; return v; }
-    public uint U32() { uint v = BitConverter.ToUInt32(b, P); P += 4; return v; }
-    public ulong U64() { ulong v = BitConverter.ToUInt64(b, P); P += 8; return v; }
     public byte[] Bytes(int n) { var r = b.AsSpan(P, n).ToArray(); P += n; return r; }
     public string Uni(int chars) { var s = Encoding.Unicode.GetString(b, P, chars * 2); P += chars * 2; return s; }
     public string BVar() => Uni(B());
