@@ -50,7 +50,7 @@ sealed class SqlError : Exception
 sealed class Db
 {
     static readonly Dictionary<string, Db> all = new(StringComparer.OrdinalIgnoreCase);
-    public string Name, FilePath;
+    public string FilePath;
     public readonly object Lock = new();
 
     public static Db Get(string name)
@@ -60,7 +60,7 @@ sealed class Db
         lock (all)
         {
             if (all.TryGetValue(name, out var d)) return d;
-            d = new Db { Name = name, FilePath = Path.Combine(Program.DataFolder, name + ".db") };
+            d = new Db { FilePath = Path.Combine(Program.DataFolder, name + ".db") };
             if (!File.Exists(d.FilePath)) d.Create();
             all[name] = d;
             return d;
