@@ -41,6 +41,16 @@ Public Class TraceUserTests
     End Sub
 
     <Fact>
+    Public Sub UploadAddsEachTraceRowAsItsOwnTrace()
+        Dim api = DbSetup.Api()
+        Dim t1 = DbSetup.NewTrace(api), t2 = DbSetup.NewTrace(api)
+        Dim ds = api.Traces.PopulateDataset("SELECT * FROM [Trace] WHERE TraceID IN (" & t1.lTraceID & "," & t2.lTraceID & ") ORDER BY TraceID", New DataSet)
+        Dim srv = DbSetup.Api("QAServer")
+        Assert.Equal(2, srv.Traces.Upload(ds))
+        Assert.Equal({t1.strTraceName, t2.strTraceName}, srv.Traces.Cast(Of QATrace).Select(Function(t) t.strTraceName))
+    End Sub
+
+    <Fact>
     Public Sub AddsAPrivilegeAndAUserHoldingIt()
         Dim api = DbSetup.Api()
         Dim priv As New QAPriv(api.Privileges)
@@ -59,6 +69,42 @@ Public Class TraceUserTests
         Assert.Equal(found.ID, api.Users.Populate(u.UserName).PrivID)
         Assert.True(api.Users.Populate(u.UserID))
         Assert.Equal(u.UserName, api.Users(0).UserName)
+    End Sub
+
+    <Fact>
+    Public Sub PrivilegesReadBackTheXmlTheyWrite()
+        Dim api = DbSetup.Api()
+        Dim priv As New QAPriv(api.Privileges)
+        priv.Name = DbSetup.Unique("PR")
+        api.Privileges.Add(priv)
+        Dim xml = api.Privileges.LoadXML()
+        api.Privileges.Clear()
+        Assert.Equal(1, api.Privileges.PopulateXML(xml))
+        Assert.Equal(priv.Name, api.Privileges(0).Name)
+    End Sub
+
+    <Fact>
+    Public Sub UploadAddsEachPrivilegeRowAsItsOwnPrivilege()
+        Dim api = DbSetup.Api()
+        Dim astrNames = {DbSetup.Unique("PR"), DbSetup.Unique("PR")}
+        For Each strName In astrNames
+            Dim priv As New QAPriv(api.Privileges)
+            priv.Name = strName
+            api.Privileges.Add(priv)
+        Next
+        Dim ds = api.Privileges.PopulateDataset("SELECT * FROM [Privilege] WHERE PrivName IN ('" & String.Join("','", astrNames) & "') ORDER BY PrivID", New DataSet)
+        Dim srv = DbSetup.Api("QAServer")
+        Assert.Equal(2, srv.Privileges.Upload(ds))
+        Assert.Equal(astrNames, srv.Privileges.Cast(Of QAPriv).Select(Function(p) p.Name))
+    End Sub
+
+    <Fact>
+    Public Sub NewUsersShareNoPassword()
+        Dim api = DbSetup.Api()
+        Dim u1 As New QAUser(api), u2 As New QAUser(api)
+        u1.Defaults()
+        u2.Defaults()
+        Assert.NotEqual(u1("Password"), u2("Password"))
     End Sub
 
     ''' <summary>The task manager's seat: one Service row, Running while held.</summary>

@@ -75,7 +75,7 @@ L0:
         Dim iRet As Integer = 0
         Dim cnt As Integer = 0
         Dim node As System.Xml.XmlNode
-        For Each node In xmlParts.SelectNodes("/Priv")
+        For Each node In xmlParts.SelectNodes("Priv")
             Dim strID As String = node.SelectSingleNode("ID").InnerText
             Dim strName As String = node.SelectSingleNode("Name").InnerText
             Dim lID As Integer = Integer.Parse(strID)
@@ -93,7 +93,7 @@ PopulateXML_Error:
     Public Function LoadXML(Optional lFolderID As Long = 0) As System.Xml.XmlElement
         Dim xsSubmit As New System.Xml.XmlWriterSettings()
         xsSubmit.Indent = True
-        xsSubmit.IndentChars = "\t"
+        xsSubmit.IndentChars = ChrW(9)
         xsSubmit.OmitXmlDeclaration = False
         Dim sbFolder As New System.Text.StringBuilder()
         Dim xwFolder As System.Xml.XmlWriter = System.Xml.XmlWriter.Create(sbFolder, xsSubmit)
@@ -149,12 +149,13 @@ L0:
         Dim iRet As Integer = 0
         Dim strMessage As String = ""
         Dim cnt As Integer = 0
-        Dim obj As New QAPriv(Me)
+        Dim obj As QAPriv
         Dim table As System.Data.DataTable
         Dim row As System.Data.DataRow
 
         For Each table In ds.Tables
             For Each row In table.Rows
+                obj = New QAPriv(Me)
                 If obj.Load(table, row) Then
                     ' need a priv to know if we update or add records
                     Dim lPrivID As Long = obj.ID
@@ -181,6 +182,7 @@ L0:
                         If strDebug IsNot Nothing Then strDebug += strMessage
                         DB.dm(strMessage, True)
                     End If
+                    sel.Close()
                     ' save the record to the database
                     If obj.Save(bAdd) Then
                         ' if successful, add the saved privilege to the collection
@@ -230,6 +232,7 @@ L0:
         sel.Close()
         Return True
 L2:
+        sel.Close()
         DB.dm("clsQAPrivCollection::PopulatePrivs::Error: " + Err.Description, True)
         Return ret
     End Function

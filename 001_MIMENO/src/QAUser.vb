@@ -100,7 +100,8 @@ Public Class QAUser
         mTable.SetValue("LastEdit", "API")
         mTable.SetValue("LastEditDate", Now())
         mTable.SetValue(STR_FIELD_PRIVID, 0)
-        mTable.SetValue("Password", "d47674ac2c7e54972b55dccb0338e717")
+        ' No shared password: each new user gets a random value until a password is set.
+        mTable.SetValue("Password", Guid.NewGuid().ToString("N"))
         mTable.SetValue(STR_FIELD_LASTLOGIN, Now())
         mTable.SetValue(STR_FIELD_LASTLOGOUT, Now())
         mTable.SetValue("GroupID", -1)

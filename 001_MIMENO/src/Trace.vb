@@ -216,7 +216,7 @@ Public Class clsTraceCode
 
    ''' <summary>
    ''' The inserted name comes from strCodeName. SQL Server sources go to AddCodeSQL. The Access
-   ''' path needs lTraceCodeID of at least 1 and an openable connection, otherwise it returns False;
+   ''' path needs lTraceID of at least 1 and an openable connection, otherwise it returns False;
    ''' errors also return False.
    ''' </summary>
    Public Function AddCode(ByVal strTraceCode As String) As Boolean
@@ -229,7 +229,7 @@ Public Class clsTraceCode
          Return AddCodeSQL(strTraceCode)
       End If
 
-      If mlTraceCodeID < 1 Then
+      If mlTraceID < 1 Then
          Return False
       End If
 
@@ -284,6 +284,7 @@ Public Class clsTraceCode
       End If
 
 gornisht:
+      If di IsNot Nothing Then di.Close()
 
    End Function
 
@@ -348,6 +349,7 @@ gornisht:
       Return True
 
 gornisht:
+      If di IsNot Nothing Then di.Close()
 
    End Function
 
@@ -660,14 +662,15 @@ gornisht:
 
       Dim nRetv As Integer = 0
 
-      ' One QATrace is reused for every row, so each row's fields overwrite the previous row's.
-      Dim aTrace As New QATrace(Me)
+      ' Each row is loaded into a new QATrace.
+      Dim aTrace As QATrace
 
       For Each dt As DataTable In ds.Tables
 
          For Each dr As DataRow In dt.Rows
 
             ' Load a trace
+            aTrace = New QATrace(Me)
             If aTrace.Load(dt, dr) Then
 
                Dim lSourceID As Long
@@ -699,6 +702,7 @@ gornisht:
                   aTrace("SourceID") = lSourceID
                   DB.dm("Upload: (Add) TraceID: " & lSourceID.ToString, True)
                End If
+               reader.Close()
 
                If aTrace.Save(bInsert) Then
                   AddToCollection(aTrace)

@@ -794,6 +794,7 @@ L0:
             aPart.lPartID = Me.GetLastRecord("Part", "PartID", cnn)
             cnn.Close()
             cnn = Nothing
+            AddPartToDatabase = True
         End If
 
 L0:
@@ -824,6 +825,7 @@ L0:
             aTrace.lTraceID = Me.GetLastRecord("Trace", "TraceID", cnn)
             cnn.Close()
             cnn = Nothing
+            AddTraceToDatabase = True
         End If
 L0:
     End Function
@@ -1317,7 +1319,7 @@ L0:
         Dim strSQL As String
         Dim fld As QAField
         For Each fld In qaFieldArray
-            strFieldsWithBrackets = strFieldsWithBrackets & IIf(strFields.Length > 0, ",", "") & "[" & fld.strField & "]"
+            strFieldsWithBrackets = strFieldsWithBrackets & IIf(strFieldsWithBrackets.Length > 0, ",", "") & "[" & fld.strField & "]"
         Next
 
         strSQL = "SELECT * FROM [" & strTable & "] WHERE [" & strID & "]=@" & strID
