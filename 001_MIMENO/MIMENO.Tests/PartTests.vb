@@ -51,4 +51,13 @@ Public Class PartTests
         Assert.Equal(4.5, p.Characteristics.Populate(0).dTarget)
         Assert.Equal(1, p.Characteristics.Count)
     End Sub
+
+    <Fact>
+    Public Sub PopulateCharIDHandsBackTheCharacteristic()
+        Dim api = DbSetup.Api()
+        Dim p = DbSetup.NewPart(api, "A", "B")
+        Dim c = p.Characteristics.Populate("A"), lB = p.Characteristics.Populate("B").lCharID
+        Assert.NotNull(api.Parts.PopulateCharID(lB, True, c))
+        Assert.Equal("B", c.strCharName)
+    End Sub
 End Class

@@ -84,4 +84,42 @@ Public Class UploadTests
         Assert.Empty(Mine(api.Users.GetUpload(New DataSet), "UserName", u.UserName))
         Assert.Empty(Mine(api.Privileges.GetUpload(New DataSet), "PrivName", priv.Name))
     End Sub
+
+    ''' <summary>One table whose rows each hold one value of strColumn.</summary>
+    Private Shared Function Rows(ByVal strColumn As String, ParamArray aValues() As Object) As DataSet
+        Dim ds As New DataSet
+        ds.Tables.Add().Columns.Add(strColumn)
+        For Each v In aValues : ds.Tables(0).Rows.Add(v) : Next
+        Return ds
+    End Function
+
+    ' Each uploaded row becomes an item of its own, not the last row's data listed again.
+    <Fact>
+    Public Sub EmailUploadListsEachRow()
+        Dim srv = DbSetup.Api("QAServer"), a = DbSetup.Unique("M"), b = DbSetup.Unique("M")
+        Assert.True(srv.Emails.Upload(Rows("Subject", a, b)))
+        Assert.Equal({a, b}, srv.Emails.Cast(Of QAEmail).Select(Function(x) x.strSubject))
+    End Sub
+
+    <Fact>
+    Public Sub GageUploadListsEachRow()
+        Dim srv = DbSetup.Api("QAServer"), a = DbSetup.Unique("G"), b = DbSetup.Unique("G")
+        Assert.Equal(2, srv.Gages.Upload(Rows("UserGageID", a, b)))
+        Assert.Equal({a, b}, srv.Gages.Cast(Of QAGage).Select(Function(x) x.Name))
+    End Sub
+
+    <Fact>
+    Public Sub AnalysisUploadListsEachRow()
+        Dim srv = DbSetup.Api("QAServer"), a = DbSetup.Unique("A"), b = DbSetup.Unique("A")
+        Assert.Equal(2, srv.Analysis.Upload(Rows("AnalysisName", a, b)))
+        Assert.Equal({a, b}, srv.Analysis.Cast(Of QAAnalysis).Select(Function(x) x.Name))
+    End Sub
+
+    <Fact>
+    Public Sub PartUploadListsEachRow()
+        Dim api = DbSetup.Api(), a = DbSetup.NewPart(api), b = DbSetup.NewPart(api), srv = DbSetup.Api("QAServer")
+        Dim ds = api.Parts.PopulateDataset("SELECT * FROM Part WHERE PartID IN (" & a.lPartID & "," & b.lPartID & ") ORDER BY PartID", New DataSet)
+        Assert.True(srv.Parts.Upload(ds, ""))
+        Assert.Equal({a.strPartName, b.strPartName}, srv.Parts.Cast(Of QAPart).Select(Function(x) x.strPartName))
+    End Sub
 End Class

@@ -30,6 +30,23 @@ Public Class XmlChartTests
     End Sub
 
     <Fact>
+    Public Sub PartXmlKeepsMarkupCharactersOfAField()
+        Dim api As New clsQADatabase(True)
+        Dim prt As QAPart = api.Parts.Populate(DbSetup.NewPart(api).lPartID)
+        prt.Description = "Nut & bolt <M8>"
+        Dim copy As New QAPart(api.Parts)
+        Assert.True(copy.setXML(prt.getXML()))
+        Assert.Equal(prt.Description, copy.Description)
+    End Sub
+
+    <Fact>
+    Public Sub PartCharsXmlOfAnEmptyFolderIsAnEmptyList()
+        Dim chars As XmlElement = New clsQADatabase(True).Parts.GetPartCharsXML(987654)
+        Assert.Equal("Parts", chars.Name)
+        Assert.False(chars.HasChildNodes)
+    End Sub
+
+    <Fact>
     Public Sub ChartIsFilledFromTheData()
         Dim api As New clsQADatabase(True)
         Dim prt As QAPart = DbSetup.NewPart(api, "Bore")

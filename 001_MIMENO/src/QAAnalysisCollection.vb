@@ -109,9 +109,9 @@ Populate_Err:
 
         nCount = 0
         nTotal = 0
-        objAnalysis = New QAAnalysis(Me)
         For Each tbl In ds.Tables
             For Each row In tbl.Rows
+                objAnalysis = New QAAnalysis(Me)
                 If objAnalysis.Load(tbl, row) Then
                     If Me.DB.UniqueName(mstrTable, mstrFieldName, objAnalysis.Name, "") Then
                         'if unique then save to db

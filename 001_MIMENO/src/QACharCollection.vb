@@ -105,6 +105,7 @@ Public Class QACharCollection
 					aChar.Item("SourceID") = lCharID
 				End If
 			End If
+			qs.Close()
 			If aChar.Save(bSave) Then
                 Me.AddToCollection(aChar)
                 nRecs = nRecs + 1
@@ -127,11 +128,12 @@ L0:
 		On Error GoTo L0
 		Upload_OLD = 0
 		Dim nRecs As Integer = 0
-		Dim aChar As New QACharacteristic(Me)
+		Dim aChar As QACharacteristic
 		Dim dt As DataTable
 		Dim dr As DataRow
 		For Each dt In ds.Tables
 			For Each dr In dt.Rows
+				aChar = New QACharacteristic(Me)
 				If aChar.Load(dt, dr) Then
 					If Me.DB.UniqueName(STR_TABLE, STR_FIELD_NAME, aChar.strCharName, "") Then
 						aChar.Save(True)

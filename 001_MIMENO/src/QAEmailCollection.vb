@@ -50,13 +50,13 @@ Public Class QAEmailCollection : Inherits clsQACollection
         Upload = False
 
         Dim c As QAEmail
-        c = New QAEmail(Me)
 
         Dim dt As System.Data.DataTable
         Dim dr As System.Data.DataRow
         For Each dt In ds.Tables
             For Each dr In dt.Rows
 
+                c = New QAEmail(Me)
                 c.Load(dt, dr)
                 c.Save(True)
                 AddToCollection(c)

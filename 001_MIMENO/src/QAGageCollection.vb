@@ -90,11 +90,12 @@ L0:
         Upload = 0
 
         Dim nCount As Integer = 0
-        Dim Gage As QAGage = New QAGage(Me)
+        Dim Gage As QAGage
         Dim dt As DataTable
         Dim row As DataRow
         For Each dt In ds.Tables
             For Each row In dt.Rows
+                Gage = New QAGage(Me)
                 If Gage.Load(dt, row) Then
                     ' A row whose name already exists in the table is skipped.
                     If DB.UniqueName(mstrTable, mstrFieldName, Gage.Name, "") Then

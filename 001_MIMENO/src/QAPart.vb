@@ -222,7 +222,7 @@ L0:
             Dim strField As String = i.strField
             Dim nodeField As XmlNode = xmlEl.SelectSingleNode(strField)
             If nodeField IsNot Nothing Then
-                Me(strField) = nodeField.InnerXml
+                Me(strField) = nodeField.InnerText
             End If
         Next
 

@@ -226,7 +226,7 @@ L0:
     ''' This loader does not clear the collection first, so index 0 holds the first part already in
     ''' the list. With bLoadChar the part's characteristics are loaded for lCharID only.
     ''' </summary>
-    Public Function PopulateCharID(ByVal lCharID As Integer, Optional ByVal bLoadChar As Boolean = True, Optional ByVal chr As QACharacteristic = Nothing) As QAPart
+    Public Function PopulateCharID(ByVal lCharID As Integer, Optional ByVal bLoadChar As Boolean = True, Optional ByRef chr As QACharacteristic = Nothing) As QAPart
         On Error GoTo L0
         Dim prt As QAPart = Nothing
         Dim strSQL As String
@@ -420,11 +420,12 @@ L0:
 
         Dim lCount As Integer = 0
 
-        Dim prt As New QAPart(Me)
+        Dim prt As QAPart
 
         For Each dt As DataTable In ds.Tables
             For Each dr As DataRow In dt.Rows
 
+                prt = New QAPart(Me)
                 If prt.Load(dt, dr) Then
 
                     ' save the source ID
@@ -451,6 +452,7 @@ L0:
                         prt("SourceID") = lPartID
                         DB.dm("Upload: (Add) PartID: " & lPartID.ToString, True)
                     End If
+                    sel.Close()
 
                     If prt.Save(bAdd) Then
                         AddToCollection(prt)
@@ -540,7 +542,7 @@ L0:
         sel.Close()
 
         ' end the last hdr
-        writer.WriteEndElement()
+        If lFolderIDLast > 0 Then writer.WriteEndElement()
 
         writer.WriteEndElement()
         writer.WriteEndDocument()
