@@ -61,11 +61,11 @@ namespace QAChartWeb.Tests
         [Fact]
         public void UserPanel_SaveRenamesTheUser()
         {
-            string name = Db.Unique("U");
-            int userID = Db.Insert("INSERT INTO [User] (UserName) VALUES (@p0)", Db.Unique("U"));
+            string name = Db.Unique("U"), old = Db.Unique("U");
+            int userID = Db.Insert("INSERT INTO [User] (UserName) VALUES (@p0)", old);
             string html = new SpcPage().Post("txtID", userID.ToString(), "txtName", name, "btnSave", "Save");
             Assert.Equal(name, Db.Scalar("SELECT UserName FROM [User] WHERE UserID=@p0", userID));
-            Assert.Contains("RenameTreeNode('" + name + "');", html);
+            Assert.Contains("RenameTreeNode('" + old + "');", html);
         }
 
         [Fact]
@@ -94,11 +94,11 @@ namespace QAChartWeb.Tests
         [Fact]
         public void WorksetPanel_SaveRenamesTheWorkset()
         {
-            string name = Db.Unique("WS");
-            int id = Db.Insert("INSERT INTO Workset (WorksetName) VALUES (@p0)", Db.Unique("WS"));
+            string name = Db.Unique("WS"), old = Db.Unique("WS");
+            int id = Db.Insert("INSERT INTO Workset (WorksetName) VALUES (@p0)", old);
             string html = new SpcPage().Post("qaWS$txtWorksetID", id.ToString(), "qaWS$txtWorksetName", name, "qaWS$btnSave_Workset", "Save");
             Assert.Equal(name, Db.Scalar("SELECT WorksetName FROM Workset WHERE WorksetID=@p0", id));
-            Assert.Contains("RenameTreeNode('" + name + "');", html);
+            Assert.Contains("RenameTreeNode('" + old + "');", html);
         }
 
         [Fact]
@@ -115,11 +115,11 @@ namespace QAChartWeb.Tests
         [Fact]
         public void AnalysisPanel_SaveRenamesTheAnalysis()
         {
-            string name = Db.Unique("A");
-            int id = Db.Insert("INSERT INTO Analysis (AnalysisName) VALUES (@p0)", Db.Unique("A"));
+            string name = Db.Unique("A"), old = Db.Unique("A");
+            int id = Db.Insert("INSERT INTO Analysis (AnalysisName) VALUES (@p0)", old);
             string html = new SpcPage().Post("qaAnys$txtAnalysisID", id.ToString(), "qaAnys$txtAnalysisName", name, "qaAnys$btnSave_Analysis", "Save");
             Assert.Equal(name, Db.Scalar("SELECT AnalysisName FROM Analysis WHERE AnalysisID=@p0", id));
-            Assert.Contains("RenameTreeNode('" + name + "');", html);
+            Assert.Contains("RenameTreeNode('" + old + "');", html);
         }
 
         [Fact]

@@ -75,9 +75,8 @@ namespace QAChartWeb
                 item = api.Analysis.Populate(lID);
                 if (item == null) return;
 
-                // Captured before the save, though it reads the same box that supplies the new
-                // name.
-                string strOld = txtAnalysisName.Value;
+                // Captured before the save, from the loaded record, so it is the name the tree shows.
+                string strOld = item.Name;
 
                 item.Name = txtAnalysisName.Value;
                 item.Save(false);

@@ -72,7 +72,7 @@ namespace QAChartWeb
                 api.GetDatabaseFromConfig();
                 if (api.Worksets.Populate(lID))
                 {
-                    string strOld = txtWorksetName.Value;
+                    string strOld = api.Worksets[0].WorksetName;
 
                     MIMENO.QAWorkset item=api.Worksets[0];
                     item.WorksetName = txtWorksetName.Value;

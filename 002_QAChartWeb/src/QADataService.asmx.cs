@@ -364,6 +364,7 @@ namespace QAChartWeb
             api.Parts.Populate(lPartID);
 
             int lPartCount = api.Parts.Count;
+            if (lPartCount == 0) return new XmlDocument().CreateElement("Chars");
 
             // ****************************
             // Populate the part names
@@ -425,6 +426,7 @@ namespace QAChartWeb
             api.Users.Populate(lUserID);
 
             int iUserCount = api.Users.Count;
+            if (iUserCount == 0) return "<Users />";
 
             // ****************************
             // Get the User
@@ -520,7 +522,7 @@ namespace QAChartWeb
         [WebMethod]
         public long Multiply(int a, int b)
         {
-            return a * b;
+            return (long)a * b;
         }
 
         // ************************************************************
@@ -539,14 +541,14 @@ namespace QAChartWeb
             int iExtensionIndex = strFileNameShort.IndexOf(".");
             strFileNameShort = strFileNameShort.Substring(0, iExtensionIndex) + ".jpg";
 
-            string strURL = System.Web.HttpContext.Current.Request.Url.ToString();
+            string strURL = System.Web.HttpContext.Current.Request.Url.AbsoluteUri;
             string subURL = System.Web.HttpContext.Current.Request.Url.AbsolutePath.ToString();
 
             int iIndex = strURL.IndexOf(subURL);
 
             strURL = strURL.Substring(0, iIndex);
 
-            strURL = strURL + "/Charts/" + strFileNameShort;
+            strURL = strURL + VirtualPathUtility.ToAbsolute("~/Charts/") + strFileNameShort;
 
             strPath = Server.MapPath("Charts/" + strFileNameShort);
 
@@ -565,14 +567,14 @@ namespace QAChartWeb
             int iExtensionIndex = strFileNameShort.IndexOf(".");
             strFileNameShort = strFileNameShort.Substring(0, iExtensionIndex) + ".jpg";
 
-            string strURL = System.Web.HttpContext.Current.Request.Url.ToString();
+            string strURL = System.Web.HttpContext.Current.Request.Url.AbsoluteUri;
             string subURL = System.Web.HttpContext.Current.Request.Url.AbsolutePath.ToString();
 
             int iIndex = strURL.IndexOf(subURL);
 
             strURL = strURL.Substring(0, iIndex);
 
-            strURL = strURL + "/Charts/" + strFileNameShort;
+            strURL = strURL + VirtualPathUtility.ToAbsolute("~/Charts/") + strFileNameShort;
 
             string strPath = Server.MapPath("Charts/" + strFileNameShort);
 

@@ -8,11 +8,15 @@
 <head>
     <title>SPC</title>
     <script type="text/javascript">
+        // The panel whose button posted last; RenameTreeNode reads the saved name there.
+        var postPanel = null;
+
         // While a panel loads a record the tree is dimmed; the server's SetEnabled('TREE_...') brightens it again.
         function pageLoad(sender, args) {
             if (!args.get_isPartialLoad())
-                Sys.WebForms.PageRequestManager.getInstance().add_beginRequest(function () {
+                Sys.WebForms.PageRequestManager.getInstance().add_beginRequest(function (s, e) {
                     document.getElementById('TreeView1').style.opacity = '0.5';
+                    postPanel = e.get_postBackElement().parentNode;
                 });
         }
 
@@ -32,10 +36,14 @@
             if (toggle) toggle.click();
         }
 
-        // Shows a saved name on the selected node.
-        function RenameTreeNode(name) {
-            var a = document.querySelector('#TreeView1 a.selected');
-            if (a) a.textContent = name;
+        // Shows the name saved in the posting panel on the node that showed the old name.
+        function RenameTreeNode(oldName) {
+            var links = document.querySelectorAll('#TreeView1 a');
+            for (var i = 0; i < links.length; i++)
+                if (links[i].textContent == oldName) {
+                    links[i].textContent = postPanel.querySelector('input[id$="Name"]').value;
+                    return;
+                }
         }
 
         // Privilege nodes link here with their ID.

@@ -118,7 +118,7 @@ namespace QAChartWeb
             }
 
 
-            mTree.PopulateNode(e);
+            Tree.PopulateNode(e);
         }
 
 
@@ -144,7 +144,7 @@ namespace QAChartWeb
                 // the tree.
                 if (api.Users.Populate(lUserID))
                 {
-                    string strOldName = txtName.Value;
+                    string strOldName = api.Users[0].UserName;
 
                     MIMENO.QAUser user = api.Users[0];
                     user.UserName = txtName.Value;

@@ -224,6 +224,16 @@ Public Class TaskManagerTests
     End Sub
 
     <Fact>
+    Public Sub PollingTaskWithZeroIntervalIsNotReArmedForASetTime()
+        ' The reminders tick at once and the program 5 s later; the reminders keep their 60 s period.
+        AddTask("A Reminders", TASK_REMINDER, "", "", 0, "9:00 am, Monday")
+        AddTask("B Program", TASK_CUSTOM, "", "", 1)
+        Dim log = RunTasks(Function(l) Logged(l, "OnTimedEvent: B Program"))
+        Assert.True(Logged(log, "OnTimedEvent: A Reminders"))
+        Assert.False(Logged(log, "A Reminders Next Set Time in:"))
+    End Sub
+
+    <Fact>
     Public Sub SetTimeTaskIsDueAtItsScheduledTime()
         Dim dte = Now.AddMinutes(3)
         dte = dte.Date.AddHours(dte.Hour).AddMinutes(dte.Minute)

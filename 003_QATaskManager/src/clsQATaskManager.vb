@@ -215,7 +215,7 @@ ErrorHandler:
         Dim strPopulated As String
         Dim nTaskCount As Integer
         Dim task As MIMENO.QATask
-        Dim nIndex As Integer
+        Dim nIndex As Integer = -1
         Dim strTaskName As String
         Dim strFullPath As String
         Dim strArguments As String
@@ -302,8 +302,9 @@ ErrorHandler:
         End If
 
         ' Set-time tasks are re-armed with a fresh due time after each run. The weekly period only
-        ' applies if a run does not re-arm the timer.
-        If nIndex >= 0 And lInterval <= 0 Then
+        ' applies if a run does not re-arm the timer. Alert, import, export and reminder tasks keep
+        ' polling every 60 s, as StartTasks set them, whatever their interval.
+        If nIndex >= 0 And lInterval <= 0 And Not (nTaskType = TASK_ALERT Or nTaskType = TASK_IMPORT Or nTaskType = TASK_EXPORT Or nTaskType = TASK_REMINDER) Then
             lInterval = 7 * 24 * 60 * 60 * 1000
             Dim lDueTime As Long = task.GetTaskDueTime
             If (api.bDebug()) Then
@@ -316,7 +317,7 @@ ErrorHandler:
         api.Sundry.SPCServerTic()
         Exit Sub
 ErrorHandler:
-        mabTaskRunning(nIndex) = False
+        If nIndex >= 0 Then mabTaskRunning(nIndex) = False
         Log("SPCServer::OnTimedEvent::Error: " & Err.Description, api)
     End Sub
     ''' <summary>
