@@ -105,4 +105,28 @@ Public Class DatabaseTests
         Assert.Equal(New Date(2024, 3, 4, 5, 6, 7), r.LastEditDate)
         Assert.IsType(Of Short)(r("ShowUSL"))
     End Sub
+
+    ''' <summary>A statement handed in with a DataSet runs once, through the adapter's Fill.</summary>
+    <Fact>
+    Public Sub StatementGivenWithADataSetRunsOnce()
+        Dim api = DbSetup.Api()
+        Dim strBody As String = DbSetup.Unique("E")
+        Dim strSQL As String = "INSERT INTO EventTrail (Body) VALUES ('" & strBody & "')"
+        api.PopulateDataset(strSQL, New DataSet)
+        api.ODBCs.PopulateDataset(strSQL, New DataSet)
+        api.Events.Populate()
+        Assert.Equal(2, api.Events.Cast(Of EventItem).Count(Function(x) x.strBody = strBody))
+    End Sub
+
+    <Fact>
+    Public Sub DataUploadRunsWithNoTraces()
+        Dim api = DbSetup.Api()
+        Dim nTraces As Integer = api.Sundry.TraceCount
+        DbSetup.Exec("UPDATE Sundry SET TraceCount=0")
+        Try
+            Assert.NotNull(api.GetDataUpload(New DataSet))
+        Finally
+            DbSetup.Exec("UPDATE Sundry SET TraceCount=@p0", nTraces)
+        End Try
+    End Sub
 End Class

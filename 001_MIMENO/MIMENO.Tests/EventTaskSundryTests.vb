@@ -14,6 +14,18 @@ Public Class EventTaskSundryTests
     End Sub
 
     <Fact>
+    Public Sub EventPopulateReleasesItsConnection()
+        ' Client sockets to the stand-in's port 14330 (hex 37FA) that are established (state 01).
+        Dim nOpen = Function() IO.File.ReadAllLines("/proc/net/tcp").Count(Function(l) l.Contains(":37FA 01 "))
+        Dim api As New clsQADatabase(True)
+        SqlClient.SqlConnection.ClearAllPools()
+        Dim n As Integer = nOpen()
+        ' Each load needs two at once: the list's reader and each item's field-list query.
+        For i = 1 To 3 : api.Events.Populate() : Next
+        Assert.InRange(nOpen(), 0, n + 2)
+    End Sub
+
+    <Fact>
     Public Sub TaskScheduleGivesDaysAndDueTime()
         Dim api As New clsQADatabase(True)
         Dim task As New QATask(api.Tasks)

@@ -24,4 +24,13 @@ Public Class ViewTests
         Assert.Equal(prt.Characteristics(1).Node(), node.Nodes(1).Name)
         Assert.Equal(prt.lPartID, api.GetNodeID(node.Name))
     End Sub
+
+    <Fact>
+    Public Sub FolderXmlHoldsOnlyItemElements()
+        Dim api As New clsQADatabase(True)
+        Dim prt As QAPart = DbSetup.NewPart(api)
+        Dim xml As Xml.XmlElement = api.Parts.LoadXML_Base()
+        Assert.Contains(prt.strPartName, xml.SelectNodes("Part/Name").Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText))
+        Assert.Equal(xml.SelectNodes("Part").Count, xml.ChildNodes.Count)
+    End Sub
 End Class

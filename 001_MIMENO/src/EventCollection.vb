@@ -57,10 +57,12 @@ Public Class EventCollection
             AddToCollection(EventItem)
             EventItem = Nothing
         Loop
+        reader.Close()
         PopulateEvents = True
         Exit Function
 
 L0:
+        reader.Close()
     End Function
 #End Region
 

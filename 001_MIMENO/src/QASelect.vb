@@ -273,14 +273,14 @@ ErrorGoTo:
   End Function
 
   ''' <summary>
-  ''' CInt narrows the 64-bit value; anything outside Integer range overflows and returns 0.
+  ''' Returns the full 64-bit value; a null or unreadable column returns 0.
   ''' </summary>
-  Public Function ValueInt64(ByVal nField As Integer) As Integer
+  Public Function ValueInt64(ByVal nField As Integer) As Long
     On Error GoTo ErrorGoTo
     If Me.mDB.SQLServer Then
-      Return CInt(Me.rdrSql.GetInt64(nField))
+      Return Me.rdrSql.GetInt64(nField)
     Else
-      Return CInt(Me.rdrJet.GetInt64(nField))
+      Return Me.rdrJet.GetInt64(nField)
     End If
 
     Exit Function
@@ -492,7 +492,6 @@ ErrorHandler:
       End If
       Me.cmdSql.CommandText = strSQL
       Me.cmdSql.Connection = Me.cnnSql
-      Me.cmdSql.ExecuteNonQuery()
       da = New SqlDataAdapter(Me.cmdSql)
       da.Fill(ds)
     Else
@@ -501,7 +500,6 @@ ErrorHandler:
       End If
       Me.cmdJet.CommandText = strSQL
       Me.cmdJet.Connection = Me.cnnJet
-      Me.cmdJet.ExecuteNonQuery()
       da = New OleDbDataAdapter(Me.cmdJet)
       da.Fill(ds)
     End If
@@ -534,7 +532,6 @@ ErrorHandler:
       If ds Is Nothing Then
         Me.rdrSql = Me.cmdSql.ExecuteReader
       Else
-        Me.cmdSql.ExecuteNonQuery()
         Dim da As New SqlDataAdapter(Me.cmdSql)
         da.Fill(ds)
       End If
@@ -549,7 +546,6 @@ ErrorHandler:
       If ds Is Nothing Then
         Me.rdrJet = Me.cmdJet.ExecuteReader
       Else
-        Me.cmdJet.ExecuteNonQuery()
         Dim da As New OleDbDataAdapter(Me.cmdJet)
         da.Fill(ds)
       End If

@@ -36,8 +36,8 @@ Public Class QATemplate
   Public Sub Defaults()
     On Error GoTo ErrorHandler
 
-    Me.mTable.SetValue("TraceID", 0)
-    Me.mTable.SetValue("QAType", 0)
+    Me.mTable.SetValue("QATableTrailID", 0)
+    Me.mTable.SetValue("QATableType", 0)
 
     Me.mTable.SetValue("DateTime", Now)
     Me.mTable.SetValue("Body", "")
@@ -68,7 +68,7 @@ ErrorHandler:
   Public Sub Load(ByVal lQATableID As Long)
     On Error GoTo ErrorGoTo
 
-    Me.DB.SQLSelect("QATable", "QATableID", Me.mTable.FieldArray, lQATableID)
+    Me.DB.SQLSelect("QATableTrail", "QATableTrailID", Me.mTable.FieldArray, lQATableID)
     Exit Sub
 
 ErrorGoTo:
@@ -109,7 +109,7 @@ ErrorGoTo:
       End If
     End If
 
-    Exit Function
+    Return True
 
 ErrorHandler:
     Me.DB.Log("MIMENO: Error in CharTraceRows: " & Err.Description, True)

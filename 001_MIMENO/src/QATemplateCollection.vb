@@ -45,9 +45,9 @@ Public Class QATemplateCollection
         Clear()
 
         Dim strSQL As String
-        ' An ID of 0 or less reads every Trace row; a positive ID reads at most that one.
-        strSQL = "SELECT * FROM Trace" + IIf(lEventID > 0, " WHERE TraceID=" & lEventID.ToString() & ";", ";")
-        PopulateEvents(strSQL)
+        ' An ID of 0 or less reads every QATableTrail row; a positive ID reads at most that one.
+        strSQL = "SELECT * FROM QATableTrail" + IIf(lEventID > 0, " WHERE QATableTrailID=" & lEventID.ToString() & ";", ";")
+        Populate = PopulateEvents(strSQL)
 
     End Function
 
@@ -81,11 +81,13 @@ Public Class QATemplateCollection
             template = Nothing
 
         End While
+        reader.Close()
 
         Return True
 
         ' The routine end - all errors go here
 Routine_Error:
+        reader.Close()
 
         ' Return Failure
         Return False

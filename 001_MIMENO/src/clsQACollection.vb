@@ -111,6 +111,7 @@ PopulateItems_Err:
 GetFolderName_Exit:
         Exit Function
 GetFolderName_Err:
+        If sel IsNot Nothing Then sel.Close()
         Resume GetFolderName_Exit
 
     End Function
@@ -202,6 +203,7 @@ GetParentFolderID_Err:
 GetCompanyFolders_Exit:
         Exit Function
 GetCompanyFolders_Err:
+        If sel IsNot Nothing Then sel.Close()
         ' Any error, including a failed query, gives Nothing rather than an empty Folders
         ' element.
         Resume GetCompanyFolders_Exit
@@ -259,6 +261,7 @@ GetCompanyFolders_Err:
 GetFolders_Exit:
         Exit Function
 GetFolders_Err:
+        If sel IsNot Nothing Then sel.Close()
         Resume GetFolders_Exit
 
     End Function
@@ -298,6 +301,7 @@ GetFolders_Err:
 GetFoldersSTRING_Exit:
         Exit Function
 GetFoldersSTRING_Err:
+        If sel IsNot Nothing Then sel.Close()
         Resume GetFoldersSTRING_Exit
 
     End Function
@@ -344,7 +348,7 @@ GetFoldersSTRING_Err:
         Dim xmldoc As Xml.XmlDocument
         settings = New Xml.XmlWriterSettings()
         settings.Indent = True
-        settings.IndentChars = "\t"
+        settings.IndentChars = ControlChars.Tab
         settings.OmitXmlDeclaration = False
 
         builder = New System.Text.StringBuilder()

@@ -304,7 +304,7 @@ EH:
         GetDataUpload = Nothing
 
         Dim nTraces As Integer = Me.Sundry.TraceCount
-        Dim strSQL As String = "SELECT Data.*, Part.PartName, Characteristic.CharName, [User].UserName, "
+        Dim strSQL As String = "SELECT Data.*, Part.PartName, Characteristic.CharName, [User].UserName"
         Dim strJunk As String = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) "
         strJunk += "INNER JOIN Data ON Characteristic.CharID = Data.CharID) "
         strJunk += "INNER JOIN [User] ON Data.UserID = [User].UserID) "
@@ -325,10 +325,7 @@ EH:
             If nTL < nTraces Then
                 strFrom = strFrom + "("
             End If
-            If nTL > 1 Then
-                strTL = strTL + ", "
-            End If
-            strTL = strTL + "Trace" + nTL.ToString + ".[TraceName] AS TraceName" + nTL.ToString
+            strTL = strTL + ", Trace" + nTL.ToString + ".[TraceName] AS TraceName" + nTL.ToString
             strATL = strATL + " LEFT JOIN Trace AS Trace" + nTL.ToString + " ON Data.TraceID" + nTL.ToString + " = Trace" + nTL.ToString + ".TraceID"
             If nTL < nTraces Then
                 strATL = strATL + ")"
@@ -378,6 +375,7 @@ EH:
         l.Close()
         Exit Function
 EH:
+        If l IsNot Nothing Then l.Close()
         DB.dm("clsQADatabase::PopulateDataset::Error: " + Err.Description + vbCrLf + "SQL: " + strSQL, True)
     End Function
     '------------------------------------------------------------------- Debugger

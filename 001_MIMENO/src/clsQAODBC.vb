@@ -429,7 +429,7 @@ GetNextScheduleDateExit:
         For Each f As QAField In mTable.FieldArray
             Dim strField As String = f.strField
             Dim xn As Xml.XmlNode = xmlEl.SelectSingleNode(strField)
-            If xn IsNot Nothing Then Me(strField) = xn.InnerXml
+            If xn IsNot Nothing Then Me(strField) = xn.InnerText
         Next
 
         Return True
@@ -509,12 +509,12 @@ Public Class QAOdbc
         End Set
     End Property
     ''' <summary>
-    ''' Only a stored value equal to integer 1 reads as True.
+    ''' A stored integer 1 or Boolean True reads as True.
     ''' </summary>
     Public Property bFSWDelete() As Boolean
         Get
             Dim bValue As Boolean
-            If ValueInt(STR_FIELD_FSWDELETE) = 1 Then
+            If ValueInt(STR_FIELD_FSWDELETE) = 1 Or ValueBoolean(STR_FIELD_FSWDELETE) Then
                 bValue = True
             Else
                 bValue = False
@@ -604,10 +604,10 @@ GetPartIDCharIDExit:
         Return boolValue
     End Function
     ''' <summary>
-    ''' Runs ImportData now and also arms a one-shot timer that runs it again after 10000 ms on a
-    ''' thread-pool thread. The second run only takes rows newer than the LastImportDate saved by
-    ''' the first. It returns -1 only if an error occurs here; otherwise it returns ImportData's
-    ''' result.
+    ''' Runs ImportData now and, once it has finished, arms a one-shot timer that runs it again
+    ''' 10000 ms later on a thread-pool thread. The second run only takes rows newer than the
+    ''' LastImportDate saved by the first. It returns -1 only if an error occurs here; otherwise it
+    ''' returns ImportData's result.
     ''' </summary>
     Public Function ImportNewData() As Integer
         On Error GoTo ImportNewDataExit
@@ -616,8 +616,9 @@ GetPartIDCharIDExit:
         ' start trigger thread so that import occurs from the stack top
         Dim lWait As Integer = 10000
         Dim tcb As New TimerCallback(AddressOf OnImportNow)
+        nResult = ImportData()
         mTimer = New Threading.Timer(tcb, ID, lWait, 0)
-        Return ImportData()
+        Return nResult
 ImportNewDataExit:
         Return -1
 
@@ -720,7 +721,7 @@ OnImportExit:
             ' missing.
             Dim dValue1 As Double = 2.225074E-308
             Dim dValue2 As Double = 2.225074E-308
-            Dim strIdentifier As Integer
+            Dim strIdentifier As String
             If nIdentifierCol >= 0 Then strIdentifier = sel.Value(nIdentifierCol)
             If nDateCol >= 0 Then dt = sel.ValueDateTime(nDateCol)
             If nTimeCol >= 0 Then
@@ -802,8 +803,8 @@ ImportDataExit:
 
         For Each strTraceName In arrTraceField
             strTraceName = strTraceName.Trim()
-            If (Len(strTraceName) > 0) Then nTraceCol = qas.FieldIndex(strTraceName)
-            If (nTraceCol > 0) Then
+            If (Len(strTraceName) > 0) Then nTraceCol = qas.FieldIndex(strTraceName) Else nTraceCol = -1
+            If (nTraceCol >= 0) Then
                 strTraceValue = qas.Value(nTraceCol)
                 nTraceID = DB.GetTraceIDFromName(strTraceName)
                 ' A trace is added only when the characteristic has a slot for that trace ID.
