@@ -23,6 +23,27 @@ Public Class DataTests
         Assert.False(c.Data.GetNextRow())
     End Sub
 
+    ''' <summary>Trace links give their connections back, so repeated calls reuse a few pooled sockets.</summary>
+    <Fact>
+    Public Sub LinkingTracesGivesBackItsConnections()
+        Dim api = DbSetup.Api()
+        api.strSQLServer &= ";Application Name=" & DbSetup.Unique("A")   ' a pool of its own
+        Dim c = DbSetup.NewPart(api, "X").Characteristics(0)
+        Dim t = DbSetup.NewTrace(api)
+        Dim nBefore = SqlSockets()
+        For i = 1 To 3
+            Assert.True(c.AddData(CStr(i), "2024-01-03 1" & i & ":00:00", New ArrayList From {New clsDataTrace(t.lTraceID, "L")}))
+            Assert.Equal(i + 1, c.GetSlot(DbSetup.NewTrace(api).lTraceID, True))
+        Next
+        Assert.InRange(SqlSockets() - nBefore, 0, 2)
+    End Sub
+
+    Private Shared Function SqlSockets() As Integer
+        Dim nPort = CInt(Configuration.ConfigurationManager.AppSettings("SQLServer").Split(","c)(1))
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(
+            Function(x) x.RemoteEndPoint.Port = nPort AndAlso x.State = Net.NetworkInformation.TcpState.Established)
+    End Function
+
     <Fact>
     Public Sub DuplicateDataFindsTheSamePointOnly()
         Dim api = DbSetup.Api()
@@ -62,6 +83,23 @@ Public Class DataTests
         Assert.Equal({1.0, 2.0, 3.0}, {c.Data(0), c.Data(1), c.Data(2)})
         Assert.True(c.Data.GetNextRow())
         Assert.Equal(7.0, c.Data(0))
+        ' The last subgroup ends with the reader, and a DataSet row holds one value.
+        Assert.Equal(1, c.Data.nValueCount)
+        Assert.True(c.Data.PopulateDataset())
+        Assert.Equal(1, c.Data.nValueCount)
+    End Sub
+
+    ''' <summary>A date before the first region's start belongs to the first region.</summary>
+    <Fact>
+    Public Sub DateBeforeTheRegionsFallsInTheFirst()
+        Dim p = DbSetup.NewPart(DbSetup.Api(), "X")
+        Dim c = p.Characteristics(0)
+        For nMonth = 1 To 2
+            DbSetup.Exec("INSERT INTO CharRegions (CharID, Date1, Date2) VALUES (@p0, @p1, @p2)", c.ID, New Date(2024, nMonth, 1), New Date(2024, nMonth, 28))
+        Next
+        c = p.Characteristics.Populate(CInt(c.ID))
+        Assert.Equal(0, c.GetRegionIndex(New Date(2023, 12, 1)))
+        Assert.Equal(1, c.GetRegionIndex(New Date(2024, 2, 10)))
     End Sub
 
     ''' <summary>The formula characteristic (CharDataID -1) is worked out from its equation with NCalc.</summary>
@@ -115,6 +153,18 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub PartDataKeepsEveryTime()
+        Dim p = DbSetup.NewPart(DbSetup.Api(), "A")
+        For i = 0 To 101
+            DbSetup.Exec("INSERT INTO Data (CharID, [DateTime], Value) VALUES (@p0, @p1, @p2)", p.Characteristics(0).ID, New Date(2024, 5, 1).AddMinutes(i), i)
+        Next
+        Dim ds As New DataSet
+        Assert.True(p.Data.GetDataset(ds))
+        Assert.Equal(102, ds.Tables(0).Rows.Count)
+        Assert.Equal(101.0, ds.Tables(0).Rows(101)("A"))
+    End Sub
+
+    <Fact>
     Public Sub ImportsPCDMISReports()
         Dim api = DbSetup.Api()
         Dim strPart = DbSetup.Unique("P"), strTrace = DbSetup.Unique("T")
@@ -143,5 +193,14 @@ Public Class DataTests
         For Each strExt In {".1", ".002"}
             IO.File.Delete(IO.Path.ChangeExtension(strFile, strExt))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub FailedPCDMISImportReleasesTheFile()
+        Dim strFile = IO.Path.Combine(IO.Path.GetTempPath(), DbSetup.Unique("pcd") & ".txt")
+        IO.File.WriteAllLines(strFile, {"FILE: " & DbSetup.Unique("P") & " x 2024-01-02 10:00:00", "DIM2: D1 10.0"})
+        Assert.False(DbSetup.Api().ImportPCDMIS(strFile))
+        IO.File.WriteAllText(strFile, "")   ' a file still open for reading refuses writers
+        IO.File.Delete(strFile)
     End Sub
 End Class

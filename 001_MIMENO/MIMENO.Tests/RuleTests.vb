@@ -54,6 +54,19 @@ Public Class RuleTests
         Assert.Equal(strExpected, New clsQADatabase(True).ModifyRegionalDate(strDate))
     End Sub
 
+    <Fact>
+    Public Sub LimitIsWrittenWithAPointUnderACommaCulture()
+        Dim p = DbSetup.NewPart(DbSetup.Api(), "X")
+        Dim ci = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            p.Characteristics(0).UpdateUSL(10.5)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ci
+        End Try
+        Assert.Equal(10.5, p.Characteristics.Populate(CInt(p.Characteristics(0).ID)).dUSL)
+    End Sub
+
     <Theory>
     <InlineData("CHAR-5", "CHAR", -5)>
     <InlineData("ANYS", "ANYS", 0)>

@@ -200,7 +200,7 @@ L0:
         On Error GoTo L0
         UpdateUSL = False
 
-        Dim strSQL As String = "UPDATE [Characteristic] SET USL=" & dUSL.ToString & " WHERE CharID=" & lCharID.ToString
+        Dim strSQL As String = "UPDATE [Characteristic] SET USL=" & dUSL.ToString(Globalization.CultureInfo.InvariantCulture) & " WHERE CharID=" & lCharID.ToString
         DB.Update(strSQL)
 
         Return True
@@ -212,7 +212,7 @@ L0:
         On Error GoTo L0
         UpdateLSL = False
 
-        Dim strSQL As String = "UPDATE [Characteristic] SET LSL=" & dLSL.ToString & " WHERE CharID=" & lCharID.ToString
+        Dim strSQL As String = "UPDATE [Characteristic] SET LSL=" & dLSL.ToString(Globalization.CultureInfo.InvariantCulture) & " WHERE CharID=" & lCharID.ToString
         DB.Update(strSQL)
 
         Return True
@@ -224,7 +224,7 @@ L0:
         On Error GoTo L0
         UpdateTarget = False
 
-        Dim strSQL As String = "UPDATE [Characteristic] SET Target=" & dTarget.ToString & " WHERE CharID=" & lCharID.ToString
+        Dim strSQL As String = "UPDATE [Characteristic] SET Target=" & dTarget.ToString(Globalization.CultureInfo.InvariantCulture) & " WHERE CharID=" & lCharID.ToString
         DB.Update(strSQL)
 
         Return True
@@ -307,7 +307,7 @@ L0:
 
             Next
             If dteDate < maRegions(0).dteDate1 Then
-                GetRegionIndex = 1
+                GetRegionIndex = 0
             End If
         End If
         Exit Function
@@ -1339,6 +1339,7 @@ L0:
         Return True
 L0:
         DB.Log("Error in clsQAChar::AddData: " & Err.Description, True, 1)
+        If AdoDBConn IsNot Nothing Then AdoDBConn.Close()
 
 
     End Function
@@ -1497,6 +1498,7 @@ L0:
 
 L0:
         DB.Log("MIMENO: Error in AddDataSQL: " & Err.Description, True, 1)
+        If cnn IsNot Nothing Then cnn.Close()
 
     End Function
 
@@ -1600,9 +1602,13 @@ L0:
             End If
         Next
 
+        If AdoDBConn IsNot Nothing Then AdoDBConn.Close()
+        If cnnSql IsNot Nothing Then cnnSql.Close()
         Exit Function
 L0:
         DB.Log("MIMENO: Error in AddTraceToChar: " & Err.Description, True, 1)
+        If AdoDBConn IsNot Nothing Then AdoDBConn.Close()
+        If cnnSql IsNot Nothing Then cnnSql.Close()
 
     End Function
 
@@ -1619,6 +1625,7 @@ L0:
         If rs.Read Then
             GetNextCharSlot = rs.Value("Slot") + 1
         End If
+        rs.Close()
         Exit Function
 L0:
     End Function
@@ -1680,9 +1687,11 @@ L0:
 
         Next
 
+        cnn.Close()
         Exit Sub
 L0:
         DB.Log("MIMENO: Error in AddTraceToCharSQL: " & Err.Description, True, 1)
+        If cnn IsNot Nothing Then cnn.Close()
 
     End Sub
 

@@ -227,6 +227,7 @@ PopulateDataset_Err:
         On Error GoTo PopulateQAS_Err
         PopulateQAS = False
         mbEOF = False
+        mbSkipRead = False
         strSQL = mChar.GetDataSQL
         If mQAS Is Nothing Then mQAS = New QASelect(DB)
         mQAS.Execute(strSQL)
@@ -331,8 +332,9 @@ GetNextRow_Err:
                 End If
             Next nR
 
-            ' In DataSet mode each row holds one value, so only mdValue(0) is filled. A value
-            ' that is not numeric leaves 0.
+            ' In DataSet mode each row holds one value, so only mdValue(0) is filled and the array
+            ' is trimmed to UBound 1. A value that is not numeric leaves 0.
+            ReDim Preserve mdValue(1)
             If IsNumeric(Me.mDS.Tables(0).Rows(mnDataRow).Item(nColumn_Value)) Then
                 mdValue(0) = CDbl(Me.mDS.Tables(0).Rows(mnDataRow).Item(nColumn_Value))
             End If
@@ -361,9 +363,10 @@ GetNextRow_Err:
 
                 If (nRow > 0) Then
                     Dim bResultRead = mQAS.Read
-                    ' If the reader runs out, the subgroup ends early. The array keeps its
-                    ' full size and unfilled slots hold 0.
+                    ' If the reader runs out, the subgroup ends early and the array is trimmed
+                    ' to the nRow values read.
                     If Not bResultRead Then
+                        ReDim Preserve mdValue(nRow)
                         Exit For
                     End If
                 End If

@@ -79,8 +79,8 @@ Friend Class QAField
     End Function
     ''' <summary>
     ''' vValue must be set, since ToString is called on it. The second Select overrides the first:
-    ''' Date and DateTime end up as #value#, while other date types keep the quoted form. Text
-    ''' doubles quotes, so it's becomes 'it''s'.
+    ''' Date and DateTime end up as #yyyy-MM-dd HH:mm:ss# in any culture, while other date types
+    ''' keep the quoted form. Text doubles quotes, so it's becomes 'it''s'.
     ''' </summary>
     Public Function WrapValue() As String
         WrapValue = vValue.ToString()
@@ -100,7 +100,7 @@ Friend Class QAField
             Case SqlDbType.VarChar
                 WrapValue = "'" + vValue.ToString.Trim.Replace("'", "''") + "'"
             Case SqlDbType.DateTime, SqlDbType.Date
-                WrapValue = "#" + vValue.ToString.Trim + "#"
+                WrapValue = "#" + String.Format(Globalization.CultureInfo.InvariantCulture, "{0:yyyy-MM-dd HH:mm:ss}", vValue).Trim + "#"
         End Select
     End Function
     ''' <summary>

@@ -100,9 +100,9 @@ Public Class QAMultiData
             GetNextDateRow(dteMin)
 
             nRow += 1
-            ' At most 101 rows are built, Row 0 to 100.
-            If nRow > 100 Then
-                ' TEMPORARY BREAK
+            ' A series that failed to load never reaches EOF and has no time, so once no series
+            ' has a pending time no pass can advance and the merge ends.
+            If dteMin = Date.MaxValue Then
                 Exit While
             End If
         End While
@@ -168,7 +168,7 @@ L0:
                 nFoundCol += 2 ' add offset from row and datetime fields
                 Dim strReplacement As String = ""
                 If IsNumeric(row(nFoundCol)) Then
-                    strReplacement = row(nFoundCol).ToString
+                    strReplacement = Convert.ToString(row(nFoundCol), Globalization.CultureInfo.InvariantCulture)
                     Dim valueFromTable As Double = row(nFoundCol)
                     ' Replaces from the "C" through nLast, the last digit of the ID.
                     newEq = Left(newEq, nLoc1 - 1) & strReplacement & Right(newEq, Len(newEq) - nLast)

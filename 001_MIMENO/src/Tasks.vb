@@ -344,7 +344,7 @@ L_Error:
       Return "True"
 
 L_Error:
-      reader.Close()
+      If reader IsNot Nothing Then reader.Close()
       Return Err.Description
 
    End Function

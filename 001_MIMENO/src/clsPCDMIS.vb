@@ -89,6 +89,7 @@ Public Class clsPCDMIS
                 strPCDMIS = arrayTokens(1)
                 ' Layout is "FILE: part x date time [extra]". A FILE: line with fewer than five
                 ' tokens raises an error and ends the import.
+                strTimeString = ""
                 If IsDate(arrayTokens(3)) Then
                     strTimeString = arrayTokens(3)
                 End If
@@ -162,9 +163,9 @@ Public Class clsPCDMIS
                         oChar.lPartID = cPart.lPartID
                         oChar.strCharName = sName
                         oChar.dTarget = CDbl(sNominalValue)
-                        ' With both tolerances missing, the two markers are equal, so no limits
-                        ' are assigned.
-                        If CDbl(sULValue) > CDbl(sLLValue) Then
+                        ' Limits are assigned only when both tolerances are given, since a missing
+                        ' one leaves its marker in place of a limit.
+                        If IsNumeric(sNominal) And IsNumeric(sLSL) And CDbl(sULValue) > CDbl(sLLValue) Then
                             oChar.dUSL = CDbl(sULValue)
                             oChar.dLSL = CDbl(sLLValue)
                         End If
@@ -240,9 +241,7 @@ Public Class clsPCDMIS
 
         strOldExtension = GetExtension(strFileLocation)
         strNewExtension = GetNewExtension(strFileLocation)
-        ' Replace acts on every occurrence of the extension text anywhere in the path, not only at
-        ' its end.
-        strNewFileLocation = strFileLocation.Replace(strOldExtension, strNewExtension)
+        strNewFileLocation = IO.Path.ChangeExtension(strFileLocation, strNewExtension)
 
         IO.File.Move(strFileLocation, strNewFileLocation)
         DB.Log("PCDMIS: Old File Name: " & strFileLocation, True, 1)
@@ -251,6 +250,7 @@ Public Class clsPCDMIS
         Return True
 EH:
         DB.Log("Error In Import: " & Err.Description, True, 1)
+        If objStreamReader IsNot Nothing Then objStreamReader.Close()
         Return bReturn
     End Function
 
@@ -277,12 +277,12 @@ EH:
         Dim strNewExtension As String = Format(i, "000")
 
         Dim strFutureFileName As String
-        strFutureFileName = strFile.Replace(strOldExtension, "." & i)
+        strFutureFileName = IO.Path.ChangeExtension(strFile, "." & i)
 
         Do While IO.File.Exists(strFutureFileName)
             i = i + 1
             strNewExtension = Format(i, "000")
-            strFutureFileName = strFile.Replace(strOldExtension, "." & strNewExtension)
+            strFutureFileName = IO.Path.ChangeExtension(strFile, "." & strNewExtension)
         Loop
 
         strNewExtension = GetExtension(strFutureFileName)
