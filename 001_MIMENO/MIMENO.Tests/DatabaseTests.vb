@@ -73,6 +73,11 @@ Public Class DatabaseTests
         api.strSQLServer = "127.0.0.1,1;Connect Timeout=1"
         Assert.False(api.CheckDatabaseConnection(strError))
         Assert.NotEqual("", strError)
+
+        ' A failed load is logged (Debug is 1) and returns: the log's own failed write is not logged again.
+        Dim load = Threading.Tasks.Task.Run(Function() api.Parts.Populate(DbSetup.Unique("P")))
+        Assert.True(load.Wait(60000))
+        Assert.Null(load.Result)
     End Sub
 
     <Fact>

@@ -1061,14 +1061,20 @@ L0:
     '----------------------------------------------------------------------------------
     ' Adds an event item to the database event collection
     '----------------------------------------------------------------------------------
+    ' Set while this thread writes an event, so a failure that the write itself logs is not
+    ' written again (with the database gone, that would recurse until the stack overflows).
+    <ThreadStatic> Private Shared mbLoggingEvent As Boolean
     Private Sub LogEventToDatabase(ByVal str As String)
         ' Adds the message to mroot.Events. Any error, including mroot not being set, is ignored
         ' so logging cannot fail the caller.
+        If mbLoggingEvent Then Exit Sub
+        mbLoggingEvent = True
         On Error GoTo L0
         Dim oEvent As EventItem = New EventItem(mroot.Events)
         oEvent.strBody = str
         mroot.Events.Add(oEvent)
 L0:
+        mbLoggingEvent = False
     End Sub
 
     '----------------------------------------------------------------------------------
