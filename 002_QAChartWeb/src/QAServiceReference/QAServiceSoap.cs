@@ -1,12 +1,12 @@
 #pragma warning disable 1591
 
-namespace QAChartWeb.ServiceReference1 {
+namespace QAChartWeb.QAServiceReference {
     using System.Data;
     using System.Web.Services;
     using System.Xml.Serialization;
     
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")]
-    [System.ServiceModel.ServiceContractAttribute(Namespace = "http://www.lantelin.example/", ConfigurationName = "ServiceReference1.QAServiceSoap")]
+    [System.ServiceModel.ServiceContractAttribute(Namespace = "http://www.lantelin.example/", ConfigurationName = "QAServiceReference.QAServiceSoap")]
     public interface QAServiceSoap {
         
         [System.ServiceModel.OperationContractAttribute(Action="http://www.lantelin.example/ServiceCheck", ReplyAction="*")]

@@ -1,4 +1,4 @@
-namespace QAChartWeb.ServiceReference1
+namespace QAChartWeb.QAServiceReference
 {
     
     
