@@ -62,9 +62,9 @@ namespace QAChartWeb
         /// </summary>
         protected void btnSave_Click(object sender, EventArgs e)
         {
-            System.Web.UI.WebControls.Button refreshBtn = sender as Button;
+            System.Web.UI.WebControls.Button saveBtn = sender as Button;
 
-            if (refreshBtn.CommandName == "SaveAnalysis")
+            if (saveBtn.CommandName == "SaveAnalysis")
             {
                 string strID = txtAnalysisID.Value;
                 int lID = 0;

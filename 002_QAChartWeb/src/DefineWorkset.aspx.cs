@@ -60,9 +60,9 @@ namespace QAChartWeb
         /// </summary>
         protected void btnSave_Click(object sender, EventArgs e)
         {
-            System.Web.UI.WebControls.Button refreshBtn = sender as Button;
+            System.Web.UI.WebControls.Button saveBtn = sender as Button;
 
-            if (refreshBtn.CommandName == "SaveWorkset")
+            if (saveBtn.CommandName == "SaveWorkset")
             {
                 string strID = txtWorksetID.Value;
                 int lID = 0;
