@@ -96,9 +96,9 @@ namespace QAChartWeb
                     Panel_Priv.Visible = false;
                     Panel_Work.Visible = true;
 
-                    MIMENO.clsQADatabase api2 = new clsQADatabase(false);
-                    api2.GetDatabaseFromConfig();
-                    api2.Worksets.Populate(lValue);
+                    MIMENO.clsQADatabase api = new clsQADatabase(false);
+                    api.GetDatabaseFromConfig();
+                    api.Worksets.Populate(lValue);
 
                     break;
             }
@@ -193,11 +193,11 @@ namespace QAChartWeb
             // Get Users
             //******************************************************************
             long lPrivID = 0;
-            MIMENO.clsQADatabase api2 = new MIMENO.clsQADatabase(false);
-            api2.GetDatabaseFromConfig();
-            if (api2.Users.Populate(lID))
+            MIMENO.clsQADatabase api = new MIMENO.clsQADatabase(false);
+            api.GetDatabaseFromConfig();
+            if (api.Users.Populate(lID))
             {
-                MIMENO.QAUser user = api2.Users[0];
+                MIMENO.QAUser user = api.Users[0];
                 string strName = user.UserName;
                 txtName.Value = strName;
                 // A fixed mask is shown; the stored password is never put on the page.
@@ -216,8 +216,8 @@ namespace QAChartWeb
             // Cleared first so repeated refreshes do not add the privileges again.
             PrivList.Items.Clear();
 
-            api2.Privileges.Populate();
-            foreach (QAPriv priv in api2.Privileges)
+            api.Privileges.Populate();
+            foreach (QAPriv priv in api.Privileges)
             {
                 PrivList.Items.Add(priv.Name);
 
