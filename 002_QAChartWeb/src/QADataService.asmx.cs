@@ -164,16 +164,16 @@ namespace QAChartWeb
             for (int iTable = 0; iTable < iTableCount; iTable++)
             {
                 DataTable MyTable = custDS.Tables[iTable];
-                int mcol = MyTable.Columns.Count;
-                int drow = MyTable.Rows.Count;
+                int iColumnCount = MyTable.Columns.Count;
+                int iRowCount = MyTable.Rows.Count;
 
-                for (int i = 0; i < mcol; i++)
+                for (int i = 0; i < iColumnCount; i++)
                 {
                     DataColumn MyColumn = MyTable.Columns[i];
                     Type MyDataType = MyColumn.DataType;
                     String MyName = MyColumn.ColumnName;
 
-                    for (int j = 0; j < drow; j++)
+                    for (int j = 0; j < iRowCount; j++)
                     {
                         DataRow r = MyTable.Rows[j];
 
