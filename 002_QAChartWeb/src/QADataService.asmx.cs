@@ -157,9 +157,7 @@ namespace QAChartWeb
         [WebMethod(Description = "Updates Northwind Customers", EnableSession=false)]
         public DataSet UpdateCustomers(DataSet custDS)
         {
-            string Tables = custDS.Tables.Count.ToString();
-
-            int iTableCount = Convert.ToInt32(Tables);
+            int iTableCount = custDS.Tables.Count;
 
             for (int iTable = 0; iTable < iTableCount; iTable++)
             {
@@ -501,8 +499,7 @@ namespace QAChartWeb
 
         private string GetConfig(string strKey)
         {
-            string strValue = System.Configuration.ConfigurationManager.AppSettings.Get(strKey) ?? "";
-            return strValue;
+            return System.Configuration.ConfigurationManager.AppSettings.Get(strKey) ?? "";
         }
 
 

@@ -140,8 +140,7 @@ namespace QAChartWeb
       /// </summary>
       public bool PopulateNode(TreeNodeEventArgs e)
       {
-         TreeNode node = e.Node;
-         return PopulateNode(node);
+         return PopulateNode(e.Node);
       }
 
       /// <summary>

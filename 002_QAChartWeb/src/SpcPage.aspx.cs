@@ -66,8 +66,7 @@ namespace QAChartWeb
         public static string GetDatabaseVersion()
         {
             // A fixed string returned to the client, not read from the database.
-            string strVersion = "3.43 (051)";
-            return strVersion;
+            return "3.43 (051)";
         }
 
         protected void TreeView1_SelectedNodeChanged(object sender, EventArgs e)
@@ -136,13 +135,12 @@ namespace QAChartWeb
                 string strID = txtID.Value;
                 int lID = 0;
                 if (!int.TryParse(strID, out lID)) return;
-                int lUserID = int.Parse(strID);
 
                 MIMENO.clsQADatabase api = new clsQADatabase(false);
                 api.GetDatabaseFromConfig();
                 // False when no user has this ID; the user is then neither saved nor renamed in
                 // the tree.
-                if (api.Users.Populate(lUserID))
+                if (api.Users.Populate(lID))
                 {
                     string strOldName = api.Users[0].UserName;
 
