@@ -227,18 +227,18 @@ namespace QAChartWeb
             // ****************************
             w.WriteStartElement("SystemCheck");
 
-            w.WriteElementString("IIS_SERVER", Server.MachineName.ToString());
+            w.WriteElementString("IIS_SERVER", Server.MachineName);
             w.WriteElementString("SQL_SERVER", api.strSQLServer.ToString());
             w.WriteElementString("SQL_DATABASE", api.strSQLDatabase.ToString());
 
             w.WriteElementString("Connection", bConnected.ToString() + strMessage);
 
-            w.WriteElementString("Version", strAppVer.ToString());
-            w.WriteElementString("TraceCount", strTraceCount.ToString());
+            w.WriteElementString("Version", strAppVer);
+            w.WriteElementString("TraceCount", strTraceCount);
             w.WriteElementString("PartPopulate", bPartPopulated.ToString());
             w.WriteElementString("UserCount", UserCount.ToString());
             w.WriteElementString("PartCount", PartCount.ToString());
-            w.WriteElementString("WriteTest", strWriteTest.ToString());
+            w.WriteElementString("WriteTest", strWriteTest);
             w.WriteEndElement();
 
             w.WriteEndDocument();
@@ -539,7 +539,7 @@ namespace QAChartWeb
             strFileNameShort = strFileNameShort.Substring(0, iExtensionIndex) + ".jpg";
 
             string strURL = System.Web.HttpContext.Current.Request.Url.AbsoluteUri;
-            string subURL = System.Web.HttpContext.Current.Request.Url.AbsolutePath.ToString();
+            string subURL = System.Web.HttpContext.Current.Request.Url.AbsolutePath;
 
             int iIndex = strURL.IndexOf(subURL);
 
@@ -565,7 +565,7 @@ namespace QAChartWeb
             strFileNameShort = strFileNameShort.Substring(0, iExtensionIndex) + ".jpg";
 
             string strURL = System.Web.HttpContext.Current.Request.Url.AbsoluteUri;
-            string subURL = System.Web.HttpContext.Current.Request.Url.AbsolutePath.ToString();
+            string subURL = System.Web.HttpContext.Current.Request.Url.AbsolutePath;
 
             int iIndex = strURL.IndexOf(subURL);
 
