@@ -128,7 +128,7 @@ public class clsDBSupport
         string strValue;
         try 
         {
-                strValue = System.Configuration.ConfigurationManager.AppSettings.Get(strKey);       // Data Source (Access, SQLServer, SQLExpress, SQL2005, SQL2008, SQL2010)        
+                strValue = System.Configuration.ConfigurationManager.AppSettings.Get(strKey);
                 if (strValue == null)
                 {
                     strValue = "";
