@@ -59,7 +59,7 @@ Partial Public Class clsQATaskManager
         If api.CheckDatabaseConnection(strMessage) = True Then
             mnDebug = api.nDebug
             strMessage = "Connection to Database Successful" & vbCrLf
-            If (api.nDataSource = 0) Then
+            If (api.nDataSource = QAConstants.vistaDataSource.vMSAccess) Then
                 strMessage = strMessage & "MDB: " & api.strAccessDatabase & vbCrLf
             Else
                 strMessage = strMessage & "SQLServer: " & api.strSQLServer & vbCrLf

@@ -79,7 +79,7 @@ ErrHandler:     mMgr.Log("SPCServer::clsUpload::DisplayRecords::Error: " & Err.D
         Dim db As String = " Database: "
         ' An nDataSource of 0 logs the Access file. Any other value logs the SQL Server name and
         ' database.
-        If api.nDataSource = 0 Then
+        If api.nDataSource = QAConstants.vistaDataSource.vMSAccess Then
             db &= " (" & api.strAccessDatabase & ")"
         Else
             db &= " (" & api.strSQLServer & " - " & api.strSQLDatabase & ")"
