@@ -197,11 +197,9 @@ ErrorHandler:
         Get
             On Error GoTo ErrorHandler
             Dim api As New MIMENO.clsQADatabase(False)
-            Dim strDBText As String
 
             If (api.GetDatabaseFromConfig = True) Then
-                strDBText = api.GetDBText
-                Return strDBText
+                Return api.GetDBText
             Else
                 Return "Database Not Found in Config File"
             End If
@@ -502,10 +500,8 @@ ErrorHandler:
         Return bRunning
     End Function
     Private Function IsCOMTask(ByVal nTaskType As Integer) As Boolean
-        Dim bCom As Boolean
         ' Alerts and Excel exports are the tasks counted as COM tasks by COMTaskRunning.
-        bCom = (nTaskType = TASK_ALERT Or nTaskType = TASK_EXPORT)
-        Return bCom
+        Return (nTaskType = TASK_ALERT Or nTaskType = TASK_EXPORT)
     End Function
     Private Function StartProcess(ByVal strEXE As String, ByVal strArgs As String) As Boolean
         Dim bConnection As Boolean
