@@ -20,13 +20,13 @@ Friend Class clsUpload
     Private Function RecordCount(ByRef ds As DataSet)
         On Error GoTo ErrHandler
         If ds Is Nothing Then Return 0
-        Dim l As Integer = 0
+        Dim nRecords As Integer = 0
         Dim dt As DataTable
 
         For Each dt In ds.Tables
-            l += dt.Rows.Count
+            nRecords += dt.Rows.Count
         Next
-        Return l
+        Return nRecords
 
         Exit Function
 ErrHandler:     mMgr.Log("SPCServer::clsUpload::RecordCount::Error: " & Err.Description, Nothing, 0)
@@ -100,8 +100,8 @@ ErrHandler:     mMgr.Log("SPCServer::clsUpload::DisplayRecords::Error: " & Err.D
         ' the handler, so nothing is uploaded.
         If api.bDebug = True Then
             ' run a quick serviceCheck
-            Dim p As String = sv.ServiceCheck
-            mMgr.Log("Web Service Response:" & vbCrLf & p, Nothing, 0)
+            Dim strResponse As String = sv.ServiceCheck
+            mMgr.Log("Web Service Response:" & vbCrLf & strResponse, Nothing, 0)
         End If
 
         Dim strPrivs As String = ""
@@ -179,8 +179,8 @@ ErrHandler:     mMgr.Log("SPCServer::clsUpload::Upload::Error: " & Err.Descripti
 
         If api.bDebug = True Then
             ' run a quick serviceCheck
-            Dim p As String = sv.ServiceCheck
-            mMgr.Log("Web Service Response:" & vbCrLf & p, Nothing, 0)
+            Dim strResponse As String = sv.ServiceCheck
+            mMgr.Log("Web Service Response:" & vbCrLf & strResponse, Nothing, 0)
         End If
 
         ' privs---------------------------------------
@@ -310,8 +310,8 @@ ErrHandler:     mMgr.Log("SPCServer::clsUpload::UploadUsers::Error: " & Err.Desc
 
         If api.bDebug = True Then
             ' run a quick serviceCheck
-            Dim p As String = sv.ServiceCheck
-            mMgr.Log("Web Service Response:" & vbCrLf & p, Nothing, 0)
+            Dim strResponse As String = sv.ServiceCheck
+            mMgr.Log("Web Service Response:" & vbCrLf & strResponse, Nothing, 0)
         End If
 
         ' This overload returns whatever the shared-instance overload returns, including False
@@ -376,8 +376,8 @@ ErrHandler:     mMgr.Log("SPCServer::clsUpload::UploadTraces::Error: " & Err.Des
 
         If api.bDebug = True Then
             ' run a quick serviceCheck
-            Dim p As String = sv.ServiceCheck
-            mMgr.Log("Web Service Response:" & vbCrLf & p, Nothing, 0)
+            Dim strResponse As String = sv.ServiceCheck
+            mMgr.Log("Web Service Response:" & vbCrLf & strResponse, Nothing, 0)
         End If
 
         Return UploadTraces(api, sv, strTraces)
@@ -405,8 +405,8 @@ ErrHandler:     mMgr.Log("SPCServer::clsUpload::UploadTraces::Error: " & Err.Des
 
         If api.bDebug = True Then
             ' run a quick serviceCheck
-            Dim p As String = sv.ServiceCheck
-            mMgr.Log("Web Service Response:" & vbCrLf & p, Nothing, 0)
+            Dim strResponse As String = sv.ServiceCheck
+            mMgr.Log("Web Service Response:" & vbCrLf & strResponse, Nothing, 0)
         End If
 
         Return UploadParts(api, sv, strParts)
@@ -474,8 +474,8 @@ ErrHandler:     mMgr.Log("SPCServer::clsUpload::UploadParts::Error: " & Err.Desc
 
         If api.bDebug = True Then
             ' run a quick serviceCheck
-            Dim p As String = sv.ServiceCheck
-            mMgr.Log("Web Service Response:" & vbCrLf & p, Nothing, 0)
+            Dim strResponse As String = sv.ServiceCheck
+            mMgr.Log("Web Service Response:" & vbCrLf & strResponse, Nothing, 0)
         End If
 
         Return UploadChars(api, sv, strChars)
@@ -548,8 +548,8 @@ ErrHandler:     mMgr.Log("SPCServer::clsUpload::UploadChars::Error: " & Err.Desc
 
         If api.bDebug = True Then
             ' run a quick serviceCheck
-            Dim p As String = sv.ServiceCheck
-            mMgr.Log("Web Service Response:" & vbCrLf & p, Nothing, 0)
+            Dim strResponse As String = sv.ServiceCheck
+            mMgr.Log("Web Service Response:" & vbCrLf & strResponse, Nothing, 0)
         End If
 
         Return UploadData(api, sv, strData, lCharID)
