@@ -15,7 +15,7 @@ Partial Public Class QAAnalysis
     ''' </summary>
     Public Overrides Function Node() As String
         On Error GoTo Node_Err
-        Node = "ANYS" & ID.ToString
+        Node = TREE_ANYS & ID.ToString
         Exit Function
 Node_Err:
     End Function

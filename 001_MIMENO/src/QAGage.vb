@@ -22,7 +22,7 @@ Public Class QAGage
     Public Overrides Function Node() As String
         On Error GoTo L0
 
-        Return "GAGE" & ID.ToString
+        Return TREE_GAGE & ID.ToString
 L0:
     End Function
 
@@ -64,10 +64,10 @@ L0:
 
     Public Property Serial() As String
         Get
-            Return CStr(Me("MfgSerialNo"))
+            Return CStr(Me(STR_FIELD_SERIAL))
         End Get
         Set(ByVal Value As String)
-            Me("MfgSerialNo") = Value
+            Me(STR_FIELD_SERIAL) = Value
         End Set
     End Property
 

@@ -90,8 +90,8 @@ Public Class QAMultiData
             Dim nChar As Integer = 0
             For Each Characteristic In Characteristics
                 Dim value As Double = GetCharValueWithDate(nChar, dteMin)
-                ' 2.225074E-308 marks "no value", so that cell stays DBNull.
-                If Not value = 2.225074E-308 Then row(Characteristic.Name) = value
+                ' NULLDOUBLE marks "no value", so that cell stays DBNull.
+                If Not value = NULLDOUBLE Then row(Characteristic.Name) = value
                 nChar += 1
             Next
 
@@ -124,7 +124,7 @@ Public Class QAMultiData
                     row = ds.Tables(0).Rows(nRow)
                     ' Process equation
                     If Not mAnys Is Nothing Then
-                        If Not ParseEquation(strEq, row) = 2.225074E-308 Then
+                        If Not ParseEquation(strEq, row) = NULLDOUBLE Then
                             row(Characteristic.Name) = ParseEquation(strEq, row)
                         End If
                     End If
@@ -140,10 +140,10 @@ L0:
 
     ' assumes characteristic names as variables
     Private Function ParseEquation(ByVal strEquation As String, ByRef row As DataRow) As Double
-        ' Returns 2.225074E-308 when no reference resolves to a number, when any referenced cell
+        ' Returns NULLDOUBLE when no reference resolves to a number, when any referenced cell
         ' is non-numeric, or when the result is not numeric. References are "C" plus an lCharID.
         ' For example, "=C12+C7" with values 3 and 4 becomes "3+4", which evaluates to 7.
-        ParseEquation = 2.225074E-308
+        ParseEquation = NULLDOUBLE
 
         Dim nLoc1 As Integer = 0
         Dim nLast As Integer = 0
@@ -276,7 +276,7 @@ L0:
     End Function
     Public Function GetCharValueWithDate(ByVal nIndex As Integer, ByVal dte As Date) As Double
         ' nIndex is zero-based. Returns the marker unless that series sits exactly at dte.
-        GetCharValueWithDate = 2.225074E-308
+        GetCharValueWithDate = NULLDOUBLE
 
         On Error GoTo L0
 

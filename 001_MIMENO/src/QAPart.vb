@@ -23,7 +23,7 @@ Partial Public Class QAPart
     ''' </summary>
     Public Overrides Function Node() As String
         On Error GoTo L0
-        Return "PART" + ID.ToString
+        Return TREE_PART + ID.ToString
         Exit Function
 L0:
     End Function

@@ -148,7 +148,7 @@ ErrorHandler:
 
     ' This nonzero value is returned when the column is null or reading fails, so a stored 0 can
     ' be told apart from no value.
-    ValueDouble = 2.225074E-308
+    ValueDouble = NULLDOUBLE
 
     If Me.mDB.SQLServer() Then
       If Not Me.rdrSql.IsDBNull(nField) Then
@@ -168,7 +168,7 @@ ErrorHandler:
 
     Dim i As Integer
 
-    ValueDouble = 2.225074E-308
+    ValueDouble = NULLDOUBLE
 
     i = Me.FieldIndex(strField)
 
