@@ -227,10 +227,10 @@ ErrorHandler:
   ''' Goes through the column's text, so any value whose string parses as an Integer works; null or
   ''' non-numeric text yields 0.
   ''' </summary>
-  Public Function ValueInt17(ByVal strField As String) As Integer
+  Public Function ValueIntFromText(ByVal strField As String) As Integer
     On Error GoTo ErrorHandler
 
-    ValueInt17 = 0
+    ValueIntFromText = 0
 
     If Me.mDB.SQLServer Then
       Return Integer.Parse(CStr(Me.rdrSql.Item(strField)))

@@ -120,10 +120,10 @@ ErrorHandler:
   ''' Only the first row of each table is used and values are stored as text; a table with no rows
   ''' stores VariantType.Empty. Later tables overwrite same-named fields from earlier ones.
   ''' </summary>
-  Friend Function Load2(ByRef ds As DataSet) As Boolean
+  Friend Function LoadFirstRows(ByRef ds As DataSet) As Boolean
     On Error GoTo ErrorHandler
 
-    Load2 = False
+    LoadFirstRows = False
 
     Dim nTable, nTables As Integer
     Dim nCol, nColumns As Integer
