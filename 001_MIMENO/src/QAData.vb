@@ -411,11 +411,11 @@ GetFields_Err:
 
         'a char may have 1-5 traces
         'therefore THERE ARE FROM 5 TO 9 COLUMNS
-        Dim nColumns As Integer
+        Dim nTraces As Integer
         Dim strSQL As String
-        Dim strSQL1 As String
-        Dim strSQL2 As String
-        Dim strSQL3 As String
+        Dim strSelect As String
+        Dim strTables As String
+        Dim strFrom As String
         Dim strWHERE As String
         Dim strTRACES As String, strJOINS As String
         Dim lLoop As Integer
@@ -423,10 +423,10 @@ GetFields_Err:
         On Error GoTo GetDataUpload_Err
         GetUploadDataset = Nothing
 
-        nColumns = Me.mChar.GetTraceCount
-        strSQL1 = "SELECT Data.*, Part.PartName, Characteristic.CharName, [User].UserName, "
-        strSQL2 = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) INNER JOIN Data ON Characteristic.CharID = Data.CharID) INNER JOIN [User] ON Data.UserID = [User].UserID) "
-        strSQL3 = " FROM "
+        nTraces = Me.mChar.GetTraceCount
+        strSelect = "SELECT Data.*, Part.PartName, Characteristic.CharName, [User].UserName, "
+        strTables = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) INNER JOIN Data ON Characteristic.CharID = Data.CharID) INNER JOIN [User] ON Data.UserID = [User].UserID) "
+        strFrom = " FROM "
         strWHERE = " WHERE Characteristic.CharID=" & Me.mChar.ID.ToString & " AND Data.Upload=0"
 
         strTRACES = ""
@@ -434,21 +434,21 @@ GetFields_Err:
         ' Every join but the last opens a bracket after FROM and closes it after its ON
         ' clause. Example, 2 traces: FROM ( ... LEFT JOIN Trace AS Trace1 ON ...) LEFT JOIN
         ' Trace AS Trace2 ON ...
-        For lLoop = 1 To nColumns
-            If lLoop < nColumns Then
-                strSQL3 &= "("
+        For lLoop = 1 To nTraces
+            If lLoop < nTraces Then
+                strFrom &= "("
             End If
             If lLoop > 1 Then
                 strTRACES &= ", "
             End If
             strTRACES &= "Trace" & lLoop & ".[TraceName] AS TraceName" & lLoop
             strJOINS &= " LEFT JOIN Trace AS Trace" & lLoop & " ON Data.TraceID" & lLoop & " = Trace" & lLoop & ".TraceID"
-            If lLoop < nColumns Then
+            If lLoop < nTraces Then
                 strJOINS &= ")"
             End If
         Next
 
-        strSQL = strSQL1 & strTRACES & strSQL3 & strSQL2 & strJOINS & strWHERE
+        strSQL = strSelect & strTRACES & strFrom & strTables & strJOINS & strWHERE
         Me.mChar.PopulateDataset(strSQL, ds)
         GetUploadDataset = ds
 GetDataUpload_Exit:

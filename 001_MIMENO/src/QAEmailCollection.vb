@@ -72,24 +72,24 @@ EH:
     Private Function PopulateEmails(ByVal strSQL As String, Optional ByRef strError As String = Nothing) As Boolean
         On Error GoTo EH
         PopulateEmails = False
-        Dim l As QASelect
-        l = New QASelect(DB)
-        l.Execute(strSQL, Nothing)
+        Dim sel As QASelect
+        sel = New QASelect(DB)
+        sel.Execute(strSQL, Nothing)
 
-        While l.Read
+        While sel.Read
             Dim oEmail As QAEmail
             oEmail = New QAEmail(Me)
-            oEmail.Load(l)
+            oEmail.Load(sel)
             AddToCollection(oEmail)
             oEmail = Nothing
         End While
-        l.Close()
+        sel.Close()
         If Not IsNothing(strError) Then
             strError = ""
         End If
         Return True
 EH:
-        l.Close()
+        sel.Close()
         If Not IsNothing(strError) Then
             strError = Err.Description
         End If

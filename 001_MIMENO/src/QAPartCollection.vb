@@ -507,7 +507,7 @@ L0:
         Dim sel As New QASelect(DB)
         sel.Execute(strSQL, Nothing)
 
-        Dim lFolderIDLast As Integer = 0
+        Dim lPartIDLast As Integer = 0
         Dim lCount As Integer = 0
 
         While sel.Read
@@ -517,9 +517,9 @@ L0:
             Dim strCharName As String = sel.Value("CharName")
 
             ' only create the HDR if this is a new folder
-            If lFolderIDLast <> lPartID Then
+            If lPartIDLast <> lPartID Then
                 ' end the hdr first IF THIS IS NOT THE VERY FIRST PASS
-                If lFolderIDLast > 0 Then
+                If lPartIDLast > 0 Then
                     writer.WriteEndElement()
                 End If
 
@@ -536,13 +536,13 @@ L0:
             writer.WriteAttributeString("CharName", strCharName)
             writer.WriteEndElement()
 
-            lFolderIDLast = lPartID
+            lPartIDLast = lPartID
             lCount += 1
         End While
         sel.Close()
 
         ' end the last hdr
-        If lFolderIDLast > 0 Then writer.WriteEndElement()
+        If lPartIDLast > 0 Then writer.WriteEndElement()
 
         writer.WriteEndElement()
         writer.WriteEndDocument()

@@ -39,26 +39,26 @@ Public Class QATemplateCollection
 
    End Sub
 
-    Public Function Populate(Optional ByVal lEventID As Long = 0) As Boolean
+    Public Function Populate(Optional ByVal lID As Long = 0) As Boolean
 
         ' Clear out the collection
         Clear()
 
         Dim strSQL As String
         ' An ID of 0 or less reads every QATableTrail row; a positive ID reads at most that one.
-        strSQL = "SELECT * FROM QATableTrail" + IIf(lEventID > 0, " WHERE QATableTrailID=" & lEventID.ToString() & ";", ";")
-        Populate = PopulateEvents(strSQL)
+        strSQL = "SELECT * FROM QATableTrail" + IIf(lID > 0, " WHERE QATableTrailID=" & lID.ToString() & ";", ";")
+        Populate = PopulateTemplates(strSQL)
 
     End Function
 
 
-    Private Function PopulateEvents(ByVal strSQL As String) As Boolean
+    Private Function PopulateTemplates(ByVal strSQL As String) As Boolean
 
         ' On error go straight to the routine end
         On Error GoTo Routine_Error
 
         ' Assume Failure until successful
-        PopulateEvents = False
+        PopulateTemplates = False
 
         ' mDB must be set before populating. Any error returns False, with rows read so far left
         ' in the collection.

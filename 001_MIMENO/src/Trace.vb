@@ -233,20 +233,20 @@ Public Class clsTraceCode
          Return False
       End If
 
-      Dim di As New OleDbConnection
-      If mDB.OpenDatabase(di, Nothing) Then
+      Dim cnn As New OleDbConnection
+      If mDB.OpenDatabase(cnn, Nothing) Then
 
          Dim strSQL As String
-         Dim strDeleteSQL As String
+         Dim strInsertSQL As String
 
          ' Fill creates the TraceCodes columns even when no row matches this filter, which gives
          ' NewRow its schema.
          strSQL = "SELECT * FROM TraceCodes WHERE TraceCodeID = 0"
-         strDeleteSQL = "INSERT INTO [TraceCodes](TraceCodeName,TraceID,ActiveStatus) VALUES(@TraceCodeName,@TraceID,@ActiveStatus)"
+         strInsertSQL = "INSERT INTO [TraceCodes](TraceCodeName,TraceID,ActiveStatus) VALUES(@TraceCodeName,@TraceID,@ActiveStatus)"
 
          Dim da As New OleDbDataAdapter
-         da.SelectCommand = New OleDbCommand(strSQL, di)
-         da.InsertCommand = New OleDbCommand(strDeleteSQL, di)
+         da.SelectCommand = New OleDbCommand(strSQL, cnn)
+         da.InsertCommand = New OleDbCommand(strInsertSQL, cnn)
 
          ' OLE DB binds parameters by position, not by name, so they must be added in the same
          ' order as the VALUES list.
@@ -256,18 +256,18 @@ Public Class clsTraceCode
 
          cmdGetIdentity = New OleDbCommand
          cmdGetIdentity.CommandText = "SELECT @@IDENTITY"
-         cmdGetIdentity.Connection = di
+         cmdGetIdentity.Connection = cnn
 
          Dim ds As New DataSet
          da.Fill(ds)
 
-         Dim drowUser As DataRow = ds.Tables(0).NewRow()
+         Dim drowCode As DataRow = ds.Tables(0).NewRow()
 
-         drowUser("TraceCodeName") = strCodeName
-         drowUser("TraceID") = lTraceID
-         drowUser("ActiveStatus") = 0
+         drowCode("TraceCodeName") = strCodeName
+         drowCode("TraceID") = lTraceID
+         drowCode("ActiveStatus") = 0
 
-         ds.Tables(0).Rows.Add(drowUser)
+         ds.Tables(0).Rows.Add(drowCode)
 
          ' Update runs InsertCommand once for the single added row.
          da.Update(ds)
@@ -276,15 +276,15 @@ Public Class clsTraceCode
 
          ds = Nothing
 
-         di.Close()
+         cnn.Close()
 
-         di = Nothing
+         cnn = Nothing
          Return True
 
       End If
 
 gornisht:
-      If di IsNot Nothing Then di.Close()
+      If cnn IsNot Nothing Then cnn.Close()
 
    End Function
 
@@ -306,19 +306,19 @@ gornisht:
          Return False
       End If
 
-      Dim di As New System.Data.SqlClient.SqlConnection
-      di.ConnectionString = "Data Source=" & mDB.msSQLServer & ";Database=" & mDB.msSQLDatabase & ";UID=" & mDB.strSQLUsername & ";PWD=" & mDB.strSQLPassword
-      di.Open()
+      Dim cnn As New System.Data.SqlClient.SqlConnection
+      cnn.ConnectionString = "Data Source=" & mDB.msSQLServer & ";Database=" & mDB.msSQLDatabase & ";UID=" & mDB.strSQLUsername & ";PWD=" & mDB.strSQLPassword
+      cnn.Open()
 
       Dim strSQL As String
-      Dim strDeleteSQL As String
+      Dim strInsertSQL As String
 
       strSQL = "SELECT * FROM TraceCodes WHERE TraceCodeID = 0"
-      strDeleteSQL = "INSERT INTO [TraceCodes](TraceCodeName,TraceID,ActiveStatus) VALUES(@TraceCodeName,@TraceID,@ActiveStatus)"
+      strInsertSQL = "INSERT INTO [TraceCodes](TraceCodeName,TraceID,ActiveStatus) VALUES(@TraceCodeName,@TraceID,@ActiveStatus)"
 
       Dim da As New System.Data.SqlClient.SqlDataAdapter
-      da.SelectCommand = New System.Data.SqlClient.SqlCommand(strSQL, di)
-      da.InsertCommand = New System.Data.SqlClient.SqlCommand(strDeleteSQL, di)
+      da.SelectCommand = New System.Data.SqlClient.SqlCommand(strSQL, cnn)
+      da.InsertCommand = New System.Data.SqlClient.SqlCommand(strInsertSQL, cnn)
 
       da.InsertCommand.Parameters.Add("@TraceCodeName", Data.SqlDbType.Char, 0, "TraceCodeName")
       da.InsertCommand.Parameters.Add("@TraceID", Data.SqlDbType.Int, 0, "TraceID")
@@ -327,13 +327,13 @@ gornisht:
       Dim ds As New DataSet
       da.Fill(ds)
 
-      Dim drowUser As DataRow = ds.Tables(0).NewRow()
+      Dim drowCode As DataRow = ds.Tables(0).NewRow()
 
-      drowUser("TraceCodeName") = strCodeName
-      drowUser("TraceID") = lTraceID
-      drowUser("ActiveStatus") = 0
+      drowCode("TraceCodeName") = strCodeName
+      drowCode("TraceID") = lTraceID
+      drowCode("ActiveStatus") = 0
 
-      ds.Tables(0).Rows.Add(drowUser)
+      ds.Tables(0).Rows.Add(drowCode)
 
       da.Update(ds)
 
@@ -343,13 +343,13 @@ gornisht:
 
       ds = Nothing
 
-      di.Close()
+      cnn.Close()
 
-      di = Nothing
+      cnn = Nothing
       Return True
 
 gornisht:
-      If di IsNot Nothing Then di.Close()
+      If cnn IsNot Nothing Then cnn.Close()
 
    End Function
 

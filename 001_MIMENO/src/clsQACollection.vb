@@ -344,7 +344,7 @@ GetFoldersSTRING_Err:
         Dim builder As System.Text.StringBuilder
         Dim write As Xml.XmlWriter
         Dim nCount As Integer
-        Dim Reply As QAObject
+        Dim obj As QAObject
         Dim xmldoc As Xml.XmlDocument
         settings = New Xml.XmlWriterSettings()
         settings.Indent = True
@@ -358,13 +358,13 @@ GetFoldersSTRING_Err:
         nCount = CInt(IIf(PopulateFolder(lFolderID), List.Count, 0))
         ' The list is walked whatever PopulateFolder returned. Every item must be a QAObject,
         ' or the loop cast fails.
-        For Each Reply In List
+        For Each obj In List
             write.WriteStartElement(mstrTable) '<Item>
-            write.WriteElementString("ID", Reply.ID.ToString)
-            write.WriteElementString("Name", Reply.Name)
+            write.WriteElementString("ID", obj.ID.ToString)
+            write.WriteElementString("Name", obj.Name)
             write.WriteEndElement() '</Item>
 
-        Next Reply                      '</Root>
+        Next obj                        '</Root>
         write.WriteEndElement()
         write.WriteEndDocument()
         write.Flush()

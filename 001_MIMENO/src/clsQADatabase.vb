@@ -305,9 +305,9 @@ EH:
 
         Dim nTraces As Integer = Me.Sundry.TraceCount
         Dim strSQL As String = "SELECT Data.*, Part.PartName, Characteristic.CharName, [User].UserName"
-        Dim strJunk As String = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) "
-        strJunk += "INNER JOIN Data ON Characteristic.CharID = Data.CharID) "
-        strJunk += "INNER JOIN [User] ON Data.UserID = [User].UserID) "
+        Dim strTables As String = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) "
+        strTables += "INNER JOIN Data ON Characteristic.CharID = Data.CharID) "
+        strTables += "INNER JOIN [User] ON Data.UserID = [User].UserID) "
         Dim strFrom As String = " FROM "
         Dim strWhere As String = " WHERE Data.Upload=0 AND Part.MarkUpload<>0"
 
@@ -331,7 +331,7 @@ EH:
                 strATL = strATL + ")"
             End If
         Next nTL
-        strSQL = strSQL + strTL + strFrom + strJunk + strATL + strWhere
+        strSQL = strSQL + strTL + strFrom + strTables + strATL + strWhere
 
         Return PopulateDataset(strSQL, ds)
 EH:
@@ -368,14 +368,14 @@ EH:
         ' Reading Sundry here queries the database before the main SQL runs.
         ds.DataSetName = Sundry.DatabaseName()
 
-        Dim l As QASelect
-        l = New QASelect(mDB)
-        ds = l.ExecuteNonQuery(strSQL, ds)
+        Dim sel As QASelect
+        sel = New QASelect(mDB)
+        ds = sel.ExecuteNonQuery(strSQL, ds)
         PopulateDataset = ds
-        l.Close()
+        sel.Close()
         Exit Function
 EH:
-        If l IsNot Nothing Then l.Close()
+        If sel IsNot Nothing Then sel.Close()
         DB.dm("clsQADatabase::PopulateDataset::Error: " + Err.Description + vbCrLf + "SQL: " + strSQL, True)
     End Function
     '------------------------------------------------------------------- Debugger
