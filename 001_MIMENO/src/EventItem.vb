@@ -40,7 +40,7 @@ Public Class EventItem
 			Return CInt(Me(STR_FIELD_TYPE))
 		End Get
 		Set(ByVal Value As Integer)
-			Me(STR_FIELD_TYPE) = Integer.Parse(Value)
+			Me(STR_FIELD_TYPE) = Value
 		End Set
 	End Property
 

@@ -123,8 +123,7 @@ Node_Err:
     ''' True when Save returns anything other than ERR_NONE.
     ''' </summary>
     Public Function UpdateRefreshDates_Excel() As Boolean
-        Dim dt As Date = Date.Now()
-        Me.Item(STR_FIELD_EXCELEXPORTLAST) = dt
+        Me.Item(STR_FIELD_EXCELEXPORTLAST) = Date.Now()
         Me.Item(STR_FIELD_EXCELEXPORTNEXT) = GetNextRefreshDate(Me.Interval, Me.Schedule)
         UpdateRefreshDates_Excel = (Me.Save(False) <> QA_ERROR_CODES.ERR_NONE)
     End Function

@@ -194,7 +194,6 @@ nRegion_Err:
     ''' mbEOF is set and GetFields fails on row 0, so the fields keep their cleared values.
     ''' </summary>
     Public Function PopulateDataset() As Boolean
-        Dim nDataRows As Integer
         'populates DataSet
         On Error GoTo PopulateDataSet_Err
         PopulateDataset = False
@@ -203,10 +202,9 @@ nRegion_Err:
         mDS.Clear()
         mChar.PopulateCharDataset(mDS)
         If mDS.Tables.Count >= 1 Then
-            nDataRows = CInt(mDS.Tables.Item(0).Rows.Count)
-            mnDataRows = nDataRows
+            mnDataRows = mDS.Tables.Item(0).Rows.Count
             mnDataRow = 0
-            mbEOF = CBool(IIf(mnDataRows = 0, True, False))
+            mbEOF = (mnDataRows = 0)
             GetFields()
             PopulateDataset = True
         End If
@@ -255,8 +253,8 @@ PopulateQAS_Err:
             ' When the index reaches the row count, GetFields still runs on a row that does
             ' not exist. Its error is swallowed, so the fields read as cleared values.
             mnDataRow += 1
-            mbEOF = CBool(IIf(mnDataRow >= mnDataRows, True, False))
-            GetNextRow = CBool(IIf(mnDataRow < mnDataRows, True, False))
+            mbEOF = (mnDataRow >= mnDataRows)
+            GetNextRow = (mnDataRow < mnDataRows)
         ElseIf mQAS IsNot Nothing Then
             '''
             'Default: Go to next record
@@ -318,7 +316,6 @@ GetNextRow_Err:
             If Not IsDBNull(Me.mDS.Tables(0).Rows.Item(mnDataRow)(nColumn_ID)) Then mlID = CInt(Me.mDS.Tables(0).Rows.Item(mnDataRow)(nColumn_ID))
             If IsDate(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_DateTime)) Then mdte = CDate(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_DateTime))
             If Not IsDBNull(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_SampleSize)) Then
-                Dim v = Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_SampleSize)
                 mnSampleSize = CInt(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_SampleSize))
             End If
             If Not IsDBNull(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_AC)) Then mstrAC = CStr(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_AC))

@@ -119,8 +119,7 @@ L0:
     ''' anything but 0.
     ''' </summary>
     Public Function UpdateReminderSentDate() As Boolean
-        Dim dte As Date = Date.Now
-        ReminderSentDate = dte
+        ReminderSentDate = Date.Now
         UpdateReminderSentDate = Save(False) <> 0
     End Function
 

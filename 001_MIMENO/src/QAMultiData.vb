@@ -169,7 +169,6 @@ L0:
                 Dim strReplacement As String = ""
                 If IsNumeric(row(nFoundCol)) Then
                     strReplacement = Convert.ToString(row(nFoundCol), Globalization.CultureInfo.InvariantCulture)
-                    Dim valueFromTable As Double = row(nFoundCol)
                     ' Replaces from the "C" through nLast, the last digit of the ID.
                     newEq = Left(newEq, nLoc1 - 1) & strReplacement & Right(newEq, Len(newEq) - nLast)
                     nFoundNumber += 1

@@ -151,8 +151,7 @@ Public Class clsQADatabase
     End Function
     '--------------------------------------------------------------- Connectivity
     Public Function SQLServer() As Boolean
-        Dim bState As Boolean = mDB.SQLServer()
-        Return bState
+        Return mDB.SQLServer()
     End Function
     Public Function GetPassword() As Boolean
         ' True when credentials must be supplied by hand: SQL Server without auto login or Windows
@@ -342,24 +341,20 @@ EH:
     ''' rows already returned, and -1 is the Access True value.
     ''' </summary>
     Public Function MarkCharUpload() As Boolean
-        Dim bState As Boolean
         Dim strSQL As String
         strSQL = "UPDATE Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID SET Characteristic.Upload=-1 "
         strSQL = strSQL & "WHERE (((Characteristic.Upload)=0) AND (([Part].[MarkUpload])<>0));"
-        bState = DB.Update(strSQL)
-        Return bState
+        Return DB.Update(strSQL)
     End Function
     ''' <summary>
     ''' Has no characteristic filter. It marks all pending data of flagged parts, even after a
     ''' GetDataUpload limited to one lCharID.
     ''' </summary>
     Public Function MarkDataUpload() As Boolean
-        Dim bState As Boolean
         Dim strSQL As String
         strSQL = "UPDATE Part INNER JOIN (Characteristic INNER JOIN Data ON Characteristic.CharID = Data.CharID) ON Part.PartID = Characteristic.PartID SET Data.Upload=-1 "
         strSQL = strSQL & "WHERE [Data].[Upload]=0 AND [Part].[MarkUpload]<>0;"
-        bState = DB.Update(strSQL)
-        Return bState
+        Return DB.Update(strSQL)
     End Function
 
     Public Function PopulateDataset(ByVal strSQL As String, ByRef ds As System.Data.DataSet) As System.Data.DataSet
