@@ -144,7 +144,6 @@ L0:
 #Region "Private Functions"
 	Private Function BuildTable() As Boolean
 		On Error GoTo L0
-		On Error GoTo L0
 
 		BuildTable = False
 		mTable.strTable = STR_TABLE
