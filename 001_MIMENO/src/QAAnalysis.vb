@@ -34,8 +34,6 @@ Node_Err:
     ''' reach the database.
     ''' </summary>
     Private Sub Init()
-        'this is ALSO called by QAAnalysisCollection.AddToCollection
-        'afterwhich its been set equal to mChars
         mstrTable = "Analysis"
         mstrFieldID = "AnalysisID"
         mstrFieldName = "AnalysisName"

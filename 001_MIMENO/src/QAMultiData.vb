@@ -48,7 +48,7 @@ Public Class QAMultiData
         End Get
     End Property
 
-    ' Creates one dataset that covers all the csv files in the directory selected
+    ' Creates one dataset that covers the data of all the characteristics
     Public Function GetDataset(ByRef ds As DataSet) As Boolean
         On Error GoTo L0
 
