@@ -315,22 +315,22 @@ EH:
             strWhere += " AND Characteristic.CharID=" + lCharID.ToString
         End If
 
-        Dim strATL As String
-        Dim strTL As String
-        Dim nTL As Integer
-        strTL = ""
-        strATL = ""
-        For nTL = 1 To nTraces
-            If nTL < nTraces Then
+        Dim strJoins As String
+        Dim strTraces As String
+        Dim nTrace As Integer
+        strTraces = ""
+        strJoins = ""
+        For nTrace = 1 To nTraces
+            If nTrace < nTraces Then
                 strFrom = strFrom + "("
             End If
-            strTL = strTL + ", Trace" + nTL.ToString + ".[TraceName] AS TraceName" + nTL.ToString
-            strATL = strATL + " LEFT JOIN Trace AS Trace" + nTL.ToString + " ON Data.TraceID" + nTL.ToString + " = Trace" + nTL.ToString + ".TraceID"
-            If nTL < nTraces Then
-                strATL = strATL + ")"
+            strTraces = strTraces + ", Trace" + nTrace.ToString + ".[TraceName] AS TraceName" + nTrace.ToString
+            strJoins = strJoins + " LEFT JOIN Trace AS Trace" + nTrace.ToString + " ON Data.TraceID" + nTrace.ToString + " = Trace" + nTrace.ToString + ".TraceID"
+            If nTrace < nTraces Then
+                strJoins = strJoins + ")"
             End If
-        Next nTL
-        strSQL = strSQL + strTL + strFrom + strTables + strATL + strWhere
+        Next nTrace
+        strSQL = strSQL + strTraces + strFrom + strTables + strJoins + strWhere
 
         Return PopulateDataset(strSQL, ds)
 EH:
