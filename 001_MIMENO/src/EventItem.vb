@@ -40,7 +40,7 @@ Public Class EventItem
 			Return CInt(Me(STR_FIELD_TYPE))
 		End Get
 		Set(ByVal Value As Integer)
-			Me(STR_FIELD_TYPE) = Integer.Parse(Value)
+			Me(STR_FIELD_TYPE) = Value
 		End Set
 	End Property
 
@@ -143,7 +143,6 @@ L0:
 
 #Region "Private Functions"
 	Private Function BuildTable() As Boolean
-		On Error GoTo L0
 		On Error GoTo L0
 
 		BuildTable = False

@@ -15,7 +15,7 @@ Partial Public Class QAAnalysis
     ''' </summary>
     Public Overrides Function Node() As String
         On Error GoTo Node_Err
-        Node = "ANYS" & ID.ToString
+        Node = TREE_ANYS & ID.ToString
         Exit Function
 Node_Err:
     End Function
@@ -34,8 +34,6 @@ Node_Err:
     ''' reach the database.
     ''' </summary>
     Private Sub Init()
-        'this is ALSO called by QAAnalysisCollection.AddToCollection
-        'afterwhich its been set equal to mChars
         mstrTable = "Analysis"
         mstrFieldID = "AnalysisID"
         mstrFieldName = "AnalysisName"
@@ -123,8 +121,7 @@ Node_Err:
     ''' True when Save returns anything other than ERR_NONE.
     ''' </summary>
     Public Function UpdateRefreshDates_Excel() As Boolean
-        Dim dt As Date = Date.Now()
-        Me.Item(STR_FIELD_EXCELEXPORTLAST) = dt
+        Me.Item(STR_FIELD_EXCELEXPORTLAST) = Date.Now()
         Me.Item(STR_FIELD_EXCELEXPORTNEXT) = GetNextRefreshDate(Me.Interval, Me.Schedule)
         UpdateRefreshDates_Excel = (Me.Save(False) <> QA_ERROR_CODES.ERR_NONE)
     End Function

@@ -194,7 +194,6 @@ nRegion_Err:
     ''' mbEOF is set and GetFields fails on row 0, so the fields keep their cleared values.
     ''' </summary>
     Public Function PopulateDataset() As Boolean
-        Dim nDataRows As Integer
         'populates DataSet
         On Error GoTo PopulateDataSet_Err
         PopulateDataset = False
@@ -203,10 +202,9 @@ nRegion_Err:
         mDS.Clear()
         mChar.PopulateCharDataset(mDS)
         If mDS.Tables.Count >= 1 Then
-            nDataRows = CInt(mDS.Tables.Item(0).Rows.Count)
-            mnDataRows = nDataRows
+            mnDataRows = mDS.Tables.Item(0).Rows.Count
             mnDataRow = 0
-            mbEOF = CBool(IIf(mnDataRows = 0, True, False))
+            mbEOF = (mnDataRows = 0)
             GetFields()
             PopulateDataset = True
         End If
@@ -255,8 +253,8 @@ PopulateQAS_Err:
             ' When the index reaches the row count, GetFields still runs on a row that does
             ' not exist. Its error is swallowed, so the fields read as cleared values.
             mnDataRow += 1
-            mbEOF = CBool(IIf(mnDataRow >= mnDataRows, True, False))
-            GetNextRow = CBool(IIf(mnDataRow < mnDataRows, True, False))
+            mbEOF = (mnDataRow >= mnDataRows)
+            GetNextRow = (mnDataRow < mnDataRows)
         ElseIf mQAS IsNot Nothing Then
             '''
             'Default: Go to next record
@@ -318,7 +316,6 @@ GetNextRow_Err:
             If Not IsDBNull(Me.mDS.Tables(0).Rows.Item(mnDataRow)(nColumn_ID)) Then mlID = CInt(Me.mDS.Tables(0).Rows.Item(mnDataRow)(nColumn_ID))
             If IsDate(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_DateTime)) Then mdte = CDate(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_DateTime))
             If Not IsDBNull(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_SampleSize)) Then
-                Dim v = Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_SampleSize)
                 mnSampleSize = CInt(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_SampleSize))
             End If
             If Not IsDBNull(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_AC)) Then mstrAC = CStr(Me.mDS.Tables(0).Rows.Item(mnDataRow).Item(nColumn_AC))
@@ -411,11 +408,11 @@ GetFields_Err:
 
         'a char may have 1-5 traces
         'therefore THERE ARE FROM 5 TO 9 COLUMNS
-        Dim nColumns As Integer
+        Dim nTraces As Integer
         Dim strSQL As String
-        Dim strSQL1 As String
-        Dim strSQL2 As String
-        Dim strSQL3 As String
+        Dim strSelect As String
+        Dim strTables As String
+        Dim strFrom As String
         Dim strWHERE As String
         Dim strTRACES As String, strJOINS As String
         Dim lLoop As Integer
@@ -423,10 +420,10 @@ GetFields_Err:
         On Error GoTo GetDataUpload_Err
         GetUploadDataset = Nothing
 
-        nColumns = Me.mChar.GetTraceCount
-        strSQL1 = "SELECT Data.*, Part.PartName, Characteristic.CharName, [User].UserName, "
-        strSQL2 = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) INNER JOIN Data ON Characteristic.CharID = Data.CharID) INNER JOIN [User] ON Data.UserID = [User].UserID) "
-        strSQL3 = " FROM "
+        nTraces = Me.mChar.GetTraceCount
+        strSelect = "SELECT Data.*, Part.PartName, Characteristic.CharName, [User].UserName, "
+        strTables = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) INNER JOIN Data ON Characteristic.CharID = Data.CharID) INNER JOIN [User] ON Data.UserID = [User].UserID) "
+        strFrom = " FROM "
         strWHERE = " WHERE Characteristic.CharID=" & Me.mChar.ID.ToString & " AND Data.Upload=0"
 
         strTRACES = ""
@@ -434,21 +431,21 @@ GetFields_Err:
         ' Every join but the last opens a bracket after FROM and closes it after its ON
         ' clause. Example, 2 traces: FROM ( ... LEFT JOIN Trace AS Trace1 ON ...) LEFT JOIN
         ' Trace AS Trace2 ON ...
-        For lLoop = 1 To nColumns
-            If lLoop < nColumns Then
-                strSQL3 &= "("
+        For lLoop = 1 To nTraces
+            If lLoop < nTraces Then
+                strFrom &= "("
             End If
             If lLoop > 1 Then
                 strTRACES &= ", "
             End If
             strTRACES &= "Trace" & lLoop & ".[TraceName] AS TraceName" & lLoop
             strJOINS &= " LEFT JOIN Trace AS Trace" & lLoop & " ON Data.TraceID" & lLoop & " = Trace" & lLoop & ".TraceID"
-            If lLoop < nColumns Then
+            If lLoop < nTraces Then
                 strJOINS &= ")"
             End If
         Next
 
-        strSQL = strSQL1 & strTRACES & strSQL3 & strSQL2 & strJOINS & strWHERE
+        strSQL = strSelect & strTRACES & strFrom & strTables & strJOINS & strWHERE
         Me.mChar.PopulateDataset(strSQL, ds)
         GetUploadDataset = ds
 GetDataUpload_Exit:

@@ -148,7 +148,7 @@ ErrorHandler:
 
     ' This nonzero value is returned when the column is null or reading fails, so a stored 0 can
     ' be told apart from no value.
-    ValueDouble = 2.225074E-308
+    ValueDouble = NULLDOUBLE
 
     If Me.mDB.SQLServer() Then
       If Not Me.rdrSql.IsDBNull(nField) Then
@@ -168,7 +168,7 @@ ErrorHandler:
 
     Dim i As Integer
 
-    ValueDouble = 2.225074E-308
+    ValueDouble = NULLDOUBLE
 
     i = Me.FieldIndex(strField)
 
@@ -227,10 +227,10 @@ ErrorHandler:
   ''' Goes through the column's text, so any value whose string parses as an Integer works; null or
   ''' non-numeric text yields 0.
   ''' </summary>
-  Public Function ValueInt17(ByVal strField As String) As Integer
+  Public Function ValueIntFromText(ByVal strField As String) As Integer
     On Error GoTo ErrorHandler
 
-    ValueInt17 = 0
+    ValueIntFromText = 0
 
     If Me.mDB.SQLServer Then
       Return Integer.Parse(CStr(Me.rdrSql.Item(strField)))

@@ -141,7 +141,7 @@ Public Class clsQADatabase
     Public Function GetDBText() As String
         Dim strOut As String = ""
         ' Here 0 means an Access file and any other value means SQL Server.
-        If nDataSource = 0 Then
+        If nDataSource = vistaDataSource.vAccess Then
             strOut += "MDB: " + strAccessDatabase + vbCrLf
         Else
             strOut += "SQLServer: " + strSQLServer + vbCrLf
@@ -151,8 +151,7 @@ Public Class clsQADatabase
     End Function
     '--------------------------------------------------------------- Connectivity
     Public Function SQLServer() As Boolean
-        Dim bState As Boolean = mDB.SQLServer()
-        Return bState
+        Return mDB.SQLServer()
     End Function
     Public Function GetPassword() As Boolean
         ' True when credentials must be supplied by hand: SQL Server without auto login or Windows
@@ -305,9 +304,9 @@ EH:
 
         Dim nTraces As Integer = Me.Sundry.TraceCount
         Dim strSQL As String = "SELECT Data.*, Part.PartName, Characteristic.CharName, [User].UserName"
-        Dim strJunk As String = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) "
-        strJunk += "INNER JOIN Data ON Characteristic.CharID = Data.CharID) "
-        strJunk += "INNER JOIN [User] ON Data.UserID = [User].UserID) "
+        Dim strTables As String = "(((Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID) "
+        strTables += "INNER JOIN Data ON Characteristic.CharID = Data.CharID) "
+        strTables += "INNER JOIN [User] ON Data.UserID = [User].UserID) "
         Dim strFrom As String = " FROM "
         Dim strWhere As String = " WHERE Data.Upload=0 AND Part.MarkUpload<>0"
 
@@ -316,22 +315,22 @@ EH:
             strWhere += " AND Characteristic.CharID=" + lCharID.ToString
         End If
 
-        Dim strATL As String
-        Dim strTL As String
-        Dim nTL As Integer
-        strTL = ""
-        strATL = ""
-        For nTL = 1 To nTraces
-            If nTL < nTraces Then
+        Dim strJoins As String
+        Dim strTraces As String
+        Dim nTrace As Integer
+        strTraces = ""
+        strJoins = ""
+        For nTrace = 1 To nTraces
+            If nTrace < nTraces Then
                 strFrom = strFrom + "("
             End If
-            strTL = strTL + ", Trace" + nTL.ToString + ".[TraceName] AS TraceName" + nTL.ToString
-            strATL = strATL + " LEFT JOIN Trace AS Trace" + nTL.ToString + " ON Data.TraceID" + nTL.ToString + " = Trace" + nTL.ToString + ".TraceID"
-            If nTL < nTraces Then
-                strATL = strATL + ")"
+            strTraces = strTraces + ", Trace" + nTrace.ToString + ".[TraceName] AS TraceName" + nTrace.ToString
+            strJoins = strJoins + " LEFT JOIN Trace AS Trace" + nTrace.ToString + " ON Data.TraceID" + nTrace.ToString + " = Trace" + nTrace.ToString + ".TraceID"
+            If nTrace < nTraces Then
+                strJoins = strJoins + ")"
             End If
-        Next nTL
-        strSQL = strSQL + strTL + strFrom + strJunk + strATL + strWhere
+        Next nTrace
+        strSQL = strSQL + strTraces + strFrom + strTables + strJoins + strWhere
 
         Return PopulateDataset(strSQL, ds)
 EH:
@@ -342,24 +341,20 @@ EH:
     ''' rows already returned, and -1 is the Access True value.
     ''' </summary>
     Public Function MarkCharUpload() As Boolean
-        Dim bState As Boolean
         Dim strSQL As String
         strSQL = "UPDATE Part INNER JOIN Characteristic ON Part.PartID = Characteristic.PartID SET Characteristic.Upload=-1 "
         strSQL = strSQL & "WHERE (((Characteristic.Upload)=0) AND (([Part].[MarkUpload])<>0));"
-        bState = DB.Update(strSQL)
-        Return bState
+        Return DB.Update(strSQL)
     End Function
     ''' <summary>
     ''' Has no characteristic filter. It marks all pending data of flagged parts, even after a
     ''' GetDataUpload limited to one lCharID.
     ''' </summary>
     Public Function MarkDataUpload() As Boolean
-        Dim bState As Boolean
         Dim strSQL As String
         strSQL = "UPDATE Part INNER JOIN (Characteristic INNER JOIN Data ON Characteristic.CharID = Data.CharID) ON Part.PartID = Characteristic.PartID SET Data.Upload=-1 "
         strSQL = strSQL & "WHERE [Data].[Upload]=0 AND [Part].[MarkUpload]<>0;"
-        bState = DB.Update(strSQL)
-        Return bState
+        Return DB.Update(strSQL)
     End Function
 
     Public Function PopulateDataset(ByVal strSQL As String, ByRef ds As System.Data.DataSet) As System.Data.DataSet
@@ -368,14 +363,14 @@ EH:
         ' Reading Sundry here queries the database before the main SQL runs.
         ds.DataSetName = Sundry.DatabaseName()
 
-        Dim l As QASelect
-        l = New QASelect(mDB)
-        ds = l.ExecuteNonQuery(strSQL, ds)
+        Dim sel As QASelect
+        sel = New QASelect(mDB)
+        ds = sel.ExecuteNonQuery(strSQL, ds)
         PopulateDataset = ds
-        l.Close()
+        sel.Close()
         Exit Function
 EH:
-        If l IsNot Nothing Then l.Close()
+        If sel IsNot Nothing Then sel.Close()
         DB.dm("clsQADatabase::PopulateDataset::Error: " + Err.Description + vbCrLf + "SQL: " + strSQL, True)
     End Function
     '------------------------------------------------------------------- Debugger
