@@ -1776,8 +1776,8 @@ L0:
 
             ' create the parameters
             For Each fld As QAField In mTable.FieldArray
-                ' dbType1 is the field's OleDb type; the SqlClient path uses dbType2 instead.
-                r.InsertCommand.Parameters.Add("@" & fld.strField, fld.dbType1, fld.nSize, fld.strField)
+                ' oleType is the field's OleDb type; the SqlClient path uses sqlType instead.
+                r.InsertCommand.Parameters.Add("@" & fld.strField, fld.oleType, fld.nSize, fld.strField)
             Next
 
             ds = New DataSet
@@ -1837,7 +1837,7 @@ L0:
 
         ' create the parameters
         For Each fld As QAField In mTable.FieldArray
-            r.InsertCommand.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize, fld.strField)
+            r.InsertCommand.Parameters.Add("@" & fld.strField, fld.sqlType, fld.nSize, fld.strField)
         Next
 
         Dim ds As New DataSet

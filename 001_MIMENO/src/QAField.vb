@@ -7,8 +7,8 @@ Friend Class QAField
     '----------------------------------------------------------------------- Init
     Public bIdentifier As Boolean
     Public strField As String
-    Public dbType1 As OleDbType
-    Public dbType2 As SqlDbType
+    Public oleType As OleDbType
+    Public sqlType As SqlDbType
     Public nSize As Integer
     Public vValue As Object
     '----------------------------------------------------------------- Properties
@@ -34,21 +34,21 @@ Friend Class QAField
     Public Sub New(ByVal sField As String, Optional ByVal dType As System.Data.SqlDbType = System.Data.SqlDbType.Int, Optional ByVal nFieldSize As Integer = 0, Optional ByVal val As Object = Nothing, Optional ByVal bID As Boolean = False)
         bIdentifier = bID
         strField = sField
-        dbType2 = dType
+        sqlType = dType
         ' The OLE DB type is derived from the SQL type. Timestamp falls to VarChar even though
         ' DateField counts it as a date.
-        dbType1 = GetOleDBType(dType)
+        oleType = GetOleDBType(dType)
         nSize = nFieldSize
         vValue = val
     End Sub
     Public ReadOnly Property DateField() As Object
         Get
-            DateField = (dbType2 = SqlDbType.Date Or _
-            dbType2 = SqlDbType.DateTime Or _
-            dbType2 = SqlDbType.DateTime2 Or _
-            dbType2 = SqlDbType.SmallDateTime Or _
-            dbType2 = SqlDbType.Time Or _
-            dbType2 = SqlDbType.Timestamp)
+            DateField = (sqlType = SqlDbType.Date Or _
+            sqlType = SqlDbType.DateTime Or _
+            sqlType = SqlDbType.DateTime2 Or _
+            sqlType = SqlDbType.SmallDateTime Or _
+            sqlType = SqlDbType.Time Or _
+            sqlType = SqlDbType.Timestamp)
         End Get
     End Property
     '--------------------------------------------------------------- Subroutines
@@ -85,7 +85,7 @@ Friend Class QAField
     Public Function WrapValue() As String
         WrapValue = vValue.ToString()
 
-        Select Case dbType1
+        Select Case oleType
             Case OleDbType.Integer
                 WrapValue = vValue.ToString
             Case OleDbType.VarChar
@@ -94,7 +94,7 @@ Friend Class QAField
                 WrapValue = "'" + vValue.ToString.Trim.Replace("'", "''") + "'"
         End Select
 
-        Select Case dbType2
+        Select Case sqlType
             Case SqlDbType.Int
                 WrapValue = vValue.ToString
             Case SqlDbType.VarChar

@@ -1214,9 +1214,9 @@ L0:
             For Each fld In qaFieldArray
                 If Not fld.bIdentifier Then
                     If (IsNothing(fld.vValue)) Then
-                        cmd.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize).Value = DBNull.Value
+                        cmd.Parameters.Add("@" & fld.strField, fld.sqlType, fld.nSize).Value = DBNull.Value
                     Else
-                        cmd.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize).Value = fld.vValue
+                        cmd.Parameters.Add("@" & fld.strField, fld.sqlType, fld.nSize).Value = fld.vValue
                     End If
                 End If
             Next
@@ -1234,9 +1234,9 @@ L0:
             For Each fld In qaFieldArray
                 If Not fld.bIdentifier Then
                     If (IsNothing(fld.vValue)) Then
-                        cmd.Parameters.Add("@" & fld.strField, fld.dbType1, fld.nSize).Value = DBNull.Value
+                        cmd.Parameters.Add("@" & fld.strField, fld.oleType, fld.nSize).Value = DBNull.Value
                     Else
-                        cmd.Parameters.Add("@" & fld.strField, fld.dbType1, fld.nSize).Value = fld.vValue
+                        cmd.Parameters.Add("@" & fld.strField, fld.oleType, fld.nSize).Value = fld.vValue
                     End If
                 End If
             Next
@@ -1391,7 +1391,7 @@ L0:
             ' the same name as the field.
             For Each fld In qaFieldArray
                 If (fld.InsertParameter) Then
-                    sqlda.InsertCommand.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize, fld.strField)
+                    sqlda.InsertCommand.Parameters.Add("@" & fld.strField, fld.sqlType, fld.nSize, fld.strField)
                 End If
             Next
 

@@ -235,8 +235,8 @@ BuildTableExit:
                     Dim f As New QAField(strField, SqlDbType.Int, 0, Nothing, False)
                     f.bIdentifier = False
                     f.strField = strField
-                    f.dbType1 = System.Data.OleDb.OleDbType.Integer
-                    f.dbType2 = SqlDbType.Int
+                    f.oleType = System.Data.OleDb.OleDbType.Integer
+                    f.sqlType = SqlDbType.Int
                     f.nSize = 255
                     f.Value = nValue
                     Dim tmpTable As New QATable
