@@ -61,10 +61,10 @@ Public Class clsPCDMIS
         Dim strPCDMIS As String = ""
         Dim strTimeString As String = ""
         Dim sName As String = ""
+        Dim sPlusTol As String = ""
+        Dim sMinusTol As String = ""
         Dim sNominal As String = ""
-        Dim sLSL As String = ""
-        Dim sDNice As String = ""
-        Dim sUSL As String = ""
+        Dim sMeasured As String = ""
         Dim sTraceName As String = ""
         Dim sTraceValue As String = ""
         ' Values are kept as strings holding a number. 2.225074E-308 marks "not given".
@@ -139,18 +139,18 @@ Public Class clsPCDMIS
                 ' the target is 10.0, the upper limit is 10.05, the lower limit is 9.95 and 10.02
                 ' is stored as data. A line with fewer than six tokens raises an error.
                 sName = arrayTokens(1)
-                sDNice = arrayTokens(2)
-                sNominal = arrayTokens(3)
-                sLSL = arrayTokens(4)
-                sUSL = arrayTokens(5)
-                If IsNumeric(sDNice) Then
-                    sNominalValue = CDbl(sDNice)
+                sNominal = arrayTokens(2)
+                sPlusTol = arrayTokens(3)
+                sMinusTol = arrayTokens(4)
+                sMeasured = arrayTokens(5)
+                If IsNumeric(sNominal) Then
+                    sNominalValue = CDbl(sNominal)
                 End If
-                If IsNumeric(sDNice) And IsNumeric(sNominal) Then
-                    sULValue = CDbl(sDNice) + CDbl(sNominal)
+                If IsNumeric(sNominal) And IsNumeric(sPlusTol) Then
+                    sULValue = CDbl(sNominal) + CDbl(sPlusTol)
                 End If
-                If IsNumeric(sDNice) And IsNumeric(sLSL) Then
-                    sLLValue = CDbl(sDNice) - CDbl(sLSL)
+                If IsNumeric(sNominal) And IsNumeric(sMinusTol) Then
+                    sLLValue = CDbl(sNominal) - CDbl(sMinusTol)
                 End If
                 If Not cPart Is Nothing Then
                     ' Target and limits are only written when the characteristic is created. An
@@ -165,7 +165,7 @@ Public Class clsPCDMIS
                         oChar.dTarget = CDbl(sNominalValue)
                         ' Limits are assigned only when both tolerances are given, since a missing
                         ' one leaves its marker in place of a limit.
-                        If IsNumeric(sNominal) And IsNumeric(sLSL) And CDbl(sULValue) > CDbl(sLLValue) Then
+                        If IsNumeric(sPlusTol) And IsNumeric(sMinusTol) And CDbl(sULValue) > CDbl(sLLValue) Then
                             oChar.dUSL = CDbl(sULValue)
                             oChar.dLSL = CDbl(sLLValue)
                         End If
@@ -175,7 +175,7 @@ Public Class clsPCDMIS
                     ' Data is stored only when the name matches exactly one characteristic.
                     If cPart.Characteristics.Count = 1 Then
                         'add data
-                        cPart.Characteristics(0).AddData(sUSL, strTimeString, arrData)
+                        cPart.Characteristics(0).AddData(sMeasured, strTimeString, arrData)
                     End If
                 Else
                     ' A DIM2: line before any FILE: line is logged and skipped.
