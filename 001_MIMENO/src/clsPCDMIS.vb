@@ -67,10 +67,10 @@ Public Class clsPCDMIS
         Dim sMeasured As String = ""
         Dim sTraceName As String = ""
         Dim sTraceValue As String = ""
-        ' Values are kept as strings holding a number. 2.225074E-308 marks "not given".
-        Dim sNominalValue As String = CStr(2.225074E-308)
-        Dim sULValue As String = CStr(2.225074E-308)
-        Dim sLLValue As String = CStr(2.225074E-308)
+        ' Values are kept as strings holding a number. NULLDOUBLE marks "not given".
+        Dim sNominalValue As String = CStr(NULLDOUBLE)
+        Dim sULValue As String = CStr(NULLDOUBLE)
+        Dim sLLValue As String = CStr(NULLDOUBLE)
 
         Dim cPart As QAPart = Nothing
         Dim nLine As Integer = 0
@@ -129,9 +129,9 @@ Public Class clsPCDMIS
             '----------------------------------------------------------------------------------------
             If arrayTokens(0) = TOKEN_DIM2 Then
                 ' Reset on every DIM2: line so values from the previous line never carry over.
-                sULValue = CStr(2.225074E-308)
-                sLLValue = CStr(2.225074E-308)
-                sNominalValue = CStr(2.225074E-308)
+                sULValue = CStr(NULLDOUBLE)
+                sLLValue = CStr(NULLDOUBLE)
+                sNominalValue = CStr(NULLDOUBLE)
 
                 Dim nToken As Integer = arrayTokens.Count
 

@@ -719,8 +719,8 @@ OnImportExit:
             Dim dt As Date = Date.MinValue
             ' This value marks "not read"; a cell holding exactly this number is treated as
             ' missing.
-            Dim dValue1 As Double = 2.225074E-308
-            Dim dValue2 As Double = 2.225074E-308
+            Dim dValue1 As Double = NULLDOUBLE
+            Dim dValue2 As Double = NULLDOUBLE
             Dim strIdentifier As String
             If nIdentifierCol >= 0 Then strIdentifier = sel.Value(nIdentifierCol)
             If nDateCol >= 0 Then dt = sel.ValueDateTime(nDateCol)
@@ -739,7 +739,7 @@ OnImportExit:
                 ' Only rows strictly newer than LastImportDate are taken. The saved date works as
                 ' a high-water mark, so rows stamped exactly at the last import time are skipped
                 ' on the next run.
-                If (dValue1 <> 2.225074E-308 And Not IsNothing(dt) And dt > dtLastImportDate) Then
+                If (dValue1 <> NULLDOUBLE And Not IsNothing(dt) And dt > dtLastImportDate) Then
                     ' Trace values are read once per row, on the first data column, and reused for
                     ' the other columns of that row. arrTrace is cleared only when a new row
                     ' starts.
