@@ -30,10 +30,9 @@ Friend Module QASupport
         ' Reads HKEY_CURRENT_USER only; a missing key or failed read returns "", not strDefault.
         On Error GoTo L0
         ' always search local keys
-        Dim strReturn As String = ""
         Return CStr(Registry.CurrentUser.OpenSubKey(SPC_REGISTRY_LOCATION).GetValue(strName, strDefault))
 L0:
-        Return strReturn
+        Return ""
     End Function
 
 

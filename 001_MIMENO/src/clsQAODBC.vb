@@ -7,8 +7,7 @@ Public Class QAObject
     Friend mstrFieldID As String
     Friend mstrFieldName As String
     Public Overridable Function Node() As String
-        Dim str As String = ""
-        Return str
+        Return ""
     End Function
     Friend ReadOnly Property mTable() As QATable
         Get
@@ -25,10 +24,7 @@ Public Class QAObject
     End Property
     Public Overridable Property ID() As Long
         Get
-            Dim lID As Long
-
-            lID = Me(mstrFieldID)
-            Return lID
+            Return Me(mstrFieldID)
         End Get
         Set(ByVal Value As Long)
             Me(mstrFieldID) = Value
@@ -36,9 +32,7 @@ Public Class QAObject
     End Property
     Public Overridable Property Name() As String
         Get
-            Dim strName As String
-            strName = "" & Me(mstrFieldName)
-            Return strName
+            Return "" & Me(mstrFieldName)
         End Get
         Set(ByVal Value As String)
             Me(mstrFieldName) = Value
@@ -46,9 +40,7 @@ Public Class QAObject
     End Property
     Public Overridable Property LastEdit() As String
         Get
-            Dim strName As String
-            strName = "" & Me("LastEdit")
-            Return strName
+            Return "" & Me("LastEdit")
         End Get
         Set(ByVal Value As String)
             Me("LastEdit") = Value
@@ -56,9 +48,7 @@ Public Class QAObject
     End Property
     Public Overridable Property LastEditDate() As Date
         Get
-            Dim dt As Date
-            dt = Me("LastEditDate")
-            Return dt
+            Return Me("LastEditDate")
         End Get
         Set(ByVal Value As Date)
             Me("LastEditDate") = Value
@@ -66,9 +56,7 @@ Public Class QAObject
     End Property
     Default Public Property Value(ByVal strField As String) As Object
         Get
-            Dim o As Object
-            o = mTable.GetValue(strField)
-            Return o
+            Return mTable.GetValue(strField)
         End Get
         Set(ByVal Value As Object)
             mTable.SetValue(strField, Value)
@@ -215,10 +203,7 @@ BuildTableExit:
         mDB.Log("MIMENO::clsQAObject::BuildTable(): " & Err.Description)
     End Sub
     Friend Function UniqueName(ByVal strName As String) As Boolean
-        Dim bValue As Boolean = True
-
-        bValue = Not mDB.UniqueName(mstrTable, mstrFieldName, strName)
-        Return bValue
+        Return Not mDB.UniqueName(mstrTable, mstrFieldName, strName)
     End Function
     ''' <summary>
     ''' Writes just this one column to an existing row (ID &gt;= 1) through a temporary table. The
@@ -500,9 +485,7 @@ Public Class QAOdbc
     End Property
     Public Property FSWPath() As String
         Get
-            Dim s As String
-            s = "" & Me(STR_FIELD_FSWPATH)
-            Return s
+            Return "" & Me(STR_FIELD_FSWPATH)
         End Get
         Set(ByVal value As String)
             Me(STR_FIELD_FSWPATH) = value
@@ -527,9 +510,7 @@ Public Class QAOdbc
     End Property
     Public Property ConnString() As String
         Get
-            Dim s As String
-            s = "" & Me(STR_FIELD_CONNSTRING)
-            Return s
+            Return "" & Me(STR_FIELD_CONNSTRING)
         End Get
         Set(ByVal value As String)
             Me(STR_FIELD_CONNSTRING) = value
@@ -537,9 +518,7 @@ Public Class QAOdbc
     End Property
     Public Property Query() As String
         Get
-            Dim s As String
-            s = "" & Me(STR_FIELD_QUERY)
-            Return s
+            Return "" & Me(STR_FIELD_QUERY)
         End Get
         Set(ByVal value As String)
             Me(STR_FIELD_QUERY) = value
@@ -547,9 +526,7 @@ Public Class QAOdbc
     End Property
     Public Property Interval() As Integer
         Get
-            Dim n As Integer
-            n = Me(STR_FIELD_INTERVAL)
-            Return n
+            Return Me(STR_FIELD_INTERVAL)
         End Get
         Set(ByVal value As Integer)
             Me(STR_FIELD_INTERVAL) = value
@@ -557,9 +534,7 @@ Public Class QAOdbc
     End Property
     Public Property Schedule() As String
         Get
-            Dim s As String
-            s = Me(STR_FIELD_SCHEDULE)
-            Return s
+            Return Me(STR_FIELD_SCHEDULE)
         End Get
         Set(ByVal value As String)
             Me(STR_FIELD_SCHEDULE) = value
@@ -570,9 +545,7 @@ Public Class QAOdbc
     ''' </summary>
     Public Property AutoImport() As Boolean
         Get
-            Dim b As Boolean
-            b = Me.ValueBoolean(STR_FIELD_AUTOIMPORT)
-            Return b
+            Return Me.ValueBoolean(STR_FIELD_AUTOIMPORT)
         End Get
         Set(ByVal value As Boolean)
             Me(STR_FIELD_AUTOIMPORT) = value
@@ -862,12 +835,10 @@ Public Class QAOdbcCollection
     Public Function Populate(Optional ByVal lID As Long = 0) As Boolean
         Me.Clear()
 
-        Dim bValue As Boolean
         Dim strSQL As String
         ' An lID of zero or less loads every definition.
         strSQL = "SELECT * FROM ODBCImports" & IIf(lID > 0, " WHERE ODBCImportID=" & lID.ToString & ";", ";")
-        bValue = PopulateODBCs(strSQL)
-        Return bValue
+        Return PopulateODBCs(strSQL)
     End Function
     Public Function Populate(ByVal strName As String) As QAOdbc
         ' if populating by identifier and the calling function doesn't
@@ -889,9 +860,7 @@ PopulateIdentifierExit:
     Public Function PopulateSQL(ByVal strSQL As String) As Boolean
 
         Me.Clear()
-        Dim bValue As Boolean
-        bValue = PopulateODBCs(strSQL)
-        Return bValue
+        Return PopulateODBCs(strSQL)
     End Function
     ''' <summary>
     ''' The DataSet is filled while the collection stays empty. On error it logs and returns
