@@ -148,19 +148,17 @@ ValueDateExit:
         ' on load error abort
         On Error GoTo LoadExit
 
-        Dim bValue As Boolean = False
         Return mTable.Load(reader)
 LoadExit:
-        Return bValue
+        Return False
     End Function
     Friend Overridable Function Load(ByRef dt As DataTable, ByRef dr As DataRow) As Boolean
         ' on load error abort
         On Error GoTo LoadExit
 
-        Dim bValue As Boolean = False
         Return mTable.Load(dt, dr)
 LoadExit:
-        Return bValue
+        Return False
     End Function
     ''' <summary>
     ''' Returns 0 after logging on error; callers treat 0 as failure.
@@ -169,22 +167,19 @@ LoadExit:
         ' on save error abort
         On Error GoTo SaveExit
 
-        Dim nVal As Integer = 0
         Return mTable.Save(mDB, bAddNew)
 SaveExit:
         mDB.Log("MIMENO::clsQAObject::Save(): " & Err.Description)
-        Return nVal
+        Return 0
     End Function
     Public Function SaveWithError(Optional ByVal bAddNew As Boolean = False, Optional ByRef strError As String = Nothing) As Integer
         ' on save error abort
         On Error GoTo SaveExit
 
-        Dim nVal As Integer = 0
-
         Return mTable.Save(mDB, bAddNew, strError)
 SaveExit:
         mDB.Log("MIMENO::clsQAObject::SaveWithError(): " & Err.Description)
-        Return nVal
+        Return 0
 
     End Function
     ''' <summary>
@@ -243,14 +238,12 @@ BuildTableExit:
     Public Function PopulateDataset(ByVal strSQL As String, Optional ByVal ds As DataSet = Nothing) As Boolean
         On Error GoTo PopulateDataSetExit
 
-        Dim bValue As Boolean = False
-
         Dim sel As New QASelect(mDB)
         sel.Execute(strSQL, ds)
         Return True
 PopulateDataSetExit:
         mDB.Log(("MIMENO::clsQAObject::PopulateDataSet(): " & Err.Description), True)
-        Return bValue
+        Return False
     End Function
     ''' <summary>
     ''' A nonzero interval, in seconds, takes precedence over the schedule; for example, 3600 gives
@@ -409,8 +402,6 @@ GetNextScheduleDateExit:
         ' on load XML error abort
         On Error GoTo LoadXMLExit
 
-        Dim bValue As Boolean = False
-
         For Each f As QAField In mTable.FieldArray
             Dim strField As String = f.strField
             Dim xn As Xml.XmlNode = xmlEl.SelectSingleNode(strField)
@@ -419,7 +410,7 @@ GetNextScheduleDateExit:
 
         Return True
 LoadXMLExit:
-        Return bValue
+        Return False
     End Function
 
 End Class
@@ -559,8 +550,6 @@ Public Class QAOdbc
     Private Function GetPartIDCharID(ByRef lPartID As Integer, ByRef lCharID As Integer) As Boolean
         On Error GoTo GetPartIDCharIDExit
 
-        Dim boolValue As Boolean = False
-
         Dim lID As Long
         lID = Me.ID
         Dim strSql As String = "SELECT PartID, CharID FROM Characteristic WHERE ODBCImportID=" & lID.ToString
@@ -574,7 +563,7 @@ Public Class QAOdbc
         sel.Close()
         Return True
 GetPartIDCharIDExit:
-        Return boolValue
+        Return False
     End Function
     ''' <summary>
     ''' Runs ImportData now and, once it has finished, arms a one-shot timer that runs it again
@@ -615,7 +604,6 @@ OnImportExit:
     Private Function ImportData() As Integer
         On Error GoTo ImportDataExit
 
-        Dim nResult As Integer = 0
         Dim lPartID As Integer = 0
         Dim lCharID As Integer = 0
 
@@ -758,7 +746,7 @@ OnImportExit:
         Return lImports
 ImportDataExit:
         DB.Log("clsQAOdbc::ImportData Error" & Err.Description)
-        Return nResult
+        Return 0
     End Function
     Private Sub GetImportTraceValues(ByVal strTraceFields As String, ByVal qas As QASelect, ByVal arrTrace As ArrayList, ByVal cs As QACharacteristic)
         On Error GoTo GetTraceValuesExit
@@ -880,8 +868,6 @@ PopulateDatasetExit:
     Private Function PopulateODBCs(ByVal strSQL As String, Optional ByVal ds As DataSet = Nothing) As Boolean
         On Error GoTo PopulateODBCsExit
 
-        Dim boolValue As Boolean = False
-
         Dim sel As New QASelect(DB)
         sel.Execute(strSQL, ds)
         ' When a DataSet is given, rows go into it and no QAOdbc objects are built.
@@ -901,6 +887,6 @@ PopulateDatasetExit:
 
 PopulateODBCsExit:
         DB.dm("clsQAOdbcCollection::PopulateODBCs::Error: " & Err.Description, True)
-        Return boolValue
+        Return False
     End Function
 End Class
