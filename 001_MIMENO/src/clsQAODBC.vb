@@ -279,8 +279,8 @@ PopulateDataSetExit:
         Dim nC As Integer
         nC = InStr(1, strSchedule, ":")
         strHour = Left(strSchedule, nC - 1)
-        Dim nD As String = InStr(nC + 1, strSchedule, " ")
-        strMin = Mid(strSchedule, nC + 1, CDbl(nD) - nC - 1)
+        Dim nD As Integer = InStr(nC + 1, strSchedule, " ")
+        strMin = Mid(strSchedule, nC + 1, nD - nC - 1)
 
         ' Only the exact text " am," marks a morning time. Anything else, including no marker at
         ' all, is treated as PM, so "7:30 am monday" gives 19:30.
