@@ -276,11 +276,11 @@ PopulateDataSetExit:
         Dim strMin As String
 
         Dim dtNextRefresh As Date
-        Dim nC As Integer
-        nC = InStr(1, strSchedule, ":")
-        strHour = Left(strSchedule, nC - 1)
-        Dim nD As Integer = InStr(nC + 1, strSchedule, " ")
-        strMin = Mid(strSchedule, nC + 1, nD - nC - 1)
+        Dim nColon As Integer
+        nColon = InStr(1, strSchedule, ":")
+        strHour = Left(strSchedule, nColon - 1)
+        Dim nSpace As Integer = InStr(nColon + 1, strSchedule, " ")
+        strMin = Mid(strSchedule, nColon + 1, nSpace - nColon - 1)
 
         ' Only the exact text " am," marks a morning time. Anything else, including no marker at
         ' all, is treated as PM, so "7:30 am monday" gives 19:30.
