@@ -1034,8 +1034,8 @@ L0:
             ' carries it.
             If (bEventLog) Then
                 ' The same name serves as both the event source and the log name.
-                Dim strMachine As String = "SPC Server"
-                Dim msg As EventLogEntryType = EventLogEntryType.Information
+                Dim strSource As String = "SPC Server"
+                Dim eEntryType As EventLogEntryType = EventLogEntryType.Information
                 Dim strLog As String = "SPC Server"
                 Dim elog As System.Diagnostics.EventLog = New System.Diagnostics.EventLog
 
@@ -1045,11 +1045,11 @@ L0:
                 ' Checking for and creating an event source normally needs administrative rights.
                 ' Any failure here is swallowed, so event logging never raises to the caller.
                 Try
-                    If Not System.Diagnostics.EventLog.SourceExists(strMachine) Then
-                        System.Diagnostics.EventLog.CreateEventSource(strMachine, strLog)
+                    If Not System.Diagnostics.EventLog.SourceExists(strSource) Then
+                        System.Diagnostics.EventLog.CreateEventSource(strSource, strLog)
                     End If
-                    elog.Source = strMachine
-                    elog.WriteEntry(str, msg)
+                    elog.Source = strSource
+                    elog.WriteEntry(str, eEntryType)
                 Catch ex As Exception
 
                 End Try
