@@ -1651,10 +1651,10 @@ L0:
             lCID = Me.lCharID
             lTID = arrTrace(idx - 1).lTraceID
 
-            Dim cmp As OleDb.OleDbConnection = Nothing
+            Dim cnnOle As OleDb.OleDbConnection = Nothing
             ' Passing Nothing for the OleDb connection makes CharTraceRows take its SqlClient
             ' branch on cnn.
-            If CharTraceRows(lCID, lTID, cmp, cnn) = False Then
+            If CharTraceRows(lCID, lTID, cnnOle, cnn) = False Then
 
                 strSQL = "SELECT * FROM CharTraces WHERE CharTracesID = 0"
                 strSQLPart2 = "INSERT INTO [CharTraces](CharID, TraceID, Slot, ActiveStatus) "
