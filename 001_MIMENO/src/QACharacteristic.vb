@@ -1510,7 +1510,7 @@ L0:
 
         If e.Status = UpdateStatus.Continue AndAlso e.StatementType = StatementType.Insert Then
             ' Get the DataID
-            lLock = CInt(CStr(Integer.Parse(cmdGetIdentity.ExecuteScalar.ToString)))
+            lLock = Integer.Parse(cmdGetIdentity.ExecuteScalar.ToString)
             ' Lock
             If mlLockID = 0 Then
                 mlLockID = lLock
