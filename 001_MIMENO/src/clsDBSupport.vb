@@ -936,19 +936,19 @@ L0:
             oleda.InsertCommand.Parameters.Add("@ActiveStatus", OleDb.OleDbType.Integer, 0, _
             "ActiveStatus")
 
-            Dim olded As New DataSet
-            oleda.Fill(olded)
+            Dim oleds As New DataSet
+            oleda.Fill(oleds)
 
-            Dim olddr As DataRow = olded.Tables(0).NewRow
-            olddr("TraceCodeName") = aCode.strCodeName
-            olddr("TraceID") = lTraceID
-            olddr("ActiveStatus") = 0
+            Dim oledr As DataRow = oleds.Tables(0).NewRow
+            oledr("TraceCodeName") = aCode.strCodeName
+            oledr("TraceID") = lTraceID
+            oledr("ActiveStatus") = 0
 
-            olded.Tables(0).Rows.Add(olddr)
+            oleds.Tables(0).Rows.Add(oledr)
             ' Update runs InsertCommand for the single row added as new.
-            oleda.Update(olded)
-            olded.AcceptChanges()
-            olded = Nothing
+            oleda.Update(oleds)
+            oleds.AcceptChanges()
+            oleds = Nothing
 
             aCode.lTraceCodeID = Me.GetLastRecord("TraceCodes", "TraceCodeID", cnn)
             cnn.Close()
