@@ -1893,8 +1893,7 @@ L0:
         dr("TraceCols") = ""
         dr(STR_FIELD_USL) = aChar.dUSL
         dr(STR_FIELD_LSL) = aChar.dLSL
-        ' ChartType 3 is CHART_X.
-        dr(STR_FIELD_CHARTTYPE) = 3
+        dr(STR_FIELD_CHARTTYPE) = QAChartType.CHART_X
         dr("SubgroupSize") = 1
         dr(STR_FIELD_CURVEFIT) = 1
         dr("ValidateUpper") = noVal
