@@ -425,8 +425,8 @@ L0:
 L0:
     End Function
 
-    Private Function WrapSQLDate(sLastPlotValue As String) As String
-        Return sLastPlotValue
+    Private Function WrapSQLDate(sDate As String) As String
+        Return sDate
     End Function
 
     Friend Function GetDataSQL() As String
