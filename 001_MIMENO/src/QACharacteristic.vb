@@ -425,8 +425,8 @@ L0:
 L0:
     End Function
 
-    Private Function WrapSQLDate(sLastPlotValue As String) As String
-        Return sLastPlotValue
+    Private Function WrapSQLDate(sDate As String) As String
+        Return sDate
     End Function
 
     Friend Function GetDataSQL() As String
@@ -1510,7 +1510,7 @@ L0:
 
         If e.Status = UpdateStatus.Continue AndAlso e.StatementType = StatementType.Insert Then
             ' Get the DataID
-            lLock = CInt(CStr(Integer.Parse(cmdGetIdentity.ExecuteScalar.ToString)))
+            lLock = Integer.Parse(cmdGetIdentity.ExecuteScalar.ToString)
             ' Lock
             If mlLockID = 0 Then
                 mlLockID = lLock
@@ -1651,10 +1651,10 @@ L0:
             lCID = Me.lCharID
             lTID = arrTrace(idx - 1).lTraceID
 
-            Dim cmp As OleDb.OleDbConnection = Nothing
+            Dim cnnOle As OleDb.OleDbConnection = Nothing
             ' Passing Nothing for the OleDb connection makes CharTraceRows take its SqlClient
             ' branch on cnn.
-            If CharTraceRows(lCID, lTID, cmp, cnn) = False Then
+            If CharTraceRows(lCID, lTID, cnnOle, cnn) = False Then
 
                 strSQL = "SELECT * FROM CharTraces WHERE CharTracesID = 0"
                 strSQLPart2 = "INSERT INTO [CharTraces](CharID, TraceID, Slot, ActiveStatus) "
@@ -1776,8 +1776,8 @@ L0:
 
             ' create the parameters
             For Each fld As QAField In mTable.FieldArray
-                ' dbType1 is the field's OleDb type; the SqlClient path uses dbType2 instead.
-                r.InsertCommand.Parameters.Add("@" & fld.strField, fld.dbType1, fld.nSize, fld.strField)
+                ' oleType is the field's OleDb type; the SqlClient path uses sqlType instead.
+                r.InsertCommand.Parameters.Add("@" & fld.strField, fld.oleType, fld.nSize, fld.strField)
             Next
 
             ds = New DataSet
@@ -1837,7 +1837,7 @@ L0:
 
         ' create the parameters
         For Each fld As QAField In mTable.FieldArray
-            r.InsertCommand.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize, fld.strField)
+            r.InsertCommand.Parameters.Add("@" & fld.strField, fld.sqlType, fld.nSize, fld.strField)
         Next
 
         Dim ds As New DataSet
@@ -1893,8 +1893,7 @@ L0:
         dr("TraceCols") = ""
         dr(STR_FIELD_USL) = aChar.dUSL
         dr(STR_FIELD_LSL) = aChar.dLSL
-        ' ChartType 3 is CHART_X.
-        dr(STR_FIELD_CHARTTYPE) = 3
+        dr(STR_FIELD_CHARTTYPE) = QAChartType.CHART_X
         dr("SubgroupSize") = 1
         dr(STR_FIELD_CURVEFIT) = 1
         dr("ValidateUpper") = noVal

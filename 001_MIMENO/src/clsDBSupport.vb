@@ -936,19 +936,19 @@ L0:
             oleda.InsertCommand.Parameters.Add("@ActiveStatus", OleDb.OleDbType.Integer, 0, _
             "ActiveStatus")
 
-            Dim olded As New DataSet
-            oleda.Fill(olded)
+            Dim oleds As New DataSet
+            oleda.Fill(oleds)
 
-            Dim olddr As DataRow = olded.Tables(0).NewRow
-            olddr("TraceCodeName") = aCode.strCodeName
-            olddr("TraceID") = lTraceID
-            olddr("ActiveStatus") = 0
+            Dim oledr As DataRow = oleds.Tables(0).NewRow
+            oledr("TraceCodeName") = aCode.strCodeName
+            oledr("TraceID") = lTraceID
+            oledr("ActiveStatus") = 0
 
-            olded.Tables(0).Rows.Add(olddr)
+            oleds.Tables(0).Rows.Add(oledr)
             ' Update runs InsertCommand for the single row added as new.
-            oleda.Update(olded)
-            olded.AcceptChanges()
-            olded = Nothing
+            oleda.Update(oleds)
+            oleds.AcceptChanges()
+            oleds = Nothing
 
             aCode.lTraceCodeID = Me.GetLastRecord("TraceCodes", "TraceCodeID", cnn)
             cnn.Close()
@@ -1034,8 +1034,8 @@ L0:
             ' carries it.
             If (bEventLog) Then
                 ' The same name serves as both the event source and the log name.
-                Dim strMachine As String = "SPC Server"
-                Dim msg As EventLogEntryType = EventLogEntryType.Information
+                Dim strSource As String = "SPC Server"
+                Dim eEntryType As EventLogEntryType = EventLogEntryType.Information
                 Dim strLog As String = "SPC Server"
                 Dim elog As System.Diagnostics.EventLog = New System.Diagnostics.EventLog
 
@@ -1045,11 +1045,11 @@ L0:
                 ' Checking for and creating an event source normally needs administrative rights.
                 ' Any failure here is swallowed, so event logging never raises to the caller.
                 Try
-                    If Not System.Diagnostics.EventLog.SourceExists(strMachine) Then
-                        System.Diagnostics.EventLog.CreateEventSource(strMachine, strLog)
+                    If Not System.Diagnostics.EventLog.SourceExists(strSource) Then
+                        System.Diagnostics.EventLog.CreateEventSource(strSource, strLog)
                     End If
-                    elog.Source = strMachine
-                    elog.WriteEntry(str, msg)
+                    elog.Source = strSource
+                    elog.WriteEntry(str, eEntryType)
                 Catch ex As Exception
 
                 End Try
@@ -1214,9 +1214,9 @@ L0:
             For Each fld In qaFieldArray
                 If Not fld.bIdentifier Then
                     If (IsNothing(fld.vValue)) Then
-                        cmd.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize).Value = DBNull.Value
+                        cmd.Parameters.Add("@" & fld.strField, fld.sqlType, fld.nSize).Value = DBNull.Value
                     Else
-                        cmd.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize).Value = fld.vValue
+                        cmd.Parameters.Add("@" & fld.strField, fld.sqlType, fld.nSize).Value = fld.vValue
                     End If
                 End If
             Next
@@ -1234,9 +1234,9 @@ L0:
             For Each fld In qaFieldArray
                 If Not fld.bIdentifier Then
                     If (IsNothing(fld.vValue)) Then
-                        cmd.Parameters.Add("@" & fld.strField, fld.dbType1, fld.nSize).Value = DBNull.Value
+                        cmd.Parameters.Add("@" & fld.strField, fld.oleType, fld.nSize).Value = DBNull.Value
                     Else
-                        cmd.Parameters.Add("@" & fld.strField, fld.dbType1, fld.nSize).Value = fld.vValue
+                        cmd.Parameters.Add("@" & fld.strField, fld.oleType, fld.nSize).Value = fld.vValue
                     End If
                 End If
             Next
@@ -1391,7 +1391,7 @@ L0:
             ' the same name as the field.
             For Each fld In qaFieldArray
                 If (fld.InsertParameter) Then
-                    sqlda.InsertCommand.Parameters.Add("@" & fld.strField, fld.dbType2, fld.nSize, fld.strField)
+                    sqlda.InsertCommand.Parameters.Add("@" & fld.strField, fld.sqlType, fld.nSize, fld.strField)
                 End If
             Next
 

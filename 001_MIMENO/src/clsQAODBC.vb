@@ -7,8 +7,7 @@ Public Class QAObject
     Friend mstrFieldID As String
     Friend mstrFieldName As String
     Public Overridable Function Node() As String
-        Dim str As String = ""
-        Return str
+        Return ""
     End Function
     Friend ReadOnly Property mTable() As QATable
         Get
@@ -25,10 +24,7 @@ Public Class QAObject
     End Property
     Public Overridable Property ID() As Long
         Get
-            Dim lID As Long
-
-            lID = Me(mstrFieldID)
-            Return lID
+            Return Me(mstrFieldID)
         End Get
         Set(ByVal Value As Long)
             Me(mstrFieldID) = Value
@@ -36,9 +32,7 @@ Public Class QAObject
     End Property
     Public Overridable Property Name() As String
         Get
-            Dim strName As String
-            strName = "" & Me(mstrFieldName)
-            Return strName
+            Return "" & Me(mstrFieldName)
         End Get
         Set(ByVal Value As String)
             Me(mstrFieldName) = Value
@@ -46,9 +40,7 @@ Public Class QAObject
     End Property
     Public Overridable Property LastEdit() As String
         Get
-            Dim strName As String
-            strName = "" & Me("LastEdit")
-            Return strName
+            Return "" & Me("LastEdit")
         End Get
         Set(ByVal Value As String)
             Me("LastEdit") = Value
@@ -56,9 +48,7 @@ Public Class QAObject
     End Property
     Public Overridable Property LastEditDate() As Date
         Get
-            Dim dt As Date
-            dt = Me("LastEditDate")
-            Return dt
+            Return Me("LastEditDate")
         End Get
         Set(ByVal Value As Date)
             Me("LastEditDate") = Value
@@ -66,9 +56,7 @@ Public Class QAObject
     End Property
     Default Public Property Value(ByVal strField As String) As Object
         Get
-            Dim o As Object
-            o = mTable.GetValue(strField)
-            Return o
+            Return mTable.GetValue(strField)
         End Get
         Set(ByVal Value As Object)
             mTable.SetValue(strField, Value)
@@ -160,19 +148,17 @@ ValueDateExit:
         ' on load error abort
         On Error GoTo LoadExit
 
-        Dim bValue As Boolean = False
         Return mTable.Load(reader)
 LoadExit:
-        Return bValue
+        Return False
     End Function
     Friend Overridable Function Load(ByRef dt As DataTable, ByRef dr As DataRow) As Boolean
         ' on load error abort
         On Error GoTo LoadExit
 
-        Dim bValue As Boolean = False
         Return mTable.Load(dt, dr)
 LoadExit:
-        Return bValue
+        Return False
     End Function
     ''' <summary>
     ''' Returns 0 after logging on error; callers treat 0 as failure.
@@ -181,22 +167,19 @@ LoadExit:
         ' on save error abort
         On Error GoTo SaveExit
 
-        Dim nVal As Integer = 0
         Return mTable.Save(mDB, bAddNew)
 SaveExit:
         mDB.Log("MIMENO::clsQAObject::Save(): " & Err.Description)
-        Return nVal
+        Return 0
     End Function
     Public Function SaveWithError(Optional ByVal bAddNew As Boolean = False, Optional ByRef strError As String = Nothing) As Integer
         ' on save error abort
         On Error GoTo SaveExit
 
-        Dim nVal As Integer = 0
-
         Return mTable.Save(mDB, bAddNew, strError)
 SaveExit:
         mDB.Log("MIMENO::clsQAObject::SaveWithError(): " & Err.Description)
-        Return nVal
+        Return 0
 
     End Function
     ''' <summary>
@@ -215,10 +198,7 @@ BuildTableExit:
         mDB.Log("MIMENO::clsQAObject::BuildTable(): " & Err.Description)
     End Sub
     Friend Function UniqueName(ByVal strName As String) As Boolean
-        Dim bValue As Boolean = True
-
-        bValue = Not mDB.UniqueName(mstrTable, mstrFieldName, strName)
-        Return bValue
+        Return Not mDB.UniqueName(mstrTable, mstrFieldName, strName)
     End Function
     ''' <summary>
     ''' Writes just this one column to an existing row (ID &gt;= 1) through a temporary table. The
@@ -235,8 +215,8 @@ BuildTableExit:
                     Dim f As New QAField(strField, SqlDbType.Int, 0, Nothing, False)
                     f.bIdentifier = False
                     f.strField = strField
-                    f.dbType1 = System.Data.OleDb.OleDbType.Integer
-                    f.dbType2 = SqlDbType.Int
+                    f.oleType = System.Data.OleDb.OleDbType.Integer
+                    f.sqlType = SqlDbType.Int
                     f.nSize = 255
                     f.Value = nValue
                     Dim tmpTable As New QATable
@@ -258,14 +238,12 @@ BuildTableExit:
     Public Function PopulateDataset(ByVal strSQL As String, Optional ByVal ds As DataSet = Nothing) As Boolean
         On Error GoTo PopulateDataSetExit
 
-        Dim bValue As Boolean = False
-
         Dim sel As New QASelect(mDB)
         sel.Execute(strSQL, ds)
         Return True
 PopulateDataSetExit:
         mDB.Log(("MIMENO::clsQAObject::PopulateDataSet(): " & Err.Description), True)
-        Return bValue
+        Return False
     End Function
     ''' <summary>
     ''' A nonzero interval, in seconds, takes precedence over the schedule; for example, 3600 gives
@@ -298,11 +276,11 @@ PopulateDataSetExit:
         Dim strMin As String
 
         Dim dtNextRefresh As Date
-        Dim nC As Integer
-        nC = InStr(1, strSchedule, ":")
-        strHour = Left(strSchedule, nC - 1)
-        Dim nD As String = InStr(nC + 1, strSchedule, " ")
-        strMin = Mid(strSchedule, nC + 1, CDbl(nD) - nC - 1)
+        Dim nColon As Integer
+        nColon = InStr(1, strSchedule, ":")
+        strHour = Left(strSchedule, nColon - 1)
+        Dim nSpace As Integer = InStr(nColon + 1, strSchedule, " ")
+        strMin = Mid(strSchedule, nColon + 1, nSpace - nColon - 1)
 
         ' Only the exact text " am," marks a morning time. Anything else, including no marker at
         ' all, is treated as PM, so "7:30 am monday" gives 19:30.
@@ -424,8 +402,6 @@ GetNextScheduleDateExit:
         ' on load XML error abort
         On Error GoTo LoadXMLExit
 
-        Dim bValue As Boolean = False
-
         For Each f As QAField In mTable.FieldArray
             Dim strField As String = f.strField
             Dim xn As Xml.XmlNode = xmlEl.SelectSingleNode(strField)
@@ -434,7 +410,7 @@ GetNextScheduleDateExit:
 
         Return True
 LoadXMLExit:
-        Return bValue
+        Return False
     End Function
 
 End Class
@@ -500,9 +476,7 @@ Public Class QAOdbc
     End Property
     Public Property FSWPath() As String
         Get
-            Dim s As String
-            s = "" & Me(STR_FIELD_FSWPATH)
-            Return s
+            Return "" & Me(STR_FIELD_FSWPATH)
         End Get
         Set(ByVal value As String)
             Me(STR_FIELD_FSWPATH) = value
@@ -527,9 +501,7 @@ Public Class QAOdbc
     End Property
     Public Property ConnString() As String
         Get
-            Dim s As String
-            s = "" & Me(STR_FIELD_CONNSTRING)
-            Return s
+            Return "" & Me(STR_FIELD_CONNSTRING)
         End Get
         Set(ByVal value As String)
             Me(STR_FIELD_CONNSTRING) = value
@@ -537,9 +509,7 @@ Public Class QAOdbc
     End Property
     Public Property Query() As String
         Get
-            Dim s As String
-            s = "" & Me(STR_FIELD_QUERY)
-            Return s
+            Return "" & Me(STR_FIELD_QUERY)
         End Get
         Set(ByVal value As String)
             Me(STR_FIELD_QUERY) = value
@@ -547,9 +517,7 @@ Public Class QAOdbc
     End Property
     Public Property Interval() As Integer
         Get
-            Dim n As Integer
-            n = Me(STR_FIELD_INTERVAL)
-            Return n
+            Return Me(STR_FIELD_INTERVAL)
         End Get
         Set(ByVal value As Integer)
             Me(STR_FIELD_INTERVAL) = value
@@ -557,9 +525,7 @@ Public Class QAOdbc
     End Property
     Public Property Schedule() As String
         Get
-            Dim s As String
-            s = Me(STR_FIELD_SCHEDULE)
-            Return s
+            Return Me(STR_FIELD_SCHEDULE)
         End Get
         Set(ByVal value As String)
             Me(STR_FIELD_SCHEDULE) = value
@@ -570,9 +536,7 @@ Public Class QAOdbc
     ''' </summary>
     Public Property AutoImport() As Boolean
         Get
-            Dim b As Boolean
-            b = Me.ValueBoolean(STR_FIELD_AUTOIMPORT)
-            Return b
+            Return Me.ValueBoolean(STR_FIELD_AUTOIMPORT)
         End Get
         Set(ByVal value As Boolean)
             Me(STR_FIELD_AUTOIMPORT) = value
@@ -585,8 +549,6 @@ Public Class QAOdbc
     ''' </summary>
     Private Function GetPartIDCharID(ByRef lPartID As Integer, ByRef lCharID As Integer) As Boolean
         On Error GoTo GetPartIDCharIDExit
-
-        Dim boolValue As Boolean = False
 
         Dim lID As Long
         lID = Me.ID
@@ -601,7 +563,7 @@ Public Class QAOdbc
         sel.Close()
         Return True
 GetPartIDCharIDExit:
-        Return boolValue
+        Return False
     End Function
     ''' <summary>
     ''' Runs ImportData now and, once it has finished, arms a one-shot timer that runs it again
@@ -642,7 +604,6 @@ OnImportExit:
     Private Function ImportData() As Integer
         On Error GoTo ImportDataExit
 
-        Dim nResult As Integer = 0
         Dim lPartID As Integer = 0
         Dim lCharID As Integer = 0
 
@@ -719,8 +680,8 @@ OnImportExit:
             Dim dt As Date = Date.MinValue
             ' This value marks "not read"; a cell holding exactly this number is treated as
             ' missing.
-            Dim dValue1 As Double = 2.225074E-308
-            Dim dValue2 As Double = 2.225074E-308
+            Dim dValue1 As Double = NULLDOUBLE
+            Dim dValue2 As Double = NULLDOUBLE
             Dim strIdentifier As String
             If nIdentifierCol >= 0 Then strIdentifier = sel.Value(nIdentifierCol)
             If nDateCol >= 0 Then dt = sel.ValueDateTime(nDateCol)
@@ -739,7 +700,7 @@ OnImportExit:
                 ' Only rows strictly newer than LastImportDate are taken. The saved date works as
                 ' a high-water mark, so rows stamped exactly at the last import time are skipped
                 ' on the next run.
-                If (dValue1 <> 2.225074E-308 And Not IsNothing(dt) And dt > dtLastImportDate) Then
+                If (dValue1 <> NULLDOUBLE And Not IsNothing(dt) And dt > dtLastImportDate) Then
                     ' Trace values are read once per row, on the first data column, and reused for
                     ' the other columns of that row. arrTrace is cleared only when a new row
                     ' starts.
@@ -785,7 +746,7 @@ OnImportExit:
         Return lImports
 ImportDataExit:
         DB.Log("clsQAOdbc::ImportData Error" & Err.Description)
-        Return nResult
+        Return 0
     End Function
     Private Sub GetImportTraceValues(ByVal strTraceFields As String, ByVal qas As QASelect, ByVal arrTrace As ArrayList, ByVal cs As QACharacteristic)
         On Error GoTo GetTraceValuesExit
@@ -862,12 +823,10 @@ Public Class QAOdbcCollection
     Public Function Populate(Optional ByVal lID As Long = 0) As Boolean
         Me.Clear()
 
-        Dim bValue As Boolean
         Dim strSQL As String
         ' An lID of zero or less loads every definition.
         strSQL = "SELECT * FROM ODBCImports" & IIf(lID > 0, " WHERE ODBCImportID=" & lID.ToString & ";", ";")
-        bValue = PopulateODBCs(strSQL)
-        Return bValue
+        Return PopulateODBCs(strSQL)
     End Function
     Public Function Populate(ByVal strName As String) As QAOdbc
         ' if populating by identifier and the calling function doesn't
@@ -889,9 +848,7 @@ PopulateIdentifierExit:
     Public Function PopulateSQL(ByVal strSQL As String) As Boolean
 
         Me.Clear()
-        Dim bValue As Boolean
-        bValue = PopulateODBCs(strSQL)
-        Return bValue
+        Return PopulateODBCs(strSQL)
     End Function
     ''' <summary>
     ''' The DataSet is filled while the collection stays empty. On error it logs and returns
@@ -910,8 +867,6 @@ PopulateDatasetExit:
     End Function
     Private Function PopulateODBCs(ByVal strSQL As String, Optional ByVal ds As DataSet = Nothing) As Boolean
         On Error GoTo PopulateODBCsExit
-
-        Dim boolValue As Boolean = False
 
         Dim sel As New QASelect(DB)
         sel.Execute(strSQL, ds)
@@ -932,6 +887,6 @@ PopulateDatasetExit:
 
 PopulateODBCsExit:
         DB.dm("clsQAOdbcCollection::PopulateODBCs::Error: " & Err.Description, True)
-        Return boolValue
+        Return False
     End Function
 End Class
