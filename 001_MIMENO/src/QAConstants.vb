@@ -31,8 +31,7 @@ Public Module QAConstants
     ''' Explicit numbers fix each kind's value; new kinds should not renumber these.
     ''' </summary>
     Public Enum vistaDataSource
-        vAccess = 0
-        vMSAccess = vAccess
+        vMSAccess = 0
         vMSSQL = 1
         vMSSQLEXPRESS = 2
     End Enum

@@ -302,7 +302,7 @@ EH:
         msSQLPassword = strSQLPassword
         mbSQLUseNTAuthentication = bUseWindowsAuth
         If nDataSource = 1 Then
-            mDataSource = QAConstants.vistaDataSource.vAccess
+            mDataSource = QAConstants.vistaDataSource.vMSAccess
         ElseIf nDataSource = 2 Then
             mDataSource = QAConstants.vistaDataSource.vMSSQL
         Else

@@ -141,7 +141,7 @@ Public Class clsQADatabase
     Public Function GetDBText() As String
         Dim strOut As String = ""
         ' Here 0 means an Access file and any other value means SQL Server.
-        If nDataSource = vistaDataSource.vAccess Then
+        If nDataSource = vistaDataSource.vMSAccess Then
             strOut += "MDB: " + strAccessDatabase + vbCrLf
         Else
             strOut += "SQLServer: " + strSQLServer + vbCrLf
