@@ -869,8 +869,8 @@ L0:
             On Error GoTo L0
             strUSL = ""
             Dim dUSL As Double = Me.Item(STR_FIELD_USL)
-            ' A limit stored as noVal shows as an empty string rather than a number.
-            Return IIf(dUSL = noVal, "", dUSL.ToString)
+            ' A limit stored as NULLDOUBLE shows as an empty string rather than a number.
+            Return IIf(dUSL = NULLDOUBLE, "", dUSL.ToString)
 L0:
         End Get
     End Property
@@ -889,7 +889,7 @@ L0:
             On Error GoTo L0
             strLSL = ""
             Dim dLSL As Double = Me.Item(STR_FIELD_LSL)
-            Return IIf(dLSL = noVal, "", dLSL.ToString)
+            Return IIf(dLSL = NULLDOUBLE, "", dLSL.ToString)
 L0:
         End Get
     End Property
@@ -1208,8 +1208,8 @@ L0:
         Dim dSampleSize As Double
         Dim lDataID As Long
 
-        ' Without a numeric sample size, the row stores noVal.
-        dSampleSize = noVal
+        ' Without a numeric sample size, the row stores NULLDOUBLE.
+        dSampleSize = NULLDOUBLE
         If IsNumeric(strSampleSize) Then
             dSampleSize = CDbl(strSampleSize)
         End If
@@ -1377,7 +1377,7 @@ L0:
         ' Get the UserID
         lUserID = DB.GetUserID()
 
-        dSampleSize = noVal
+        dSampleSize = NULLDOUBLE
         If IsNumeric(strSampleSize) Then
             dSampleSize = CDbl(strSampleSize)
         End If
@@ -1881,7 +1881,7 @@ L0:
 
         ' These values are kept apart from Defaults() and differ from it in places: CurveFit
         ' is 1 here and 0 there, AutoDrop 0 and 1, RunTests 0 and 255, ShowSymbols 0 and 1.
-        ' Target also comes from aChar here instead of noVal. Changing one list does not
+        ' Target also comes from aChar here instead of NULLDOUBLE. Changing one list does not
         ' change the other.
         dr("CharName") = aChar.strCharName
         dr(STR_FIELD_PARTID) = lPartID
@@ -1896,16 +1896,16 @@ L0:
         dr(STR_FIELD_CHARTTYPE) = QAChartType.CHART_X
         dr("SubgroupSize") = 1
         dr(STR_FIELD_CURVEFIT) = 1
-        dr("ValidateUpper") = noVal
-        dr("ValidateLower") = noVal
-        dr("ValidateRatio") = noVal
+        dr("ValidateUpper") = NULLDOUBLE
+        dr("ValidateLower") = NULLDOUBLE
+        dr("ValidateRatio") = NULLDOUBLE
         dr("Highlight") = 1
         dr("IsRainbow") = 0
         dr("DecimalPlaces") = 3
         dr("ControlLimits") = 0
         dr("AutoDrop") = 0
-        dr("UCL") = noVal
-        dr("LCL") = noVal
+        dr("UCL") = NULLDOUBLE
+        dr("LCL") = NULLDOUBLE
         dr("SampleSize") = 100
         dr("SampleSizeConstant") = 0
         dr("DefaultCount") = 0
@@ -1938,15 +1938,15 @@ L0:
         dr("UserRunTests") = 0
         dr("RunTests") = 0
         dr("AcknowledgeDate") = CDate("1/1/1970")
-        dr(STR_FIELD_UPPERBOUND) = noVal
-        dr(STR_FIELD_LOWERBOUND) = noVal
+        dr(STR_FIELD_UPPERBOUND) = NULLDOUBLE
+        dr(STR_FIELD_LOWERBOUND) = NULLDOUBLE
         dr("MovingSize") = 2
         dr("ShowSubgroupNote") = 0
         dr("ShowHistogram") = 0
-        dr("UpperAxis") = noVal
-        dr("LowerAxis") = noVal
-        dr("HistogramUpper") = noVal
-        dr("HistogramLower") = noVal
+        dr("UpperAxis") = NULLDOUBLE
+        dr("LowerAxis") = NULLDOUBLE
+        dr("HistogramUpper") = NULLDOUBLE
+        dr("HistogramLower") = NULLDOUBLE
         dr("HistogramCells") = 0
         dr("GroupFrom") = 0
         dr("GroupTo") = 0
@@ -2021,28 +2021,28 @@ L0:
         mTable.SetValue(STR_FIELD_QUERY, "")
         mTable.SetValue("DataCols", "")
         mTable.SetValue("TraceCols", "")
-        mTable.SetValue(STR_FIELD_USL, noVal)
-        mTable.SetValue(STR_FIELD_LSL, noVal)
+        mTable.SetValue(STR_FIELD_USL, NULLDOUBLE)
+        mTable.SetValue(STR_FIELD_LSL, NULLDOUBLE)
         mTable.SetValue(STR_FIELD_CHARTTYPE, 3)
         mTable.SetValue("SubgroupSize", 1)
         mTable.SetValue(STR_FIELD_CURVEFIT, 0)
-        mTable.SetValue("ValidateUpper", noVal)
-        mTable.SetValue("ValidateLower", noVal)
-        mTable.SetValue("ValidateRatio", noVal)
+        mTable.SetValue("ValidateUpper", NULLDOUBLE)
+        mTable.SetValue("ValidateLower", NULLDOUBLE)
+        mTable.SetValue("ValidateRatio", NULLDOUBLE)
         mTable.SetValue("Highlight", 1)
         mTable.SetValue("IsRainbow", 0)
         mTable.SetValue("DecimalPlaces", 3)
         mTable.SetValue("ControlLimits", 0)
         mTable.SetValue("AutoDrop", 1)
-        mTable.SetValue("UCL", noVal)
-        mTable.SetValue("LCL", noVal)
+        mTable.SetValue("UCL", NULLDOUBLE)
+        mTable.SetValue("LCL", NULLDOUBLE)
         mTable.SetValue("SampleSize", 100)
         mTable.SetValue("SampleSizeConstant", 0)
         mTable.SetValue("DefaultCount", 0)
         mTable.SetValue("HistoCells", 8)
         mTable.SetValue(STR_FIELD_WarningLimitOrdinate, 2.0)
         mTable.SetValue(STR_FIELD_ControlLimitOrdinate, 3.0)
-        mTable.SetValue(STR_FIELD_TARGET, noVal)
+        mTable.SetValue(STR_FIELD_TARGET, NULLDOUBLE)
         mTable.SetValue("HistogramColor", -1)
         mTable.SetValue("CurveColor", &HFFFFFF)
         mTable.SetValue("AlertDefinitionID", 0)
@@ -2069,15 +2069,15 @@ L0:
         mTable.SetValue("UserRunTests", 0)
         mTable.SetValue("RunTests", 255)
         mTable.SetValue("AcknowledgeDate", CDate("1/1/1970"))
-        mTable.SetValue(STR_FIELD_UPPERBOUND, noVal)
-        mTable.SetValue(STR_FIELD_LOWERBOUND, noVal)
+        mTable.SetValue(STR_FIELD_UPPERBOUND, NULLDOUBLE)
+        mTable.SetValue(STR_FIELD_LOWERBOUND, NULLDOUBLE)
         mTable.SetValue("MovingSize", 2)
         mTable.SetValue("ShowSubgroupNote", 0)
         mTable.SetValue("ShowHistogram", 0)
-        mTable.SetValue("UpperAxis", noVal)
-        mTable.SetValue("LowerAxis", noVal)
-        mTable.SetValue("HistogramUpper", noVal)
-        mTable.SetValue("HistogramLower", noVal)
+        mTable.SetValue("UpperAxis", NULLDOUBLE)
+        mTable.SetValue("LowerAxis", NULLDOUBLE)
+        mTable.SetValue("HistogramUpper", NULLDOUBLE)
+        mTable.SetValue("HistogramLower", NULLDOUBLE)
         mTable.SetValue("HistogramCells", 0)
         mTable.SetValue("GroupFrom", 0)
         mTable.SetValue("GroupTo", 0)

@@ -7,7 +7,6 @@ Public Module QAConstants
     ''' against zero.
     ''' </summary>
     Public Const NULLDOUBLE As Double = 2.225074E-308
-    Public Const noVal As Double = NULLDOUBLE
 
     Public Enum FitType
         ftNone = 0
