@@ -197,14 +197,32 @@ Public Class TaskManagerTests
 
     <Fact>
     Public Sub LicenceTickRestartsTheServiceOnRequest()
-        Dim bAsked = False
-        Dim log = RunTasks(Function(l)
-                               If Not bAsked And Logged(l, "TASK SCHEDULE") Then Sql("UPDATE Sundry SET RestartService=1") : bAsked = True
-                               Return l.Where(Function(s) s.StartsWith("** STARTING SERVICE")).Count = 2
-                           End Function, 45)
+        Dim log = RunUntilRestarted()
         Assert.Contains("** STOPPING SERVICE", log)
         Assert.Equal(0, CInt(Sql("SELECT RestartService FROM Sundry")))
     End Sub
+
+    <Fact>
+    Public Sub RestartRequestIsActedOnWhileAnUploadStartsWithEveryLicenceTick()
+        ' The upload runs at 0, 15 and 30 s; the licence ticks at 0 and 30 s.
+        AddTask("Upload", TASK_UPLOAD, "", "", 15)
+        Dim log = RunUntilRestarted()
+        Assert.Equal(0, CInt(Sql("SELECT RestartService FROM Sundry")))
+        ' Every upload started before the restart ended before it.
+        Dim before = log.Take(log.FindLastIndex(Function(s) s.StartsWith("** STARTING SERVICE")))
+        Assert.Equal(before.Count(Function(s) s.StartsWith("Upload Start: FROM")), before.Count(Function(s) s.StartsWith("Upload End:")))
+    End Sub
+
+    ''' <summary>
+    ''' Asks for a restart once the service has started and runs until it has started again.
+    ''' </summary>
+    Private Function RunUntilRestarted() As List(Of String)
+        Dim bAsked = False
+        Return RunTasks(Function(l)
+                            If Not bAsked And Logged(l, "TASK SCHEDULE") Then Sql("UPDATE Sundry SET RestartService=1") : bAsked = True
+                            Return l.Where(Function(s) s.StartsWith("** STARTING SERVICE")).Count = 2
+                        End Function, 45)
+    End Function
 
     <Fact>
     Public Sub CustomTaskStartsTheProgram()

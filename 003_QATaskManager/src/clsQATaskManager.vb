@@ -188,6 +188,10 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         StopTasks()
+        ' No run starts once the timers are stopped, and one that has started still finishes.
+        Do While AnyTaskRunning()
+            Thread.Sleep(1000)
+        Loop
         StartTasks()
 
         Exit Sub
@@ -236,8 +240,8 @@ ErrorHandler:
             If (api.Users.UpdateServerLicense = False) Then
                 Log("License: Error updating Concurrent User Tic", api, 3)
             End If
-            ' A restart request waits until no task run would be cut short.
-            If Not AnyTaskRunning() AndAlso CheckRestart(api) Then Restart()
+            ' A restart request is acted on at this tick. Restart waits for the runs under way.
+            If CheckRestart(api) Then Restart()
             Exit Sub
         End If
 
