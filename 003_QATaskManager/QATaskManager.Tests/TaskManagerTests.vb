@@ -214,13 +214,14 @@ Public Class TaskManagerTests
     End Sub
 
     ''' <summary>
-    ''' Asks for a restart once the service has started and runs until it has started again.
+    ''' Asks for a restart once the service has started and runs until it has started again, its
+    ''' timers set, so that stopping it at the end stops them all.
     ''' </summary>
     Private Function RunUntilRestarted() As List(Of String)
         Dim bAsked = False
         Return RunTasks(Function(l)
                             If Not bAsked And Logged(l, "TASK SCHEDULE") Then Sql("UPDATE Sundry SET RestartService=1") : bAsked = True
-                            Return l.Where(Function(s) s.StartsWith("** STARTING SERVICE")).Count = 2
+                            Return l.Where(Function(s) s.StartsWith("TASK SCHEDULE")).Count = 2
                         End Function, 45)
     End Function
 
